@@ -1,0 +1,33 @@
+Imports System.Globalization
+Imports System.Windows.Data
+
+
+Namespace Converters
+    ''' <summary>
+    ''' Shows a day count as a label: the singular resource for exactly 1, the plural format
+    ''' otherwise.
+    ''' </summary>
+    Public Class DayCountLabelConverter
+        Inherits SingletonMarkup(Of DayCountLabelConverter)
+        Implements IValueConverter
+
+        Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+            ' Non-integer values give an empty label.
+            If TypeOf (value) IsNot Integer Then Return ""
+
+            Dim days As Integer = CType(value, Integer)
+            If days = 1 Then
+                Return My.Resources._1jour
+            Else
+                ' Zero and negative counts also take the plural format.
+                Return String.Format(My.Resources.jours, days)
+            End If
+        End Function
+
+        Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+            ' One-way only.
+            Throw New NotSupportedException()
+        End Function
+
+    End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Data
+	Partial Public Class UscData
+		Inherits System.Windows.Controls.UserControl
+	End Class
+End Namespace

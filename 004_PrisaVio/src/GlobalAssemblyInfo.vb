@@ -1,0 +1,6 @@
+Imports System.Resources
+
+' General Information about an assembly is controlled through the following 
+' set of attributes. Change these attribute values to modify the information
+' associated with an assembly.
+<Assembly: System.Resources.NeutralResourcesLanguage("en")> 
