@@ -44,7 +44,7 @@ Public Class ValvobexLogFileInfo
         Try
 
             If fileName.ToLower.EndsWith(ValvobexLogFileInfo.GSFLOG_WAYPOINT_SUFFIX) Then
-                fileName = fileName.Replace(ValvobexLogFileInfo.GSFLOG_WAYPOINT_SUFFIX, ".geogsf")
+                fileName = fileName.Replace(ValvobexLogFileInfo.GSFLOG_WAYPOINT_SUFFIX, ".gsflogdb")
             End If
 
             ' Unanchored and case-sensitive. The greedy name group takes everything up to the last
