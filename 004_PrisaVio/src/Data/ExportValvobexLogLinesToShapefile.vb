@@ -1,9 +1,8 @@
 Imports System.IO
-Imports GeoAPI.Geometries
 Imports NetTopologySuite.Features
 Imports NetTopologySuite.Geometries
 Imports NetTopologySuite.Geometries.Implementation
-Imports NetTopologySuite.IO
+Imports NetTopologySuite.IO.Esri
 Imports EvneTia
 Imports PrisaVio.Processing
 
@@ -21,7 +20,7 @@ Public Class ExportValvobexLogLinesToShapefile
     ''' </summary>
     Private ReadOnly _linesByMachine As Dictionary(Of LogMachine, IEnumerable(Of ValvobexLogLine))
     ''' <summary>
-    ''' Used both as the progress maximum and as the record count in the dBase header.
+    ''' Used as the progress maximum.
     ''' </summary>
     Private ReadOnly _lineCount As Long
     Private ReadOnly _eventsByMachine As Dictionary(Of LogMachine, IEnumerable(Of ValvobexLogEvent))
@@ -101,7 +100,7 @@ Public Class ExportValvobexLogLinesToShapefile
             rowEnumerator.MoveNext()
 
             ' Select is deferred. This lambda, the progress steps and the cancellation checks run
-            ' only when GetHeader and Write enumerate features, and each pass shares this
+            ' only when WriteAllFeatures enumerates features, and each pass shares this
             ' rowEnumerator.
             Dim temp As IEnumerable(Of Feature) = lines.Where(Function(l) l.XCoord.HasValue AndAlso l.YCoord.HasValue).Select(
                                                      Function(line As ValvobexLogLine) As Feature
@@ -149,7 +148,7 @@ Public Class ExportValvobexLogLinesToShapefile
                                                          myattr(SanitizeName(My.Resources.Comment)) = If(commentStr, "")
 
                                                          'create the geometry and feature
-                                                         Dim seq As ICoordinateSequence = CoordinateArraySequenceFactory.Instance.Create(1, 2)
+                                                         Dim seq As CoordinateSequence = CoordinateArraySequenceFactory.Instance.Create(1, 2)
                                                          seq.SetOrdinate(0, Ordinate.X, line.XCoord.Value)
                                                          seq.SetOrdinate(0, Ordinate.Y, line.YCoord.Value)
 
@@ -172,14 +171,10 @@ Public Class ExportValvobexLogLinesToShapefile
 
         Next kvp
 
-        Dim gf As IGeometryFactory = GeometryFactory.Default
-        'write the shp and shx file
-        Dim writer As ShapefileDataWriter = New ShapefileDataWriter(IO.Path.Combine(IO.Path.GetDirectoryName(_outputPath), IO.Path.GetFileNameWithoutExtension(_outputPath)), gf)
+        'write the shp, shx and dbf files
         ' The field layout comes from the first feature, so this throws when no line has
-        ' coordinates. CInt throws OverflowException above Int32.MaxValue.
-        Dim header As DbaseFileHeader = ShapefileDataWriter.GetHeader(features.First, CInt(_lineCount))
-        writer.Header = header
-        writer.Write(features)
+        ' coordinates.
+        Shapefile.WriteAllFeatures(features, IO.Path.Combine(IO.Path.GetDirectoryName(_outputPath), IO.Path.GetFileNameWithoutExtension(_outputPath)))
 
         'write the prj file
         Using writer2 As StreamWriter = New StreamWriter(Path.Combine(Path.GetDirectoryName(_outputPath), Path.GetFileNameWithoutExtension(_outputPath)) & ".prj")
