@@ -131,17 +131,13 @@ Partial Public Class Database
     End Sub
 
     ''' <summary>
-    ''' Creates the tables that are missing and stores the current schema version.
+    ''' Creates the tables that are missing and stores the current schema version. The Settings
+    ''' table is created by DatabaseSettings whenever it opens the database.
     ''' </summary>
     Private Shared Sub CreateSchema(connection As SQLiteConnection)
-        Dim settings As New Table.TableSchemaDefinition(DatabaseSettings.SettingsSchema.TABLE_NAME,
-                                                        New Dictionary(Of String, DbType) From {{DatabaseSettings.SettingsSchema.KEY_COLUMN_NAME, DbType.String},
-                                                                                                {DatabaseSettings.SettingsSchema.VALUE_COLUMN_NAME, DbType.String}},
-                                                        {DatabaseSettings.SettingsSchema.KEY_COLUMN_NAME})
-        Dim schemas = {settings}.Concat(ManagementTables.Concat({ImportHistory, ImportedFiles, ProjectStartDate, MachineNameHistory}).Select(Function(t) t.TableSchema))
         Using transaction = connection.BeginTransaction
-            For Each schema In schemas
-                Using cmd As New SQLiteCommand(GetCreateTableSql(schema), connection, transaction)
+            For Each table In ManagementTables.Concat({ImportHistory, ImportedFiles, ProjectStartDate, MachineNameHistory})
+                Using cmd As New SQLiteCommand(GetCreateTableSql(table.TableSchema), connection, transaction)
                     cmd.ExecuteNonQuery()
                 End Using
             Next
@@ -171,9 +167,10 @@ Partial Public Class Database
     ''' </summary>
     Private Shared Function GetSQLiteTypeName(dbType As DbType) As String
         Select Case dbType
-            Case DbType.String, DbType.AnsiString, DbType.StringFixedLength, DbType.AnsiStringFixedLength
+            Case DbType.String
                 Return "TEXT"
-            Case DbType.Int64
+            Case DbType.Int32, DbType.Int64
+                ' Read back as Int64, as the tables read IDs into Long?.
                 Return "INTEGER"
             Case Else
                 Return dbType.ToString.ToUpperInvariant
