@@ -134,7 +134,7 @@ Namespace LanviNia
 
                 ' This is reached only if activation and Check did not throw.
                 If _licenseManager.FallbackLicenseExists() Then
-                    _licenseManager.bk().dq()
+                    _licenseManager.FallbackLicenseObj.Deactivate()
                 End If
 
 #Region "Handling des exceptions lancés par LicenseSpring"

@@ -11,8 +11,8 @@ Namespace LanviNia
         End Sub
 
         Public Sub RegisterLicense() Implements IRegisterLicense.RegisterLicense
-            If Not _licenseManager.FallbackLicenseObj.Activate(Me.txtNumeroLicense.Text.Replace(General.Base64Decode(Resources.Messages.LQ), "")) Then
-                Throw New ApplicationException(Resources.Messages.ErreurMauvaisNuméroDeLicence)
+            If Not _licenseManager.FallbackLicenseObj.Activate(Me.txtNumeroLicense.Text.Replace(General.Base64Decode(Global.Resources.Messages.LQ), "")) Then
+                Throw New ApplicationException(Global.Resources.Messages.ErreurMauvaisNuméroDeLicence)
             End If
         End Sub
     End Class

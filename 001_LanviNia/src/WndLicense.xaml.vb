@@ -53,7 +53,7 @@ Class WndLicense
     Private Sub OnLicenseTypeSelected(ByVal licenseType As LicenseManager.LicenseType)
 
         Select Case licenseType
-            Case LicenseManager.LicenseType.ToAssign
+            Case LicenseManager.LicenseType.Online
                 ContentControl.Content = New UscNewLicense(_licenseManager)
                 btnEnregistrer.IsEnabled = True
 
