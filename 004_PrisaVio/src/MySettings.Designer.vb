@@ -1,6 +1,8 @@
 Option Strict On
 Option Explicit On
 
+Namespace My
+
 <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "17.11.0.0"),  _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
@@ -620,12 +622,54 @@ Partial Friend NotInheritable Class MySettings
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
      Global.System.Configuration.DefaultSettingValueAttribute("Prod")>  _
-    Public Property PortailVALVOBEXEnvironment() As Global.PortailVALVOBEXManager.Environment
+    Public Property PortailVALVOBEXEnvironment() As Global.PrisaVio.PortailVALVOBEXManager.Environment
         Get
-            Return CType(Me("PortailVALVOBEXEnvironment"),Global.PortailVALVOBEXManager.Environment)
+            Return CType(Me("PortailVALVOBEXEnvironment"),Global.PrisaVio.PortailVALVOBEXManager.Environment)
         End Get
         Set
             Me("PortailVALVOBEXEnvironment") = value
         End Set
     End Property
+    
+    <Global.System.Configuration.UserScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+    Public Property AutoFindPauses() As Boolean
+        Get
+            Return CType(Me("AutoFindPauses"),Boolean)
+        End Get
+        Set
+            Me("AutoFindPauses") = value
+        End Set
+    End Property
+    
+    <Global.System.Configuration.UserScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+    Public Property UseFinalApprobation() As Boolean
+        Get
+            Return CType(Me("UseFinalApprobation"),Boolean)
+        End Get
+        Set
+            Me("UseFinalApprobation") = value
+        End Set
+    End Property
 End Class
+
+End Namespace
+
+Namespace My
+    
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.PrisaVio.My.MySettings
+            Get
+                Return Global.PrisaVio.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
