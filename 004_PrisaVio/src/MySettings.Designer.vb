@@ -654,6 +654,18 @@ Partial Friend NotInheritable Class MySettings
             Me("UseFinalApprobation") = value
         End Set
     End Property
+    
+    <Global.System.Configuration.UserScopedSettingAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+    Public Property UpdateLocation() As String
+        Get
+            Return CType(Me("UpdateLocation"),String)
+        End Get
+        Set
+            Me("UpdateLocation") = value
+        End Set
+    End Property
 End Class
 
 End Namespace

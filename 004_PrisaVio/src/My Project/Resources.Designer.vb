@@ -623,6 +623,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Data import.
+        '''</summary>
+        Public ReadOnly Property ImportationDesDonnées() As String
+            Get
+                Return ResourceManager.GetString("ImportationDesDonnées", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Import the machine presets.
         '''</summary>
         Public ReadOnly Property ImportMachinePresets() As String
@@ -862,6 +871,15 @@ Namespace My.Resources
         Public ReadOnly Property NotApproved() As String
             Get
                 Return ResourceManager.GetString("NotApproved", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to No update is available..
+        '''</summary>
+        Public ReadOnly Property NoUpdateAvailable() As String
+            Get
+                Return ResourceManager.GetString("NoUpdateAvailable", resourceCulture)
             End Get
         End Property
         
