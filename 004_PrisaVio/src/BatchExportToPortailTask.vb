@@ -55,8 +55,10 @@ Public Class BatchExportToPortailTask
             ' Events that are not excluded, and every adjustment of the week.
             Dim logEvents = week.Days.SelectMany(Function(day) Database.QueryValvobexLogEvents(machine, day)).Where(Function(e) Not e.IsExcluded).ToList
             Dim adjustments = week.Days.SelectMany(Function(day) Database.QueryValvobexLogEventAdjustments(machine, day)).ToList
-            ' The stored week is found as ReportManager finds it, from the year and week number of the week's start.
-            Dim dbWeek = Await Database.QueryDbWeek(machine, week.Start.Year, LogWeek.GetWeekNumberFromDate(week.Start, My.Settings.FirstDayOfWeek, 0))
+            ' The stored week is keyed as ReportManager reads it; a week never stored is not approved.
+            Dim year = week.Start.Year
+            Dim weekNumber = LogWeek.GetWeekNumberFromDate(week.Start, My.Settings.FirstDayOfWeek, 0)
+            Dim dbWeek = If(Await Database.QueryDbWeek(machine, year, weekNumber), New DbWeek(machine, year, weekNumber, False, DbWeekApprobation.NotApproved, Nothing, Nothing))
             Dim dbMachine = dbMachines.FirstOrDefault(Function(m) m.Name = machine.Name)
 
             Await PortailVALVOBEXManager.ExportValvobexLogEvents(logEvents, adjustments, dbWeek, dbMachine, week.Days.First, week.Days.Last.AddDays(1).AddSeconds(-1), tz, False)

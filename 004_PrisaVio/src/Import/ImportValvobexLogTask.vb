@@ -14,7 +14,7 @@ Namespace Import
         Private ReadOnly _files As List(Of String)
         Private ReadOnly _timeZone As TimeZoneInfo
         Private ReadOnly _latestDatabaseDay As Date
-        Private ReadOnly _keepEvents As Boolean
+        Private ReadOnly _importEarlierDays As Boolean
         Private ReadOnly _importErrors As New Dictionary(Of String, Exception)
 
         Protected Overrides ReadOnly Property TaskDisplayName() As String
@@ -33,15 +33,15 @@ Namespace Import
         End Property
 
         ''' <summary>
-        ''' Days before latestDatabaseDay are left as the database has them; Date.MinValue imports
-        ''' every day. keepEvents goes to Database.ImportLogData with each day.
+        ''' Days before latestDatabaseDay are left as the database has them, unless importEarlierDays
+        ''' is set; Date.MinValue imports every day.
         ''' </summary>
-        Public Sub New(files As List(Of String), timeZone As TimeZoneInfo, callerWindow As System.Windows.Window, latestDatabaseDay As Date, keepEvents As Boolean)
+        Public Sub New(files As List(Of String), timeZone As TimeZoneInfo, callerWindow As System.Windows.Window, latestDatabaseDay As Date, importEarlierDays As Boolean)
             MyBase.New(callerWindow)
             _files = files
             _timeZone = timeZone
             _latestDatabaseDay = latestDatabaseDay
-            _keepEvents = keepEvents
+            _importEarlierDays = importEarlierDays
         End Sub
 
         Protected Overrides Sub Validate()
@@ -92,8 +92,9 @@ Namespace Import
             Dim parseResults = ValvobexLogParser.ParseLogDBFile(file, _timeZone, dbMachines)
             If parseResults Is Nothing Then Return
 
-            For Each parseResult In parseResults.Where(Function(r) r.Statistics.Date >= _latestDatabaseDay)
-                Await Database.ImportLogData(parseResult, _keepEvents)
+            ' The day's user entries (comments, approver, additional time, kept events) stay as stored.
+            For Each parseResult In parseResults.Where(Function(r) _importEarlierDays OrElse r.Statistics.Date >= _latestDatabaseDay)
+                Await Database.ImportLogData(parseResult, True)
                 If My.Settings.AutoSplitDayOnImport Then
                     Await Data.DataViewModel.AutoSplitInterval(New LogMachine(parseResult.Statistics.MachineID, parseResult.Statistics.MachineName), parseResult.Statistics.Date, False)
                 End If
