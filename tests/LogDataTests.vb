@@ -31,34 +31,17 @@ Public Class LogDataTests
 
 #Region "Log files"
     ''' <summary>
-    ''' A .gsflogdb: a Shakes row every 12 s from 8:00 to 11:00 UTC, Op1 at site A until 9:30 then Op2 at site B; the last 50 rows have no position.
+    ''' A .gsflogdb: a row every 12 s from 8:00 to 11:00 UTC, Op1 at site A until 9:30 then Op2 at site B; the last 50 rows have no position.
     ''' </summary>
     Private Function MakeLogFile(machine As LogMachine, day As Date) As String
         Dim filePath = Path.Combine(_folder, $"{day:yyyy_MM_dd}_{machine.Name}_{machine.ID}.gsflogdb")
         File.Delete(filePath)
-        Using conn As New SQLiteConnection("Data Source=" & filePath)
-            conn.Open()
-            Using cmd As New SQLiteCommand("CREATE TABLE Shakes (MachineID TEXT, MachineName TEXT, TimeStamp DATETIME, Longitude REAL, Latitude REAL, ShakeString TEXT, TypeMachine TEXT,
-                                            WorkType TEXT, WorkDescription TEXT, WorkSite TEXT, Operator TEXT, Battery TEXT, Pdop REAL);", conn)
-                cmd.ExecuteNonQuery()
-            End Using
-            Using transaction = conn.BeginTransaction
-                For i = 0 To 899
-                    Using cmd As New SQLiteCommand("INSERT INTO Shakes VALUES (@id, @name, @t, @x, @y, '0.5:4,1:1', 'Grader', 'Work', NULL, @site, @op, 'Battery Level: 80%, Plugged: AC,', 1.2);", conn, transaction)
-                        cmd.Parameters.AddWithValue("@id", machine.ID)
-                        cmd.Parameters.AddWithValue("@name", machine.Name)
-                        cmd.Parameters.AddWithValue("@t", day.AddHours(8).AddSeconds(12 * i))
-                        cmd.Parameters.AddWithValue("@x", If(i < 850, CObj(-71.2 + i / 100000), DBNull.Value))
-                        cmd.Parameters.AddWithValue("@y", If(i < 850, CObj(46.8), DBNull.Value))
-                        cmd.Parameters.AddWithValue("@site", If(i < 450, "A", "B"))
-                        cmd.Parameters.AddWithValue("@op", If(i < 450, "Op1", "Op2"))
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Next
-                transaction.Commit()
-            End Using
-        End Using
-        Return filePath
+        Dim rows = TestLogFiles.Run(machine.Name, machine.ID, day.AddHours(8), 90, "Work", workSite:="A").
+            Concat(TestLogFiles.Run(machine.Name, machine.ID, day.AddHours(9.5), 90, "Work", workSite:="B", [operator]:="Op2")).ToList
+        For Each row In rows.Skip(850)
+            row.Longitude = Nothing
+        Next
+        Return TestLogFiles.WriteGsflogdb(filePath, rows)
     End Function
 
     Private Function ParseDay(machine As LogMachine, day As Date) As ValvobexLogParser.ParseResult
@@ -70,24 +53,6 @@ Public Class LogDataTests
         Await Database.ImportLogData(result, True)
         Return result
     End Function
-
-    ''' <summary>
-    ''' A waypoint file with one waypoint at 9:00 UTC.
-    ''' </summary>
-    Private Function MakeWaypointFile(machine As LogMachine, day As Date) As String
-        Dim filePath = Path.Combine(_folder, $"{day:yyyy_MM_dd}_{machine.Name}_{machine.ID}_waypoint.geogsf")
-        Using conn As New SQLiteConnection("Data Source=" & filePath)
-            conn.Open()
-            Using cmd As New SQLiteCommand("CREATE TABLE features (layer TEXT, machine_id TEXT, machine_name TEXT, Dtime DATETIME, XCoord REAL, YCoord REAL, Ident TEXT, COULEUR TEXT);
-                                            INSERT INTO features VALUES ('Waypoint', @id, @name, @t, -71.2, 46.8, 'Culvert 3', 'red');", conn)
-                cmd.Parameters.AddWithValue("@id", machine.ID)
-                cmd.Parameters.AddWithValue("@name", machine.Name)
-                cmd.Parameters.AddWithValue("@t", day.AddHours(9))
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-        Return filePath
-    End Function
 #End Region
 
     <Fact>
@@ -95,7 +60,8 @@ Public Class LogDataTests
         Dim parsed = Await ImportDayAsync(M1, Day1)
         Await ImportDayAsync(M1, Day2)
         Await ImportDayAsync(M2, Day1)
-        Await Database.ImportWaypoints(ValvobexLogWaypointParser.ParseValvobexLogWaypointFile(MakeWaypointFile(M1, Day1), TimeZoneInfo.Utc))
+        Await Database.ImportWaypoints(ValvobexLogWaypointParser.ParseValvobexLogWaypointFile(
+            TestLogFiles.WriteWaypoints(Path.Combine(_folder, "waypoint.geogsf"), {(M1.ID, M1.Name, Day1.AddHours(9), -71.2, 46.8, "Culvert 3", "red")}), TimeZoneInfo.Utc))
 
         Assert.Equal({"11 Grader 1", "22 Truck 2"}, (Await Database.QueryLogMachines).Select(Function(m) $"{m.ID} {m.Name}").OrderBy(Function(s) s))
         Assert.Equal({Day1, Day2}, Await Database.QueryDates(M1))
