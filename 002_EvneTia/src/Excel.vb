@@ -258,7 +258,7 @@ Public Class Excel
         Dim reseauNamedRange = xlsFile.GetNamedRange("Contracteur", xlsFile.ActiveSheet)
         ' machines is distinct by reference, so a contractor shared by two machines is listed once
         ' per machine.
-        Dim uniqueContractors = machines.Where(Function(c) c.Contractor IsNot Nothing).Select(Function(c) c.Contractor)
+        Dim uniqueContractors = machines.Where(Function(c) c?.Contractor IsNot Nothing).Select(Function(c) c.Contractor)
         If uniqueContractors.Any AndAlso reseauNamedRange IsNot Nothing Then
             xlsFile.SetCellValue(reseauNamedRange.Top, reseauNamedRange.Left, String.Join(", ", uniqueContractors.Select(Function(c) c.Name)))
         End If

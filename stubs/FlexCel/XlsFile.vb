@@ -6,6 +6,8 @@
 Imports System.IO
 Imports ClosedXML.Excel
 Imports ClosedXML.Excel.Drawings
+Imports Blip = DocumentFormat.OpenXml.Drawing.Blip
+Imports DocumentFormat.OpenXml.Packaging
 Imports FlexCel.Core
 
 Namespace FlexCel.XlsAdapter
@@ -147,14 +149,13 @@ Namespace FlexCel.XlsAdapter
         End Sub
 
         ''' <summary>
-        ''' Replaces the picture of image imageIndex, keeping its name, place and index.
+        ''' Replaces the picture of image imageIndex (PNG or JPEG), keeping its place and index.
         ''' </summary>
         Public Sub SetImage(imageIndex As Integer, data As Byte())
             Dim old = Images(imageIndex - 1)
             Dim anchor = GetImageProperties(imageIndex).Anchor
-            Dim name = old.Name
             old.Delete()
-            Dim picture = Sheet.AddPicture(New MemoryStream(data), name)
+            Dim picture = Sheet.AddPicture(New MemoryStream(data))
             Images(imageIndex - 1) = picture
             Place(picture, anchor)
         End Sub
@@ -218,6 +219,18 @@ Namespace FlexCel.XlsAdapter
         Public Sub Save(fileName As String)
             If File.Exists(fileName) AndAlso Not allowOverwritingFiles Then Throw New IOException("The file already exists: " & fileName)
             workbook.SaveAs(fileName)
+            ' ClosedXML deletes a deleted picture's image but leaves its anchor in a drawing it loaded from the template,
+            ' which breaks the file: such anchors are dropped.
+            Using document = SpreadsheetDocument.Open(fileName, True)
+                For Each drawingPart In document.WorkbookPart.WorksheetParts.Select(Function(p) p.DrawingsPart).Where(Function(d) d IsNot Nothing)
+                    Dim imageIds = drawingPart.Parts.Select(Function(p) p.RelationshipId).ToList()
+                    For Each anchor In drawingPart.WorksheetDrawing.ChildElements.Where(
+                        Function(e) e.Descendants(Of Blip)().Any(Function(b) Not imageIds.Contains(b.Embed.Value))).ToList()
+                        anchor.Remove()
+                    Next
+                    drawingPart.WorksheetDrawing.Save()
+                Next
+            End Using
         End Sub
 
     End Class
