@@ -106,8 +106,8 @@ Partial Public Class Database
 
     ''' <summary>
     ''' Stores one parsed day, replacing that day's lines, events and statistics. A day whose stored statistics say KeepEvents keeps its
-    ''' stored (edited) events. With keepUserStatistics, the fields the user enters (additional time and its comment, comment, approver,
-    ''' KeepEvents) are taken from the stored statistics; without it (ResetDay) the statistics are stored as given.
+    ''' stored (edited) events. With keepUserStatistics, the fields the user enters (additional time and its comment, approver, the comment
+    ''' unless none is stored, KeepEvents) are taken from the stored statistics; without it (ResetDay) the statistics are stored as given.
     ''' </summary>
     Public Shared Function ImportLogData(parseResult As ValvobexLogParser.ParseResult, keepUserStatistics As Boolean) As Task
         Dim statistics = parseResult.Statistics
@@ -124,7 +124,7 @@ Partial Public Class Database
                 If keepUserStatistics AndAlso stored IsNot Nothing Then
                     statistics.AdditionalTime = stored.AdditionalTime
                     statistics.AdditionalTimeComment = stored.AdditionalTimeComment
-                    statistics.Comment = stored.Comment
+                    statistics.Comment = If(stored.Comment, statistics.Comment)
                     statistics.ApprovedBy = stored.ApprovedBy
                     statistics.KeepEvents = stored.KeepEvents
                 End If
