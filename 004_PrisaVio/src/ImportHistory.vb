@@ -1,7 +1,7 @@
 Public Class ImportHistory
     Private Shared Function IsImportedIntoApprovedWeek(dbWeeks As List(Of EvneTia.DbWeek), machine As EvneTia.LogMachine, logDate As DateTime) As Boolean
-        ' Only Validated or Closed weeks of the same machine count.
-        Dim approvedWeeks As IEnumerable(Of EvneTia.DbWeek) = dbWeeks.Where(Function(w) w.Machine.Equals(machine)).Where(Function(w) w.Approbation = EvneTia.DbWeekApprobation.Validated OrElse w.Approbation = EvneTia.DbWeekApprobation.Closed)
+        ' Only Approved or Final weeks of the same machine count.
+        Dim approvedWeeks As IEnumerable(Of EvneTia.DbWeek) = dbWeeks.Where(Function(w) w.Machine.Equals(machine)).Where(Function(w) w.Approbation = EvneTia.DbWeekApprobation.Approved OrElse w.Approbation = EvneTia.DbWeekApprobation.Final)
         Dim ld As EvneTia.LogWeek = EvneTia.LogWeek.FromDate(logDate, My.Settings.FirstDayOfWeek, 0)
         ' Year comes from the week start, so a log in early January whose week began in late
         ' December matches the previous year's week.

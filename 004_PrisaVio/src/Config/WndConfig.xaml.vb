@@ -5,7 +5,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
 Imports EvneTia.SQLite
-Imports PortailVALVOBEXManager
+Imports PrisaVio.PortailVALVOBEXManager
 
 Namespace Config
 Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyChanged

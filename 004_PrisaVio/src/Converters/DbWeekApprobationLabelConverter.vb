@@ -17,13 +17,13 @@ Namespace Converters
 
             Dim approbation As EvneTia.DbWeekApprobation = CType(value, Integer)
             ' Each of the four known states has its own resource.
-            If approbation = EvneTia.DbWeekApprobation.None Then
+            If approbation = EvneTia.DbWeekApprobation.NotApproved Then
                 Return My.Resources.NotApproved
-            ElseIf approbation = EvneTia.DbWeekApprobation.InProgress Then
+            ElseIf approbation = EvneTia.DbWeekApprobation.ApprovalPending Then
                 Return My.Resources.ApprobationPending
-            ElseIf approbation = EvneTia.DbWeekApprobation.CustomerApproved Then
+            ElseIf approbation = EvneTia.DbWeekApprobation.Approved Then
                 Return My.Resources.Approved
-            ElseIf approbation = EvneTia.DbWeekApprobation.CustomerFinalApproved Then
+            ElseIf approbation = EvneTia.DbWeekApprobation.Final Then
                 Return My.Resources.FinalApproval
             Else
                 ' Any other value throws with its name, so a new state needs a branch here.

@@ -25,7 +25,7 @@ Partial Public Class DataViewModel
         Dim events = Await EvneTia.SQLite.Database.Events.Query
         ' No definition with this name gives Nothing, so the type still changes but approval is
         ' left alone.
-        Dim eventM = events.FirstOrDefault(Function(ev) ev.Event = newType)
+        Dim eventM = events.FirstOrDefault(Function(ev) ev.Name = newType)
         For Each ev In eventViewModels
             ev.EventType = newType
             ' Approval is copied only for database events and only when the matching definition
@@ -39,9 +39,9 @@ Partial Public Class DataViewModel
     End Function
 
     Public Async Function EditCustomColumn(eventViewModels As List(Of ValvobexLogEventViewModel), column As CustomColumn) As Task
-        ' Only events whose metadata type for this column matches are compared. The dialog opens
-        ' with a value only when they all share one; mixed values open it empty.
-        Dim vals = (From eventM In eventViewModels Where eventM.HasMetadata AndAlso eventM.GetMetadataType(column.Name) Is column.Type Select eventM.Metadata(column.Name) Distinct).ToList
+        ' Only events with a value for this column are compared. The dialog opens with a value
+        ' only when they all share one; mixed values open it empty.
+        Dim vals = (From eventM In eventViewModels Where eventM.Metadata IsNot Nothing AndAlso eventM.Metadata.ContainsKey(column.Name) Select eventM.Metadata(column.Name) Distinct).ToList
         Dim val As Object = Nothing
         If vals.Count = 1 Then
             val = vals.Single

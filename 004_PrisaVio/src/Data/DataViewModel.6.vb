@@ -20,11 +20,11 @@ Partial Public Class DataViewModel : Implements INotifyPropertyChanged
         Dim stat As ValvobexLogStatistics = Await Database.QueryStatistics(machine, start.Date)
         ' Without a calculated working window nothing is detected or saved.
         If stat.CalculatedStartTime Is Nothing OrElse stat.CalculatedEndTime Is Nothing Then Return
-        lines = lines.Where(Function(l As ValvobexLogLine) l.LocalTime >= stat.CalculatedStartTime.Value AndAlso l.LocalTime <= stat.CalculatedEndTime.Value).ToList
+        lines = lines.Where(Function(l As ValvobexLogLine) l.TimeStamp >= stat.CalculatedStartTime.Value AndAlso l.TimeStamp <= stat.CalculatedEndTime.Value).ToList
 
         lines = ValvobexLogStatistics.FillGapsWithNoData(lines, stat.CalculatedStartTime.Value, stat.CalculatedEndTime.Value)
 
-        If My.Settings.PauseDetectionType = PauseDetectionType.Accelerometer Then
+        If My.Settings.PauseDetectionType = PauseDetectionType.Vibration Then
             For Each line In lines
                 If line.ShakePercent < My.Settings.MaximumPauseShakeThreshold Then line.FinalWorkType = "VALVOBEX_PAUSE_AUTO"
             Next

@@ -26,7 +26,7 @@ Partial Public Class DataViewModel
         Dim valvobexDayStatisticsList As New List(Of ValvobexLogStatistics)
 
         ' Statistics are queried once per distinct day, not once per event.
-        For Each day In valvobexLogEventViewModels.Select(Function(e) e.Date).Distinct()
+        For Each day As Date In valvobexLogEventViewModels.Select(Function(e) e.Date).Distinct()
             Dim valvobexDayStatistics As ValvobexLogStatistics = Await EvneTia.SQLite.Database.QueryStatistics(Machine, day)
 
             ' Days with no stored statistics are skipped and not saved.

@@ -101,13 +101,13 @@ Namespace Data
                                                                .Name = columnDefinition.Name,
                                                                .Tag = "custom",
                                                                .Binding = valueBinding})
-                        Case CustomColumn.CustomColumnType.Number
+                        Case CustomColumn.CustomColumnType.Numeric
                             dataGrid.Columns.Add(
                                 New DataGridNumericColumn() With {.Header = columnDefinition.Name,
                                                                   .Name = columnDefinition.Name,
                                                                   .Tag = "custom",
                                                                   .Binding = valueBinding})
-                        Case CustomColumn.CustomColumnType.YesNo
+                        Case CustomColumn.CustomColumnType.Boolean
                             dataGrid.Columns.Add(
                                 New DataGridCheckBoxColumn() With {.Header = columnDefinition.Name,
                                                                    .Name = columnDefinition.Name,

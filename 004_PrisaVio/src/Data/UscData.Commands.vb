@@ -55,7 +55,7 @@ Partial Public Class UscData
         ''' A group row has no data item of its own. The day is taken from its first child row,
         ''' recursing through nested groups. An empty group or a non-event item gives Nothing.
         ''' </summary>
-        Private Function GetDayFromDataGridRow(dataGridRow As DataGridRow) As Date?
+        Private Function GetDayFromDataGridRow(dataGridRow As C1.WPF.DataGrid.DataGridRow) As Date?
             If TypeOf dataGridRow Is DataGridGroupRow Then
                 If DirectCast(dataGridRow, DataGridGroupRow).Rows.Any() Then
                     Return GetDayFromDataGridRow(DirectCast(dataGridRow, DataGridGroupRow).Rows.First())
@@ -287,7 +287,7 @@ Partial Public Class UscData
 
             ' A missing value in a bool column becomes False, so the cell shows unchecked rather
             ' than empty.
-            If customColumn.Type = CustomColumn.CustomColumnType.Bool AndAlso res Is Nothing Then
+            If customColumn.Type = CustomColumn.CustomColumnType.Boolean AndAlso res Is Nothing Then
                 res = False
             End If
 

@@ -39,12 +39,12 @@ Namespace Data
 
             ' Maximum is listed only when unlocked or already current, so an existing Maximum can
             ' still display as selected.
-            If My.Settings.IsMaxApprobationUnlocked OrElse dbWeekViewModel.Approbation = DbWeekApprobation.Maximum Then
-                cboApprobation.Items.Add(DbWeekApprobation.Maximum)
+            If My.Settings.IsMaxApprobationUnlocked OrElse dbWeekViewModel.Approbation = DbWeekApprobation.Final Then
+                cboApprobation.Items.Add(DbWeekApprobation.Final)
             End If
 
             ' Without the unlock, a week already at Maximum cannot be lowered or changed.
-            If My.Settings.IsMaxApprobationUnlocked = False AndAlso dbWeekViewModel.Approbation = DbWeekApprobation.Maximum Then
+            If My.Settings.IsMaxApprobationUnlocked = False AndAlso dbWeekViewModel.Approbation = DbWeekApprobation.Final Then
                 cboApprobation.IsEnabled = False
             End If
 

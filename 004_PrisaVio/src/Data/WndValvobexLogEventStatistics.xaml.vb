@@ -288,7 +288,7 @@ Public Class WndValvobexLogEventStatistics
 
         ' Convert no data periods to ValvobexLogEvents. Since events have aggregation of 1 hour, create 1 event for each 
         ' hour of no data.
-        For Each day In groups
+        For Each day As IEnumerable(Of ValvobexLogLine) In groups
             ' Each consecutive run of VALVOBEX_NO_DATA lines becomes one event at the run's first
             ' timestamp. Its length in hours is the line count times 12 s, so 300 lines give 1.0
             ' h.

@@ -22,11 +22,11 @@ Public Class FTPManager
 
         Dim clientIDFilePath = Path.Combine(folderPath, "client.id")
 
-        If File.Exists(clientIDFilePath) Then
-            File.Delete(clientIDFilePath)
+        If IO.File.Exists(clientIDFilePath) Then
+            IO.File.Delete(clientIDFilePath)
         End If
 
-        File.WriteAllText(clientIDFilePath, clientID)
+        IO.File.WriteAllText(clientIDFilePath, clientID)
     End Sub
 
     ''' <summary>
@@ -53,8 +53,8 @@ Public Class FTPManager
         Dim clientIDFilePath = Path.Combine(folderPath, "client.id")
         Dim clientID As String
 
-        If File.Exists(clientIDFilePath) Then
-            clientID = File.ReadAllText(clientIDFilePath)
+        If IO.File.Exists(clientIDFilePath) Then
+            clientID = IO.File.ReadAllText(clientIDFilePath)
         Else
             clientID = Nothing
         End If
@@ -241,15 +241,15 @@ Public Class FTPManager
             Dim fileName = filePath.Substring(filePath.LastIndexOf("/") + 1)
             Dim localPath = Path.Combine(outputFolder, fileName)
 
-            If File.Exists(localPath) Then
+            If IO.File.Exists(localPath) Then
                 If alwaysOverwriteLocalFile Then
-                    File.Delete(localPath)
+                    IO.File.Delete(localPath)
                 Else
                     Dim fileInfo = New FileInfo(localPath)
 
                     If fileInfo.Length < ftp.Get(filePath).Length Then
                         'if files are different
-                        File.Delete(localPath)
+                        IO.File.Delete(localPath)
                     Else
                         Return localPath
                     End If
@@ -258,7 +258,7 @@ Public Class FTPManager
 
             Dim downloadFileSize = ftp.GetAttributes(filePath).Size
 
-            Using fs = File.Create(localPath)
+            Using fs = IO.File.Create(localPath)
                 cancellationToken.Register(Sub() fs.Close())
 
                 Try
@@ -296,7 +296,7 @@ Public Class FTPManager
                                                               progressChanged?.Invoke(CInt(transfertPercentage))
                                                           End Sub
 
-            Using fileStream As FileStream = File.Open(localPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            Using fileStream As FileStream = IO.File.Open(localPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 If cancellationToken IsNot Nothing Then
                     cancellationToken.Value.Register(Sub() fileStream.Close())
                 End If

@@ -18,7 +18,7 @@ Public Class WndImportErrors
         Me.InitializeComponent()
 
         ' Ajoutez une initialisation quelconque après l'appel InitializeComponent().
-        For Each err In errors
+        For Each err As KeyValuePair(Of String, Exception) In errors
             Dim parentItem As New TreeViewItem
             parentItem.Header = err.Key
             Dim childItem As New TreeViewItem

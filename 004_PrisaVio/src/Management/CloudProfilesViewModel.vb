@@ -203,7 +203,7 @@ Namespace Management
 
                     ' A new folder for this run, so the downloads do not mix with files from
                     ' earlier runs.
-                    Dim tempFolder = CreateAndGetUniqueTempFolder()
+                    Dim tempFolder = File.CreateAndGetUniqueTempFolder()
 
                     For Each value In Me._cloudProfileViewModel.SelectedCloudItems
                         ' Files are downloaded one at a time. An exception stops the loop, and
@@ -212,18 +212,18 @@ Namespace Management
                         'Get the values
                         Dim values = ListProfile.GetValues(path)
                         Dim listProfilesTable As EvneTia.SQLite.ListProfiles
-                        If Me._cloudProfileViewModel.Type = ListProfile.Types.Events Then
+                        If Me._cloudProfileViewModel.Type = ListProfile.Types.Event Then
                             Dim loadedEvents = Await EvneTia.SQLite.Database.Events.Query
                             ' Adds only the values whose name, trimmed and compared without case,
                             ' is not already in the table. This keeps downloading a list from
                             ' creating duplicates of existing entries.
                             Await EvneTia.SQLite.Database.Events.Add((From v In values Where loadedEvents.Any(Function(e) (e.Name.Trim().ToLower() = v.Trim().ToLower())) = False Select New [Event](v, Nothing, False, Nothing)).ToList)
                             listProfilesTable = EvneTia.SQLite.Database.EventsProfiles
-                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operators Then
+                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operator Then
                             Dim loadedOperators = Await EvneTia.SQLite.Database.Operators.Query
                             Await EvneTia.SQLite.Database.Operators.Add((From v In values Where loadedOperators.Any(Function(e) (e.Name.Trim().ToLower() = v.Trim().ToLower())) = False Select New [Operator](v, Nothing, Nothing)).ToList)
                             listProfilesTable = EvneTia.SQLite.Database.OperatorsProfiles
-                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksites Then
+                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksite Then
                             Dim loadedWorksites = Await EvneTia.SQLite.Database.Worksites.Query
                             Await EvneTia.SQLite.Database.Worksites.Add((From v In values Where loadedWorksites.Any(Function(e) (e.Name.Trim().ToLower() = v.Trim().ToLower())) = False Select New Worksite(v, "", Nothing)).ToList)
                             listProfilesTable = EvneTia.SQLite.Database.WorksitesProfiles
@@ -297,14 +297,14 @@ Namespace Management
 
                     ' All selected lists are exported into this one folder before they are
                     ' uploaded to "Listes".
-                    Dim tempFolder = CreateAndGetUniqueTempFolder()
+                    Dim tempFolder = File.CreateAndGetUniqueTempFolder()
 
                     For Each value In Me._cloudProfileViewModel.SelectedLocalItems
-                        If Me._cloudProfileViewModel.Type = ListProfile.Types.Events Then
+                        If Me._cloudProfileViewModel.Type = ListProfile.Types.Event Then
                             ListProfile.ExportEvents(tempFolder, value)
-                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operators Then
+                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operator Then
                             ListProfile.ExportOperators(tempFolder, value)
-                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksites Then
+                        ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksite Then
                             ListProfile.ExportWorksites(tempFolder, value)
                         Else
                             Throw New NotSupportedException
@@ -372,11 +372,11 @@ Namespace Management
 
                     ' The whole selected list goes to a single Delete call on the profile table
                     ' for this view's type.
-                    If Me._cloudProfileViewModel.Type = ListProfile.Types.Events Then
+                    If Me._cloudProfileViewModel.Type = ListProfile.Types.Event Then
                         Await EvneTia.SQLite.Database.EventsProfiles.Delete(Me._cloudProfileViewModel.SelectedLocalItems)
-                    ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operators Then
+                    ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Operator Then
                         Await EvneTia.SQLite.Database.OperatorsProfiles.Delete(Me._cloudProfileViewModel.SelectedLocalItems)
-                    ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksites Then
+                    ElseIf Me._cloudProfileViewModel.Type = ListProfile.Types.Worksite Then
                         Await EvneTia.SQLite.Database.WorksitesProfiles.Delete(Me._cloudProfileViewModel.SelectedLocalItems)
                     Else
                         Throw New NotSupportedException
@@ -468,9 +468,9 @@ Namespace Management
         ''' Returns the profiles for this view's type. Any other type throws NotSupportedException.
         ''' </summary>
         Private Async Function GetLocalProfiles() As Task(Of List(Of EvneTia.ListProfile))
-            If Me.Type = ListProfile.Types.Operators Then Return Await EvneTia.SQLite.Database.OperatorsProfiles.Query
-            If Me.Type = ListProfile.Types.Worksites Then Return Await EvneTia.SQLite.Database.WorksitesProfiles.Query
-            If Me.Type = ListProfile.Types.Events Then Return Await EvneTia.SQLite.Database.EventsProfiles.Query
+            If Me.Type = ListProfile.Types.Operator Then Return Await EvneTia.SQLite.Database.OperatorsProfiles.Query
+            If Me.Type = ListProfile.Types.Worksite Then Return Await EvneTia.SQLite.Database.WorksitesProfiles.Query
+            If Me.Type = ListProfile.Types.Event Then Return Await EvneTia.SQLite.Database.EventsProfiles.Query
             Throw New NotSupportedException()
         End Function
 

@@ -31,7 +31,7 @@ Partial Public Class WndMachines
 							MessageBoxButton.OK,
 							MessageBoxImage.Information)
 		Catch ex As Exception
-			Common.WndUnexpectedException.Show(ex, Me)
+			WndUnexpectedException.Show(ex, Me)
 		Finally
 			Me.IsEnabled = True
 		End Try
@@ -60,7 +60,7 @@ Partial Public Class WndMachines
 		Catch ex As ApplicationException
 			MessageBox.Show(Me, ex.Message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
 		Catch ex As Exception
-			Common.WndUnexpectedException.Show(ex, Me)
+			WndUnexpectedException.Show(ex, Me)
 		Finally
 			Me.CircularProgressBar.Visibility = Visibility.Collapsed
 		End Try

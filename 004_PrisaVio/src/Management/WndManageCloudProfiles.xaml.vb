@@ -14,9 +14,9 @@ Public Class WndManageCloudProfiles
     Inherits DialogWindow
     Implements INotifyPropertyChanged
 
-    Public ReadOnly Property EventsCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Events, Me)
-    Public ReadOnly Property OperatorsCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Operators, Me)
-    Public ReadOnly Property WorksitesCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Worksites, Me)
+    Public ReadOnly Property EventsCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Event, Me)
+    Public ReadOnly Property OperatorsCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Operator, Me)
+    Public ReadOnly Property WorksitesCloudProfilesViewModel As New CloudProfilesViewModel(ListProfile.Types.Worksite, Me)
     Private _listFilesTask As Task(Of List(Of ISftpFile))
 
 #Region "PropertyChangedEvent"

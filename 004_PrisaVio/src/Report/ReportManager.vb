@@ -75,7 +75,7 @@ Namespace Report
             Dim stats As New List(Of ValvobexLogStatistics)
 
             For Each machine In machines
-                For Each day In week.Days
+                For Each day As Date In week.Days
                     Dim dayEvents = Database.QueryValvobexLogEvents(machine, day).ToList
                     events.AddRange(dayEvents)
                     Dim dayAdjustments = Database.QueryValvobexLogEventAdjustments(machine, day).ToList

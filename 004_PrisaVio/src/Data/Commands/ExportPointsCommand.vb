@@ -46,9 +46,9 @@ Namespace Data.Commands
 
                 ' The existing file is deleted up front. Failure becomes an ApplicationException,
                 ' shown as a plain message.
-                If File.Exists(dlg.FileName) Then
+                If IO.File.Exists(dlg.FileName) Then
                     Try
-                        File.Delete(dlg.FileName)
+                        IO.File.Delete(dlg.FileName)
                     Catch ex As Exception
                         Throw New ApplicationException(My.Resources.UnableToOverwriteTheExistingFile)
                     End Try
@@ -63,7 +63,7 @@ Namespace Data.Commands
                 Dim lines As IEnumerable(Of ValvobexLogLine) = Database.QueryValvobexLogLinesWithGeometry(_dataViewModel.Machine, _dataViewModel.WeekViewModel.Days.First(), _dataViewModel.WeekViewModel.Days.Last())
                 Dim events As New List(Of ValvobexLogEvent)
                 ' Events are queried day by day and gathered for the whole week.
-                For Each day In _dataViewModel.WeekViewModel.Days
+                For Each day As Date In _dataViewModel.WeekViewModel.Days
                     Dim dayEvents = Database.QueryValvobexLogEvents(_dataViewModel.Machine, day).ToList()
                     events.AddRange(dayEvents)
                 Next

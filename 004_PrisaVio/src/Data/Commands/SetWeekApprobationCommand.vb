@@ -42,11 +42,11 @@ Namespace Data.Commands
         End Sub
 
         Public Function CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
-            ' A week at DbWeekApprobation.Max is locked unless the IsMaxApprobationUnlocked
+            ' A week at DbWeekApprobation.Final is locked unless the IsMaxApprobationUnlocked
             ' setting is on.
             Return _dataViewModel IsNot Nothing AndAlso
             _dataViewModel.WeekViewModel.DbWeekViewModel IsNot Nothing AndAlso
-           (_dataViewModel.WeekViewModel.DbWeekViewModel.Approbation <> DbWeekApprobation.Max OrElse My.Settings.IsMaxApprobationUnlocked)
+           (_dataViewModel.WeekViewModel.DbWeekViewModel.Approbation <> DbWeekApprobation.Final OrElse My.Settings.IsMaxApprobationUnlocked)
         End Function
     End Class
 End Namespace

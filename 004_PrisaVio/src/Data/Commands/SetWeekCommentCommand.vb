@@ -35,7 +35,7 @@ Namespace Data.Commands
         Public Function CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
             ' Disallowed without a week record, or once the week is finally approved unless the
             ' setting unlocks it.
-            If _dataViewModel Is Nothing OrElse _dataViewModel.WeekViewModel.DbWeekViewModel Is Nothing OrElse (_dataViewModel.WeekViewModel.DbWeekViewModel.Approbation = EvneTia.DbWeekApprobation.CustomerFinalApproved AndAlso Not My.Settings.IsMaxApprobationUnlocked) Then Return False
+            If _dataViewModel Is Nothing OrElse _dataViewModel.WeekViewModel.DbWeekViewModel Is Nothing OrElse (_dataViewModel.WeekViewModel.DbWeekViewModel.Approbation = EvneTia.DbWeekApprobation.Final AndAlso Not My.Settings.IsMaxApprobationUnlocked) Then Return False
             Return True
         End Function
     End Class

@@ -733,7 +733,7 @@ Public Class ChartControl
                     drawingContext.PushTransform(New RotateTransform(-angle - 180))
 
                     Dim imageOpacityMask As ImageSource
-                    If currentBatteryEvent.EventType = BatteryEvent.BatteryEventType.BatteryLow Then
+                    If currentBatteryEvent.EventType = BatteryEvent.BatteryEventType.OnBattery Then
                         imageOpacityMask = _batteryImageMask
                     ElseIf currentBatteryEvent.EventType = BatteryEvent.BatteryEventType.PluggedIn Then
                         imageOpacityMask = _pluggedInImageMask

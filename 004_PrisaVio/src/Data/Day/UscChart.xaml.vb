@@ -427,9 +427,9 @@ Public Class UscChart
                 ' An existing file is deleted before rendering. A failed delete is turned into an
                 ' ApplicationException and shown as a plain message rather than an unexpected
                 ' error.
-                If File.Exists(d.FileName) Then
+                If IO.File.Exists(d.FileName) Then
                     Try
-                        File.Delete(d.FileName)
+                        IO.File.Delete(d.FileName)
                     Catch ex As Exception
                         Throw New ApplicationException(My.Resources.UnableToReplaceExistingFile)
                     End Try

@@ -332,7 +332,7 @@ Public Class UscLinearChart
                         batteryAnnotation.Source = _batteryImage
                     End If
                     batteryEvents.Add(New BatteryEvent(line.TimeStamp, line.TimeStampAsDecimalHour,
-                                                       If(line.IsPluggedIn, BatteryEvent.BatteryEventType.PluggedIn, BatteryEvent.BatteryEventType.Unplugged)))
+                                                       If(line.IsPluggedIn, BatteryEvent.BatteryEventType.PluggedIn, BatteryEvent.BatteryEventType.OnBattery)))
                 End If
             End If
             previousValvobexPluggedInStatus = line.IsPluggedIn

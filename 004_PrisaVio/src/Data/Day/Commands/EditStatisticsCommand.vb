@@ -15,7 +15,7 @@ Namespace Data.Day.Commands
         Public Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
 
         Public Function CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
-            If _dayViewModel.DataViewModel.WeekViewModel.DbWeekViewModel.Approbation = EvneTia.DbWeekApprobation.ApprovedAndSaved Then Return False
+            If _dayViewModel.DataViewModel.WeekViewModel.DbWeekViewModel.Approbation = EvneTia.DbWeekApprobation.Final Then Return False
             Return True
         End Function
 
