@@ -67,7 +67,7 @@ Partial Public Class DataViewModel : Implements INotifyPropertyChanged
 
         Dim paidStreaks As IEnumerable(Of IEnumerable(Of ValvobexLogLine)) = pauseGroups.Where(Function(g) g.Any(Function(l) l.IsPaid))
         ' Only the first computed event per streak is used; streaks that yield none are dropped.
-        Dim frames As List(Of ValvobexLogEvent) = (From groupedLines As IEnumerable(Of ValvobexLogLine) In paidStreaks Select ValvobexLogStatistics.ComputeEvents(groupedLines.ToList).FirstOrDefault).Where(Function(e) e IsNot Nothing).ToList
+        Dim frames As List(Of ValvobexLogEvent) = (From groupedLines As IEnumerable(Of ValvobexLogLine) In paidStreaks Select ValvobexLogStatistics.ComputeEvents(groupedLines.ToList, Nothing, Nothing).FirstOrDefault).Where(Function(e) e IsNot Nothing).ToList
 
         If My.Settings.PaidUnpaidDependingOnPausesDetected Then
             For Each existingEvent In dayEvents

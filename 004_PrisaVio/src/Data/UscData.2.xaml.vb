@@ -20,18 +20,6 @@ Namespace Data
     Partial Public Class UscData
         Inherits System.Windows.Controls.UserControl
 
-        Private _ShowSelectedEventStatisticsCommand As ICommand
-
-        Public ReadOnly Property DataViewModel As DataViewModel
-
-        Public ReadOnly Property EditSelectedEventsCustomColumnCommand As ICommand
-
-        Public ReadOnly Property ShowSelectedEventStatisticsCommand As ICommand
-            Get
-                Return _ShowSelectedEventStatisticsCommand
-            End Get
-        End Property
-
         Private Sub UscData_OnDataContextChanged(sender As Object,
                                                  e As DependencyPropertyChangedEventArgs)
             ' Handlers are detached from the old model so events from a replaced model no longer
@@ -302,9 +290,6 @@ Namespace Data
                 End If
             End If
         End Sub
-
-
-        Private Property _currentDayViewModel As DayViewModel
 
     End Class
 End Namespace

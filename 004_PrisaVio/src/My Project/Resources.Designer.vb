@@ -200,6 +200,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Close.
+        '''</summary>
+        Public ReadOnly Property Close() As String
+            Get
+                Return ResourceManager.GetString("Close", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to The format of the cloud settings file is invalid..
         '''</summary>
         Public ReadOnly Property CloudSettingsFileFormatIsInvalid() As String
@@ -596,6 +605,24 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Finish.
+        '''</summary>
+        Public ReadOnly Property Finish() As String
+            Get
+                Return ResourceManager.GetString("Finish", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Frequency.
+        '''</summary>
+        Public ReadOnly Property Frequency() As String
+            Get
+                Return ResourceManager.GetString("Frequency", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Cloud download.
         '''</summary>
         Public ReadOnly Property FTPDownload() As String
@@ -817,6 +844,24 @@ Namespace My.Resources
         Public ReadOnly Property NoData() As String
             Get
                 Return ResourceManager.GetString("NoData", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Distance without data.
+        '''</summary>
+        Public ReadOnly Property NoDataDistance() As String
+            Get
+                Return ResourceManager.GetString("NoDataDistance", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Duration without data.
+        '''</summary>
+        Public ReadOnly Property NoDataDuration() As String
+            Get
+                Return ResourceManager.GetString("NoDataDuration", resourceCulture)
             End Get
         End Property
         
@@ -1253,11 +1298,38 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Total distance.
+        '''</summary>
+        Public ReadOnly Property TotalDistance() As String
+            Get
+                Return ResourceManager.GetString("TotalDistance", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Total duration.
+        '''</summary>
+        Public ReadOnly Property TotalDuration() As String
+            Get
+                Return ResourceManager.GetString("TotalDuration", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Total expected.
         '''</summary>
         Public ReadOnly Property TotalExpected() As String
             Get
                 Return ResourceManager.GetString("TotalExpected", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Average speed.
+        '''</summary>
+        Public ReadOnly Property TotalSpeed() As String
+            Get
+                Return ResourceManager.GetString("TotalSpeed", resourceCulture)
             End Get
         End Property
         
@@ -1294,6 +1366,15 @@ Namespace My.Resources
         Public ReadOnly Property Type() As String
             Get
                 Return ResourceManager.GetString("Type", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Work types.
+        '''</summary>
+        Public ReadOnly Property Types_de_travaux() As String
+            Get
+                Return ResourceManager.GetString("Types_de_travaux", resourceCulture)
             End Get
         End Property
         
