@@ -268,9 +268,9 @@ Namespace Processing
         Public Async Function Execute() As Task
             'Certains traitements sont exécutés dans le main thread (ex : inject)
             If Application.Current.Dispatcher.CheckAccess() = False Then
-                ' Runs again on the UI thread and awaits the Task returned by the async lambda, so
+                ' Runs again on the UI thread and awaits the Task that Execute returns there, so
                 ' the caller still waits for the whole job.
-                Await Application.Current.Dispatcher.Invoke(Async Function() Await Execute())
+                Await Application.Current.Dispatcher.Invoke(Function() Execute())
             Else
                 Try
                     ' Only secondary windows are locked. The handler cancels every close until it
@@ -287,7 +287,7 @@ Namespace Processing
                     Await Me.Initialize()
                     ' Only ExecuteProcessAsync runs off the UI thread. Initialize and the earlier
                     ' hooks run on it.
-                    Await Task.Run(Async Function() Await ExecuteProcessAsync())
+                    Await Task.Run(Function() ExecuteProcessAsync())
                 Catch ex As Exception
                     CleanUpAfterException()
                     ' Rethrows with the original stack trace after cleanup.
