@@ -3,8 +3,8 @@
 # - the portal host names point at 127.0.0.1 (hosts file);
 # - nginx serves their HTTPS on 127.0.0.1:443 with a certificate made and trusted here (Debian and Mono stores)
 #   and passes the requests to the portal stand-in (stubs/PortalApi), which the tests start on 127.0.0.1:5080;
-# - openssh-server serves SFTP on 127.0.0.1:2222 to the user "cloud" (password "cloud-13"), whose folder
-#   /srv/cloud holds the log files the tests make, with the list profiles in its Listes subfolder.
+# - openssh-server serves SFTP on 127.0.0.1:2222 to the user "cloud" (password "cloud-13"), shut in /srv/cloud,
+#   which it sees as "/": the log files the tests make lie there, the list profiles (the user's to write) in Listes.
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 HOSTS="portal.example portal-dev.example portal-prototype.example"
@@ -43,14 +43,18 @@ http {
     }
 }
 EOF
-if ! { [ -f /run/nginx-portal-standin.pid ] && kill -0 "$(cat /run/nginx-portal-standin.pid)" 2>/dev/null; }; then
+if [ -f /run/nginx-portal-standin.pid ] && kill -0 "$(cat /run/nginx-portal-standin.pid)" 2>/dev/null; then
+    nginx -c "$DIR/nginx.conf" -s reload
+else
     nginx -c "$DIR/nginx.conf"
 fi
 
-id cloud >/dev/null 2>&1 || useradd -M -d /srv/cloud -s /usr/sbin/nologin cloud
+id cloud >/dev/null 2>&1 || useradd -M -d / -s /usr/sbin/nologin cloud
 echo "cloud:cloud-13" | chpasswd
 mkdir -p /srv/cloud/Listes
-chown -R cloud:cloud /srv/cloud
+chown root:root /srv/cloud
+chmod 755 /srv/cloud
+chown cloud:cloud /srv/cloud/Listes
 
 cat >"$DIR/sshd_config" <<EOF
 ListenAddress 127.0.0.1
@@ -58,6 +62,7 @@ Port 2222
 HostKey $DIR/ssh_host_ed25519_key
 PidFile /run/sshd-portal-standin.pid
 AllowUsers cloud
+ChrootDirectory /srv/cloud
 PasswordAuthentication yes
 KbdInteractiveAuthentication no
 UsePAM no
@@ -66,6 +71,8 @@ ForceCommand internal-sftp
 EOF
 [ -f "$DIR/ssh_host_ed25519_key" ] || ssh-keygen -q -t ed25519 -N "" -f "$DIR/ssh_host_ed25519_key"
 mkdir -p /run/sshd
-if ! { [ -f /run/sshd-portal-standin.pid ] && kill -0 "$(cat /run/sshd-portal-standin.pid)" 2>/dev/null; }; then
+if [ -f /run/sshd-portal-standin.pid ] && kill -0 "$(cat /run/sshd-portal-standin.pid)" 2>/dev/null; then
+    kill -HUP "$(cat /run/sshd-portal-standin.pid)"
+else
     /usr/sbin/sshd -f "$DIR/sshd_config"
 fi
