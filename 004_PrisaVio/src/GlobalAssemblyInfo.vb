@@ -4,3 +4,5 @@ Imports System.Resources
 ' set of attributes. Change these attribute values to modify the information
 ' associated with an assembly.
 <Assembly: System.Resources.NeutralResourcesLanguage("en")> 
+' The tests reach the program's settings (My.Settings), which are Friend.
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Tests")>
