@@ -22,6 +22,7 @@ Public Class CloudFixture
     Private _portal As PortalApi.Portal
 
     Public Sub New()
+        ' Files an interrupted run left.
         ClearCloudFolder()
         StartPortal()
     End Sub
@@ -46,7 +47,6 @@ Public Class CloudFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _portal.Dispose()
-        ClearCloudFolder()
         If Directory.Exists(Store) Then Directory.Delete(Store, True)
     End Sub
 End Class
