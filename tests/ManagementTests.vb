@@ -1,0 +1,46 @@
+Imports System.IO
+Imports EvneTia
+Imports EvneTia.SQLite
+Imports Xunit
+
+''' <summary>
+''' The list profiles behind the profile windows: their files and their tables.
+''' </summary>
+<Collection("Database")>
+Public Class ManagementTests
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+
+    Public Sub New()
+        Directory.CreateDirectory(_folder)
+        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
+        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String) From {"Road", "Ditch"})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Database.DatabasePath = Nothing
+        Directory.Delete(_folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub ListProfileFile_IsNamedByTypeAndReadBack()
+        ListProfile.ExportWorksites(_folder, New ListProfile("North/South", {"Site 1", "Site 2"}.ToList))
+
+        ' A character a file name can't hold becomes "_".
+        Dim file = Path.Combine(_folder, "chantier_North_South.list")
+        Assert.Equal({"Site 1", "Site 2"}, ListProfile.GetValues(file))
+        Assert.Equal(ListProfile.WORKSITE_FILE_NAME_PREFIX, ListProfile.GetFilePrefixFromType(ListProfile.Types.Worksite))
+    End Sub
+
+    <Fact>
+    Public Async Function ProfilesDeleteAllThenAdd_KeepsTheStoredProfilesWhenAnAddFails() As Task
+        Await Database.EventsProfiles.DeleteAllThenAdd({New ListProfile("A", {"Road"}.ToList)}.ToList)
+
+        ' A value listed twice in one profile breaks the table's key, so nothing is replaced.
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() Database.EventsProfiles.DeleteAllThenAdd({New ListProfile("B", {"Ditch", "Ditch"}.ToList)}.ToList))
+
+        Dim profile = (Await Database.EventsProfiles.Query).Single
+        Assert.Equal({"A", "Road"}, {profile.Name, profile.Values.Single})
+    End Function
+End Class
