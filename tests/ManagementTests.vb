@@ -1,6 +1,7 @@
 Imports System.IO
 Imports EvneTia
 Imports EvneTia.SQLite
+Imports PrisaVio.Management
 Imports Xunit
 
 ''' <summary>
@@ -42,5 +43,18 @@ Public Class ManagementTests
 
         Dim profile = (Await Database.EventsProfiles.Query).Single
         Assert.Equal({"A", "Road"}, {profile.Name, profile.Values.Single})
+    End Function
+
+    <Fact>
+    Public Async Function ProfilesViewModel_ChecksTheProfileValuesAndSavesTheCheckedOnes() As Task
+        Dim table = Await Database.Events.QueryDataTable
+        Dim profile As New ProfilesViewModel(New ListProfile("A", {"Ditch", "Gone"}.ToList), table.Copy, "Name", Nothing)
+        Assert.Equal({"Road"}, profile.Values.Cast(Of DataRowView).Select(Function(r) r("Name")))
+        Assert.Equal({"Ditch"}, profile.ToListProfile.Values)
+
+        ' Checking a value moves it into the profile; a new profile starts empty.
+        profile.Values(0)("IsChecked") = True
+        Assert.Equal({"Ditch", "Road"}, profile.ToListProfile.Values)
+        Assert.Empty(New ProfilesViewModel("B", table.Copy, "Name", Nothing).ToListProfile.Values)
     End Function
 End Class
