@@ -159,6 +159,24 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to The text must not exceed {0} characters..
+        '''</summary>
+        Friend ReadOnly Property TextMustNotExceed() As String
+            Get
+                Return ResourceManager.GetString("TextMustNotExceed", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to The value must be a number between {0} and {1}..
+        '''</summary>
+        Friend ReadOnly Property ValueMustBeANumberBetween() As String
+            Get
+                Return ResourceManager.GetString("ValueMustBeANumberBetween", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Year {0} Week {1}.
         '''</summary>
         Friend ReadOnly Property YearWeekFormat() As String
