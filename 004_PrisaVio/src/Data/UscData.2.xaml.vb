@@ -285,20 +285,7 @@ Namespace Data
                 ' Only cells in columns that have a Name are handled. Custom columns are always
                 ' named after their definition.
                 If cell IsNot Nothing AndAlso Not String.IsNullOrEmpty(cell.Column.Name) Then
-                    RunWithExceptionHandling(
-                        Function()
-                            Dim res = Task.Run(
-                            Sub()
-                                System.Threading.Thread.Sleep(500)
-                                ' The current UTC time is written as hours and minutes, for
-                                ' example 14:05.
-                                cell.Cell.Text = Date.UtcNow.ToString("HH:mm")
-                                dataGrid.CommitEdit()
-                            End Sub)
-                            Return res
-                        End Function)
-
-                    Console.WriteLine(cell.Cell.Text)
+                    RunWithExceptionHandling(Function() EditSelectedRows(cell.Column.Name))
                 End If
             End If
         End Sub

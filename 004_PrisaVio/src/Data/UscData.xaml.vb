@@ -47,13 +47,6 @@ Namespace Data
         Private _customColumnValueConverter As New CustomColumnValueConverter
         Private _scrollOffset As Double = 0
 
-        Friend WithEvents uscData As PrisaVio.Data.UscData
-        Friend WithEvents btnExportCloud As System.Windows.Controls.Button
-        Friend WithEvents btnApprobation As System.Windows.Controls.Button
-        Friend WithEvents menuItemExportReport As System.Windows.Controls.MenuItem
-        Friend WithEvents menuItemExportPoints As System.Windows.Controls.MenuItem
-        Friend WithEvents dataGrid As C1.WPF.DataGrid.C1DataGrid
-
 #End Region
 
 #Region "De/Constructor"
