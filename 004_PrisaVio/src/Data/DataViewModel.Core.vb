@@ -157,7 +157,8 @@ Partial Public Class DataViewModel
     Public Sub ShowEventsStatistics(valvobexLogEventViewModels As List(Of ValvobexLogDatabaseEventViewModel))
         Dim startTime = valvobexLogEventViewModels.Min(Function(e) e.TimeStamp.Value)
         Dim endTime = valvobexLogEventViewModels.Max(Function(e) e.TimeStamp.Value.AddHours(e.EventIntervalAsDecimalHours))
-        Call New WndValvobexLogEventStatistics(Machine, startTime, endTime) With {.Owner = Window}.ShowDialog()
+        Dim statisticsWindow As New WndValvobexLogEventStatistics(Machine, startTime, endTime) With {.Owner = Window}
+        statisticsWindow.ShowDialog()
     End Sub
 
     Public Sub ValidateEvents()

@@ -165,8 +165,8 @@ Namespace Data.Day
         ''' Opens the day's comment and approver; OK saves the statistics and reloads the week.
         ''' </summary>
         Public Async Function EditStatistics() As Task
-            Dim wndEditStatistics As New WndEditStatistics(Statistics) With {.Owner = DataViewModel.Window}
-            If Not wndEditStatistics.ShowDialog Then Return
+            Dim editWindow As New WndEditStatistics(Statistics) With {.Owner = DataViewModel.Window}
+            If Not editWindow.ShowDialog Then Return
             Await Database.UpdateStatistics({Statistics}.ToList)
             Await DataViewModel.Refresh()
         End Function
