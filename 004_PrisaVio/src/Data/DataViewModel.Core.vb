@@ -111,19 +111,19 @@ Partial Public Class DataViewModel
         Dim flaggedTypes = (Await Database.Events.Query).Where(Function(e) e.IsFlagged).Select(Function(e) e.Name).ToList
         Dim customColumns = Await Database.CustomColumns.Query
         Dim dayViewModels As New List(Of DayViewModel)
-        For Each day In WeekViewModel.Days
+        For Each logDay As Date In WeekViewModel.Days
             ' Days without imported data have no statistics and get no day.
-            Dim statistics = Await Database.QueryStatistics(Machine, day)
+            Dim statistics = Await Database.QueryStatistics(Machine, logDay)
             If statistics Is Nothing Then Continue For
-            Dim lines = Await Database.QueryValvobexLogLinesAsync(Machine, day)
+            Dim lines = Await Database.QueryValvobexLogLinesAsync(Machine, logDay)
             Dim events As New List(Of ValvobexLogEventViewModel)
             ' An event's distance sums the lines strictly inside it; its type's flag comes from the
             ' event definitions.
-            events.AddRange(Database.QueryValvobexLogEvents(Machine, day).Select(
+            events.AddRange(Database.QueryValvobexLogEvents(Machine, logDay).Select(
                             Function(e) New ValvobexLogDatabaseEventViewModel(e, ValvobexLogStatistics.ComputeTotalDistance(lines.Where(Function(l) e.TimeStamp < l.TimeStamp AndAlso l.TimeStamp < e.TimeStamp.AddHours(e.EventIntervalAsDecimalHours))),
                                                                               flaggedTypes.Contains(e.EventType))))
-            events.AddRange(Database.QueryValvobexLogEventAdjustments(Machine, day).Select(Function(a) New ValvobexLogTimeAdjustmentEventViewModel(a)))
-            dayViewModels.Add(New DayViewModel(Machine, day, lines, events, statistics, Database.QueryValvobexLogWaypoints(Machine, day).ToList, Me))
+            events.AddRange(Database.QueryValvobexLogEventAdjustments(Machine, logDay).Select(Function(a) New ValvobexLogTimeAdjustmentEventViewModel(a)))
+            dayViewModels.Add(New DayViewModel(Machine, logDay, lines, events, statistics, Database.QueryValvobexLogWaypoints(Machine, logDay).ToList, Me))
         Next
 
         Dim currentDate = CurrentDayViewModel?.Date
