@@ -43,6 +43,17 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property Selection As New DataGridSelection()
         Public ReadOnly Property Viewport As New DataGridViewport()
 
+        ''' <summary>
+        ''' Summary rows shown below the data rows.
+        ''' </summary>
+        Public ReadOnly Property BottomRows As New DataGridRowCollection()
+
+        ''' <summary>
+        ''' Styles of the data rows' and the group rows' presenters.
+        ''' </summary>
+        Public Property RowStyle As Style
+        Public Property GroupRowStyle As Style
+
         Public Property ItemsSource As IEnumerable
             Get
                 Return CType(GetValue(ItemsSourceProperty), IEnumerable)

@@ -72,6 +72,10 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property Row As DataGridRow
     End Class
 
+    Public Class DataGridGroupRowPresenter
+        Inherits DataGridRowPresenter
+    End Class
+
     Public Class DataGridCellPresenter
         Inherits ContentControl
 
