@@ -287,7 +287,7 @@ Partial Public Class UscData
 
             ' A missing value in a bool column becomes False, so the cell shows unchecked rather
             ' than empty.
-            If customColumn.Type = CustomColumn.CustomColumnType.Bool AndAlso res Is Nothing Then
+            If customColumn.Type = CustomColumn.CustomColumnType.Boolean AndAlso res Is Nothing Then
                 res = False
             End If
 
