@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports EvneTia
-Imports Tests.Data
+Imports PrisaVio.Data
 Imports Xunit
 
 ''' <summary>
