@@ -31,11 +31,13 @@ Public Class UscMain
         InitializeComponent()
 
         treeColumn.Width = New GridLength(My.Settings.WeekColumnWidth)
-        ' DockSettings holds the day panes' height and selected tab as "height;tab".
+        ' DockSettings holds the day panes' height and selected tab as "height;tab"; anything else,
+        ' such as an empty reset layout, keeps the defaults.
         Dim dock = If(My.Settings.DockSettings, "").Split(";"c)
-        If dock.Length = 2 Then
-            dayRow.Height = New GridLength(Double.Parse(dock(0), CultureInfo.InvariantCulture))
-            tabDay.SelectedIndex = Integer.Parse(dock(1), CultureInfo.InvariantCulture)
+        Dim paneHeight As Double, selectedTab As Integer
+        If dock.Length = 2 AndAlso Double.TryParse(dock(0), NumberStyles.Float, CultureInfo.InvariantCulture, paneHeight) AndAlso Integer.TryParse(dock(1), NumberStyles.Integer, CultureInfo.InvariantCulture, selectedTab) Then
+            dayRow.Height = New GridLength(paneHeight)
+            tabDay.SelectedIndex = selectedTab
         Else
             tabDay.SelectedIndex = 0
         End If
