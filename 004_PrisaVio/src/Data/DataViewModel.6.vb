@@ -65,7 +65,8 @@ Partial Public Class DataViewModel : Implements INotifyPropertyChanged
 
         Dim totalTime As Double = dayEvents.Sum(Function(e) e.EventIntervalAsDecimalHours)
 
-        Dim paidStreaks As IEnumerable(Of IEnumerable(Of ValvobexLogLine)) = pauseGroups.Where(Function(g) g.Any(Function(l) l.IsPaid))
+        ' A pause streak is paid when one of its lines lies in a day event that is not marked unpaid.
+        Dim paidStreaks As IEnumerable(Of IEnumerable(Of ValvobexLogLine)) = pauseGroups.Where(Function(g) g.Any(Function(l) dayEvents.Any(Function(e) If(e.IsApproved, True) AndAlso e.IsLineInEvent(l))))
         ' Only the first computed event per streak is used; streaks that yield none are dropped.
         Dim frames As List(Of ValvobexLogEvent) = (From groupedLines As IEnumerable(Of ValvobexLogLine) In paidStreaks Select ValvobexLogStatistics.ComputeEvents(groupedLines.ToList, Nothing, Nothing).FirstOrDefault).Where(Function(e) e IsNot Nothing).ToList
 
