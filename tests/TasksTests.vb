@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.IO
 Imports EvneTia
 Imports EvneTia.SQLite
@@ -8,6 +7,7 @@ Imports NetTopologySuite.Geometries.Implementation
 Imports NetTopologySuite.IO.Esri
 Imports PrisaVio.Config
 Imports Xunit
+Imports Settings = PrisaVio.My.MySettings
 
 ''' <summary>
 ''' PrisaVio's import, settings, time-zone, update and shapefile jobs. The import and the shapefile export are
@@ -19,11 +19,6 @@ Public Class TasksTests
 
     Private Shared ReadOnly Day1 As New Date(2024, 5, 13)
     Private Shared ReadOnly Machine As New LogMachine("G12", "Grader 12")
-    ''' <summary>
-    ''' PrisaVio's My.Settings is Friend; its base class is reached through MySettings.Default.
-    ''' </summary>
-    Private Shared ReadOnly Settings As ApplicationSettingsBase =
-        CType(GetType(PrisaVio.UpdateManager).Assembly.GetType("PrisaVio.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
     Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
 
     Public Sub New()
@@ -34,7 +29,7 @@ Public Class TasksTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Database.DatabasePath = Nothing
-        Settings.Reload()
+        Settings.Default.Reload()
         System.Data.SQLite.SQLiteConnection.ClearAllPools()
         Directory.Delete(_folder, True)
     End Sub
@@ -89,8 +84,9 @@ Public Class TasksTests
         ConfigManager.LoadFromDatabaseSettings(Await Database.GetAllSettingsAsync())
 
         ' The time zone key is not a setting, and a setting the database lacks keeps its value.
-        Assert.Equal({DayOfWeek.Monday, 2, True, 0.5, 15},
-                     {Settings("FirstDayOfWeek"), Settings("WeekNumberAjustment"), Settings("AutoSplitDayOnImport"), Settings("MinimumPauseLengthAsDecimalHours"), Settings("MaximumPauseShakeThreshold")})
+        With Settings.Default
+            Assert.Equal({DayOfWeek.Monday, 2, True, 0.5, 15}, { .FirstDayOfWeek, .WeekNumberAjustment, .AutoSplitDayOnImport, .MinimumPauseLengthAsDecimalHours, .MaximumPauseShakeThreshold})
+        End With
     End Function
 
     <Fact>
@@ -100,7 +96,7 @@ Public Class TasksTests
 
     Private Sub PublishUpdate(version As String)
         File.WriteAllText(Path.Combine(_folder, "version.txt"), version & vbCrLf & "setup.exe" & vbCrLf)
-        Settings("UpdateLocation") = _folder
+        Settings.Default.UpdateLocation = _folder
     End Sub
 
     <Fact>
@@ -118,7 +114,7 @@ Public Class TasksTests
         PublishUpdate(GetType(PrisaVio.UpdateManager).Assembly.GetName().Version.ToString)
         Assert.False((Await PrisaVio.UpdateManager.GetAvailableUpdate()).HasValue)
 
-        Settings("UpdateLocation") = ""
+        Settings.Default.UpdateLocation = ""
         Assert.False((Await PrisaVio.UpdateManager.GetAvailableUpdate()).HasValue)
     End Function
 
