@@ -299,6 +299,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Updating the database....
+        '''</summary>
+        Public ReadOnly Property DatabaseUpdateInProgress() As String
+            Get
+                Return ResourceManager.GetString("DatabaseUpdateInProgress", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Choose.
         '''</summary>
         Public ReadOnly Property DataGrid_Choose() As String
@@ -412,6 +421,15 @@ Namespace My.Resources
         Public ReadOnly Property EditSupervisor() As String
             Get
                 Return ResourceManager.GetString("EditSupervisor", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to End.
+        '''</summary>
+        Public ReadOnly Property _End() As String
+            Get
+                Return ResourceManager.GetString("_End", resourceCulture)
             End Get
         End Property
         
@@ -551,6 +569,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Export the profiles.
+        '''</summary>
+        Public ReadOnly Property ExportProfiles() As String
+            Get
+                Return ResourceManager.GetString("ExportProfiles", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Waypoint file (*.geogsf)|*.geogsf.
         '''</summary>
         Public ReadOnly Property FichierGeoVALVOBEXGeogsf() As String
@@ -619,6 +646,15 @@ Namespace My.Resources
         Public ReadOnly Property HoursMinutes() As String
             Get
                 Return ResourceManager.GetString("HoursMinutes", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Import history.
+        '''</summary>
+        Public ReadOnly Property ImportHistoryTitle() As String
+            Get
+                Return ResourceManager.GetString("ImportHistoryTitle", resourceCulture)
             End Get
         End Property
         
@@ -1010,6 +1046,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Raw data.
+        '''</summary>
+        Public ReadOnly Property RawData() As String
+            Get
+                Return ResourceManager.GetString("RawData", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Recall duration.
         '''</summary>
         Public ReadOnly Property RecallDuration() As String
@@ -1033,6 +1078,15 @@ Namespace My.Resources
         Public ReadOnly Property RecentFiles() As String
             Get
                 Return ResourceManager.GetString("RecentFiles", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Report.
+        '''</summary>
+        Public ReadOnly Property Report() As String
+            Get
+                Return ResourceManager.GetString("Report", resourceCulture)
             End Get
         End Property
         
@@ -1424,6 +1478,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Log and waypoint files (*.gsflogdb;*.logpkg;*.geogsf)|*.gsflogdb;*.logpkg;*.geogsf.
+        '''</summary>
+        Public ReadOnly Property ValvobexLogFileFilter() As String
+            Get
+                Return ResourceManager.GetString("ValvobexLogFileFilter", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Log package (*.logpkg)|*.logpkg.
         '''</summary>
         Public ReadOnly Property ValvobexLogPackageFilter() As String
@@ -1483,6 +1546,15 @@ Namespace My.Resources
         Public ReadOnly Property Waypoints() As String
             Get
                 Return ResourceManager.GetString("Waypoints", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Week.
+        '''</summary>
+        Public ReadOnly Property Week() As String
+            Get
+                Return ResourceManager.GetString("Week", resourceCulture)
             End Get
         End Property
         
