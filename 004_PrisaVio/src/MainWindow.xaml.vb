@@ -93,11 +93,10 @@ Public Class MainWindow
     Private Sub MainWindow_OnLoaded(sender As Object, e As RoutedEventArgs)
         Title &= " - " & Version
 
-        Dim updateCount As Integer = 0
         ' System.Timers.Timer raises Elapsed on a thread-pool thread, so closing the WPF window
         ' has to go through the Dispatcher.
         AddHandler _closeWndDatabaseUpdateTimer.Elapsed, Sub()
-                                                             If updateCount = 0 Then
+                                                             If _databaseUpdateCount = 0 Then
                                                                  Dispatcher.BeginInvoke(Sub()
                                                                                             _wndDatabaseUpdate.Close()
                                                                                         End Sub)
