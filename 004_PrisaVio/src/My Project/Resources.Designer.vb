@@ -308,6 +308,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Updating the database....
+        '''</summary>
+        Public ReadOnly Property DatabaseUpdateInProgress() As String
+            Get
+                Return ResourceManager.GetString("DatabaseUpdateInProgress", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Choose.
         '''</summary>
         Public ReadOnly Property DataGrid_Choose() As String
@@ -421,6 +430,15 @@ Namespace My.Resources
         Public ReadOnly Property EditSupervisor() As String
             Get
                 Return ResourceManager.GetString("EditSupervisor", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to End.
+        '''</summary>
+        Public ReadOnly Property _End() As String
+            Get
+                Return ResourceManager.GetString("_End", resourceCulture)
             End Get
         End Property
         
@@ -560,6 +578,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Export the profiles.
+        '''</summary>
+        Public ReadOnly Property ExportProfiles() As String
+            Get
+                Return ResourceManager.GetString("ExportProfiles", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Waypoint file (*.geogsf)|*.geogsf.
         '''</summary>
         Public ReadOnly Property FichierGeoVALVOBEXGeogsf() As String
@@ -655,6 +682,15 @@ Namespace My.Resources
         Public ReadOnly Property ImportationDesDonnées() As String
             Get
                 Return ResourceManager.GetString("ImportationDesDonnées", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Import history.
+        '''</summary>
+        Public ReadOnly Property ImportHistoryTitle() As String
+            Get
+                Return ResourceManager.GetString("ImportHistoryTitle", resourceCulture)
             End Get
         End Property
         
@@ -1073,6 +1109,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Raw data.
+        '''</summary>
+        Public ReadOnly Property RawData() As String
+            Get
+                Return ResourceManager.GetString("RawData", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Recall duration.
         '''</summary>
         Public ReadOnly Property RecallDuration() As String
@@ -1096,6 +1141,15 @@ Namespace My.Resources
         Public ReadOnly Property RecentFiles() As String
             Get
                 Return ResourceManager.GetString("RecentFiles", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Report.
+        '''</summary>
+        Public ReadOnly Property Report() As String
+            Get
+                Return ResourceManager.GetString("Report", resourceCulture)
             End Get
         End Property
         
@@ -1523,6 +1577,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Log and waypoint files (*.gsflogdb;*.logpkg;*.geogsf)|*.gsflogdb;*.logpkg;*.geogsf.
+        '''</summary>
+        Public ReadOnly Property ValvobexLogFileFilter() As String
+            Get
+                Return ResourceManager.GetString("ValvobexLogFileFilter", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Log package (*.logpkg)|*.logpkg.
         '''</summary>
         Public ReadOnly Property ValvobexLogPackageFilter() As String
@@ -1582,6 +1645,15 @@ Namespace My.Resources
         Public ReadOnly Property Waypoints() As String
             Get
                 Return ResourceManager.GetString("Waypoints", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Week.
+        '''</summary>
+        Public ReadOnly Property Week() As String
+            Get
+                Return ResourceManager.GetString("Week", resourceCulture)
             End Get
         End Property
         
