@@ -254,6 +254,7 @@ Public Class WndEvents : Inherits DialogWindow : Implements INotifyPropertyChang
                     Dim row = EventsDataView.AddNew()
                     row("Name") = eventType
                     row("IsPaid") = DBNull.Value
+                    row.EndEdit()
                 End If
             Next
         Catch ex As ApplicationException

@@ -136,7 +136,7 @@ Public Class WndMachines
 		For Each row As DataRowView In Me.dataGrid.SelectedItems.OfType(Of DataRowView).ToList
 			' An empty ID means the machine has no log entries, so it is the only kind that may be
 			' deleted.
-			If String.IsNullOrEmpty(row("ID")) Then
+			If String.IsNullOrEmpty(row("ID").ToString) Then
 				row.Delete()
 			End If
 		Next
@@ -145,7 +145,7 @@ Public Class WndMachines
 	Private Sub DataGrid_OnPreviewCanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 		If e.Command?.Equals(DataGrid.DeleteCommand) Then
 			For Each row In Me.dataGrid.SelectedItems.OfType(Of DataRowView)
-				If Not String.IsNullOrEmpty(row("ID")) Then
+				If Not String.IsNullOrEmpty(row("ID").ToString) Then
 					' Marking the event handled leaves CanExecute false, so the Delete key does
 					' nothing if any selected row has log entries.
 					e.Handled = True

@@ -178,7 +178,9 @@ Public Class WndOperators
             If Not operatorsToAdd.Any() Then Throw New ApplicationException(My.Resources.NoOperatorsToImport)
 
             For Each [operator] As String In operatorsToAdd
-                Me.OperatorsDataView.AddNew()("Name") = [operator]
+                Dim row As DataRowView = Me.OperatorsDataView.AddNew()
+                row("Name") = [operator]
+                row.EndEdit()
             Next
 
         Catch ex As ApplicationException

@@ -248,7 +248,9 @@ Public Class WndWorksites
             End If
 
             For Each tl In toImport
-                Me.WorksitesDataView.AddNew().Item("Name") = tl
+                Dim row = Me.WorksitesDataView.AddNew()
+                row.Item("Name") = tl
+                row.EndEdit()
             Next
         Catch ex As ApplicationException
             MessageBox.Show(Me, ex.Message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Information)
