@@ -167,7 +167,8 @@ Public Class WndMachines
 
 	Private Sub BtnHiddenMachines_OnClick(sender As Object, e As RoutedEventArgs)
 		Dim hiddenMachinesWindow As New WndHiddenMachines With {.Owner = Me}
-		hiddenMachinesWindow.ShowDialog()
+		' The hidden set is saved by that window, so a later cancel here still has the owner refresh.
+		If hiddenMachinesWindow.ShowDialog() Then Me._refreshMainWindowOnClose = True
 	End Sub
 End Class
 End Namespace
