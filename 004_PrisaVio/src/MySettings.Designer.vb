@@ -633,30 +633,6 @@ Partial Friend NotInheritable Class MySettings
     
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
-    Public Property AutoFindPauses() As Boolean
-        Get
-            Return CType(Me("AutoFindPauses"),Boolean)
-        End Get
-        Set
-            Me("AutoFindPauses") = value
-        End Set
-    End Property
-    
-    <Global.System.Configuration.UserScopedSettingAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
-    Public Property UseFinalApprobation() As Boolean
-        Get
-            Return CType(Me("UseFinalApprobation"),Boolean)
-        End Get
-        Set
-            Me("UseFinalApprobation") = value
-        End Set
-    End Property
-    
-    <Global.System.Configuration.UserScopedSettingAttribute(),  _
-     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
      Global.System.Configuration.DefaultSettingValueAttribute("")>  _
     Public Property UpdateLocation() As String
         Get

@@ -11,10 +11,10 @@ Namespace Converters
         Implements IValueConverter
 
         ''' <summary>
-        ''' True when the bound value equals the parameter. A null value throws.
+        ''' True when the bound value's name equals the parameter. A null value throws.
         ''' </summary>
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-            Return value.Equals(parameter)
+            Return value.ToString().Equals(parameter)
         End Function
 
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
@@ -23,8 +23,8 @@ Namespace Converters
             If value.Equals(True) = False Then
                 Return System.Windows.Data.Binding.DoNothing
             End If
-            ' When a radio button is checked, the parameter becomes the new source value.
-            Return parameter
+            ' When a radio button is checked, the value the parameter names becomes the new source value.
+            Return [Enum].Parse(targetType, parameter)
         End Function
 
     End Class
