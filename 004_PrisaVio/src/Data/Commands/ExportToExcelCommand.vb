@@ -62,8 +62,8 @@ Namespace Data.Commands
 
                 Await Report.ReportManager.ExportToExcel(New LogMachine() {_dataViewModel.Machine}.ToList, _dataViewModel.WeekViewModel.LogWeek, frm.FileName, _dataViewModel.Window)
                 ' Saved only after the export completes, so a failed or cancelled export keeps the
-                ' previous path.
-                My.Settings.LastMachineExportPath = frm.FileName
+                ' previous folder.
+                My.Settings.LastMachineExportPath = Path.GetDirectoryName(frm.FileName)
                 Process.Start(frm.FileName)
             Catch ex As OperationCanceledException
                 MessageBox.Show(_dataViewModel.Window, My.Resources.Resources.OperationCancelled, _dataViewModel.Window.Title, MessageBoxButton.OK, MessageBoxImage.Information)
