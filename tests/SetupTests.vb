@@ -26,7 +26,7 @@ Public Class SetupTests
         Directory.Delete(_folder, True)
     End Sub
 
-    Private Shared Function SourceText(relativePath As String) As String
+    Friend Shared Function SourceText(relativePath As String) As String
         Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(folder.FullName, "004_PrisaVio"))
             folder = folder.Parent
