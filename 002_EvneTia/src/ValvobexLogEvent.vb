@@ -122,8 +122,8 @@ Public Class ValvobexLogEvent
                     'Fyld ind mellem eksisterende start og  ny event
                     Dim comment As String = e.Comment
                     If comments IsNot Nothing Then
-                        newEvent.Comment = String.Join(", ", comments.Where(Function(c) c.DecimalHour < existingStartTime.ToDecimalHours).Select(Function(c) c.Comment))
-                        comment = String.Join(", ", comments.Where(Function(c) c.DecimalHour >= existingStartTime.ToDecimalHours).Select(Function(c) c.Comment))
+                        newEvent.Comment = String.Join(", ", comments.Where(Function(c) c.DecimalHour >= newStartTime.ToDecimalHours).Select(Function(c) c.Comment))
+                        comment = String.Join(", ", comments.Where(Function(c) c.DecimalHour < newStartTime.ToDecimalHours).Select(Function(c) c.Comment))
                     End If
                     ' Keeps the part of the existing event before the new start; new 10:00 inside
                     ' 08:00–12:00 gives a piece lasting 2.0 hours.

@@ -313,6 +313,8 @@ Public Class UscChart
         Else
             _currentDayViewModel = Nothing
         End If
+        ' The summary table reads ValvobexLogEventViewModels, which follows the DataContext.
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ValvobexLogEventViewModels)))
     End Sub
 
 
