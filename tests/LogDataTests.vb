@@ -9,25 +9,12 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class LogDataTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "LogDataTests_" & Guid.NewGuid.ToString("N"))
     Private Shared ReadOnly Day1 As New Date(2024, 5, 14)
     Private Shared ReadOnly Day2 As New Date(2024, 5, 15)
     Private Shared ReadOnly M1 As New LogMachine("11", "Grader 1")
     Private Shared ReadOnly M2 As New LogMachine("22", "Truck 2")
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
-    End Sub
 
 #Region "Log files"
     ''' <summary>

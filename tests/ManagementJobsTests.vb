@@ -10,21 +10,11 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class ManagementJobsTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
 
     Public Sub New()
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String) From {"Work", "Ditch"})
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
-        Database.MachinesDatabasePath = Nothing
-        SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
+        MyBase.New("Work", "Ditch")
     End Sub
 
     ''' <summary>

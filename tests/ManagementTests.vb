@@ -9,19 +9,11 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class ManagementTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
     Public Sub New()
-        Directory.CreateDirectory(_folder)
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String) From {"Road", "Ditch"})
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
-        Directory.Delete(_folder, True)
+        MyBase.New("Road", "Ditch")
     End Sub
 
     <Fact>

@@ -9,21 +9,8 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class PrisaVioTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "PrisaVioTests_" & Guid.NewGuid.ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
-    End Sub
 
     <Fact>
     Public Async Function ImportHistoryLog_FlagsOnlyFilesOfApprovedOrFinalWeeks() As Task

@@ -11,20 +11,8 @@ Imports Settings = PrisaVio.My.MySettings
 ''' </summary>
 <Collection("Database")>
 Public Class SetupTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
-
-    Public Sub New()
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
-        System.Data.SQLite.SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
-    End Sub
 
     Private Shared Function SourceText(relativePath As String) As String
         Dim folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)

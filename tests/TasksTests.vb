@@ -15,23 +15,14 @@ Imports Settings = PrisaVio.My.MySettings
 ''' </summary>
 <Collection("Database")>
 Public Class TasksTests
-    Implements IDisposable
+    Inherits ProjectTests
 
     Private Shared ReadOnly Day1 As New Date(2024, 5, 13)
     Private Shared ReadOnly Machine As New LogMachine("G12", "Grader 12")
-    Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
 
-    Public Sub New()
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
+    Public Overrides Sub Dispose()
         Settings.Default.Reload()
-        System.Data.SQLite.SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
+        MyBase.Dispose()
     End Sub
 
     Private Function LogFile(fileName As String, ParamArray runs As List(Of TestLogFiles.ShakeRow)()) As String

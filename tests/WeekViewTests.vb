@@ -12,23 +12,11 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class WeekViewTests
-    Implements IDisposable
+    Inherits ProjectTests
 
-    Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
     Private Shared ReadOnly Day As New Date(2024, 5, 14)
     Private Shared ReadOnly Machine As New LogMachine("11", "Grader 1")
     Private Const PAUSE As String = "VALVOBEX_PAUSE_AUTO"
-
-    Public Sub New()
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
-    End Sub
 
     ''' <summary>
     ''' Imports one day of work type "Work" from 8:00 UTC, made of runs of rows (minutes, shake string or Nothing for no rows, description).
