@@ -16,22 +16,13 @@ Imports Settings = PrisaVio.My.MySettings
 ''' </summary>
 <Collection("Database")>
 Public Class ImportExportTests
-    Implements IDisposable
+    Inherits ProjectTests
 
     Private Shared ReadOnly Grader As New LogMachine("G12", "Grader 12")
-    Private ReadOnly _folder As String = TestLogFiles.NewTempFolder()
 
-    Public Sub New()
-        Database.DatabasePath = Path.Combine(_folder, "config.smfdata")
-        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
-        Database.MachinesDatabasePath = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
+    Public Overrides Sub Dispose()
         Settings.Default.Reload()
-        System.Data.SQLite.SQLiteConnection.ClearAllPools()
-        Directory.Delete(_folder, True)
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>A log of the grader, an hour of "Road" then an hour of "Ditch" (operator Op2) each day, from 08:00 local.</summary>
