@@ -109,6 +109,8 @@ Public Class ParserTests
         Assert.Equal(Day1, waypoints.Date)
         Assert.Equal("G12", waypoints.Machine.ID)
 
+        Assert.Equal("G12", ValvobexLogFileInfo.FromFileName("2024_05_13_Grader 12_G12.logpkg").Machine.ID)
+
         Assert.Null(ValvobexLogFileInfo.FromFileName("notes.txt"))
         Assert.Null(ValvobexLogFileInfo.FromFileName("2024_13_40_Grader_G12.gsflogdb"))
     End Sub

@@ -49,7 +49,7 @@ Public Class ValvobexLogFileInfo
 
             ' Unanchored and case-sensitive. The greedy name group takes everything up to the last
             ' underscore, so the machine ID cannot contain an underscore but the name can.
-            Dim match = Regex.Match(fileName, "(\d\d\d\d)_(\d\d)_(\d\d)_(.*)_(.*)\.gsflogdb")
+            Dim match = Regex.Match(fileName, "(\d\d\d\d)_(\d\d)_(\d\d)_(.*)_(.*)\.(?:gsflogdb|logpkg)")
 
             If Not match.Success Then
                 Return Nothing
