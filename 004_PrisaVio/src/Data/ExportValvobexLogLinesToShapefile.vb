@@ -86,7 +86,7 @@ Public Class ExportValvobexLogLinesToShapefile
     Protected Overrides Function ExecuteProcessAsync() As Task
 
         MaxNumberOfSteps = _lineCount
-        ' Stays Nothing when _linesByMachine is empty, and features.First then throws.
+        ' Stays Nothing when _linesByMachine is empty, and WriteAllFeatures then throws.
         Dim features As IEnumerable(Of Feature)
 
         For Each kvp In _linesByMachine
