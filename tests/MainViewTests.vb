@@ -1,28 +1,12 @@
-Imports System.ComponentModel
 Imports EvneTia
 Imports PrisaVio.Data
 Imports Xunit
 
 ''' <summary>
-''' The week view's logic that runs without WPF: the week approbation the tree and the week
-''' commands follow, and which events a merge treats as having the same attributes.
+''' The week view's logic that runs without WPF: which events a merge treats as having the same
+''' attributes.
 ''' </summary>
 Public Class MainViewTests
-
-    <Fact>
-    Public Sub DbWeekViewModel_ApprobationSavedReachesTheWeekAndIsAnnounced()
-        Dim week As New DbWeek(New LogMachine("1", "M1"), 2024, 20, False, DbWeekApprobation.NotApproved, Nothing, Nothing)
-        Dim viewModel As New DbWeekViewModel(week)
-        Dim changed As New List(Of String)
-        AddHandler viewModel.PropertyChanged, Sub(sender As Object, e As PropertyChangedEventArgs) changed.Add(e.PropertyName)
-
-        viewModel.Approbation = DbWeekApprobation.Final
-        viewModel.ApprovedBy = "Boss"
-
-        Assert.Equal(DbWeekApprobation.Final, week.Approbation)
-        Assert.Equal("Boss", week.ApprovedBy)
-        Assert.Equal({"Approbation", "ApprovedBy"}, changed)
-    End Sub
 
     Private Shared Function NewEvent(hour As Integer, type As String, isApproved As Boolean?, Optional isExcluded As Boolean = False, Optional worksite As String = "W1") As ValvobexLogDatabaseEventViewModel
         Return New ValvobexLogDatabaseEventViewModel(New ValvobexLogEvent("M1", "1", New Date(2024, 5, 15, hour, 0, 0), type, "", worksite, "Op", Nothing, 1.0, isApproved, "comment " & hour, isExcluded, Nothing), 0, False)

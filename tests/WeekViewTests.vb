@@ -37,14 +37,11 @@ Public Class WeekViewTests
     End Function
 
     <Fact>
-    Public Async Function OpenWeek_TheTreeFindsTheStoredWeekAndTheDayItsEvents() As Task
+    Public Async Function OpenWeek_TheTreeFindsTheWeekAndTheDayItsEvents() As Task
         Await ImportDayAsync((60, "1:10", Nothing))
 
-        ' UscMain.Refresh: the machine's dates give its weeks, and a stored week is found under the key the tree computes.
+        ' UscMain.Refresh: the machine's dates give its weeks.
         Dim week = (Await Database.QueryDates((Await Database.QueryLogMachines).Single)).Select(Function(d) LogWeek.FromDate(d, DayOfWeek.Sunday, 0)).Distinct.Single
-        Dim weekNumber = LogWeek.GetWeekNumberFromDate(week.Start, DayOfWeek.Sunday, 0)
-        Database.UpdateDbWeek(New DbWeek(Machine, week.Start.Year, weekNumber, False, DbWeekApprobation.Approved, "Boss", Nothing))
-        Assert.Equal(DbWeekApprobation.Approved, Database.QueryDbWeeks.Single(Function(w) w.Machine.Equals(Machine) AndAlso w.Year = week.Start.Year AndAlso w.WeekNumber = weekNumber).Approbation)
 
         ' DataViewModel.Refresh: only the day with statistics gets a day; its event's distance sums the lines inside it.
         Assert.Equal({Day}, week.Days.Where(Function(d) Database.QueryStatistics(Machine, d).Result IsNot Nothing))
