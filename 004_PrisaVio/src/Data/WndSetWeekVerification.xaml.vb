@@ -37,13 +37,13 @@ Namespace Data
             _DbWeekViewModel = dbWeekViewModel
             InitializeComponent()
 
-            ' Maximum is listed only when unlocked or already current, so an existing Maximum can
-            ' still display as selected.
+            ' Final is listed only when unlocked or already current, so an existing Final can still
+            ' display as selected.
             If My.Settings.IsMaxApprobationUnlocked OrElse dbWeekViewModel.Approbation = DbWeekApprobation.Final Then
                 cboApprobation.Items.Add(DbWeekApprobation.Final)
             End If
 
-            ' Without the unlock, a week already at Maximum cannot be lowered or changed.
+            ' Without the unlock, a week already at Final cannot be lowered or changed.
             If My.Settings.IsMaxApprobationUnlocked = False AndAlso dbWeekViewModel.Approbation = DbWeekApprobation.Final Then
                 cboApprobation.IsEnabled = False
             End If

@@ -109,8 +109,8 @@ Namespace Data.Day
             Me.Waypoints = waypoints
             Me.DataViewModel = dataViewModel
 
-            ' One tick per logged line around the dial (15 degrees an hour), longer and darker with
-            ' more vibration; no-data fillers get none.
+            ' One tick per logged line around the dial (15 degrees an hour), darker with more
+            ' vibration; no-data fillers get none.
             Dim dataLines = lines.Where(Function(l) l.WorkType <> ValvobexLogStatistics.NO_DATA_WORK_TYPE).ToList
             Marks = dataLines.Select(Function(l) New Mark(l.TimeStampAsDecimalHour * 15, Math.Max(0, Math.Min(1, l.ShakePercent / 100)))).ToList
 

@@ -3,7 +3,7 @@ Imports System.Windows.Input
 
 Namespace Data.Day.Commands
     ''' <summary>
-    ''' Edits a day's statistics. It is blocked once the week's approbation is ApprovedAndSaved.
+    ''' Edits a day's statistics. It is blocked once the week's approbation is Final.
     ''' </summary>
     Public Class EditStatisticsCommand : Implements ICommand
         Private ReadOnly _dayViewModel As DayViewModel
