@@ -60,12 +60,6 @@ Public Class Clients
         Public Const COMPANY_COLUMN_NAME As String = "Company"
         Public Const OTHER_COLUMN_NAME As String = "Other"
 
-        Public Shared ReadOnly Property COLUMN_NAMES As IEnumerable(Of String)
-            Get
-                Return {ID_COLUMN_NAME, NAME_COLUMN_NAME, ADDRESS_COLUMN_NAME, CITY_COLUMN_NAME, POSTAL_CODE_COLUMN_NAME, TELEPHONE_COLUMN_NAME, EMAIL_COLUMN_NAME, COMPANY_COLUMN_NAME, OTHER_COLUMN_NAME}
-            End Get
-        End Property
-
         Friend Shared ReadOnly Property PRIMARY_KEY As IEnumerable(Of String)
             Get
                 Return {ID_COLUMN_NAME}

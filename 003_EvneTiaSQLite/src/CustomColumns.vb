@@ -27,12 +27,6 @@ Public Class CustomColumns
 
     Public Class Schema
 
-        Public Shared ReadOnly Property COLUMN_NAMES As IEnumerable(Of String)
-            Get
-                Return {NAME_COLUMN_NAME, TYPE_COLUMN_NAME}
-            End Get
-        End Property
-
         Public Const TABLE_NAME As String = "CustomColumns"
 
         Public Const NAME_COLUMN_NAME As String = "Name"

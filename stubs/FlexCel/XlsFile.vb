@@ -15,13 +15,12 @@ Namespace FlexCel.XlsAdapter
     Public Class XlsFile
 
         Private ReadOnly workbook As XLWorkbook
-        Private ReadOnly allowOverwritingFiles As Boolean
         ' Images by sheet, in index order (index 1 first). A replaced image keeps its index.
         Private ReadOnly imagesBySheet As New Dictionary(Of IXLWorksheet, List(Of IXLPicture))
 
+        ''' <param name="allowOverwritingFiles">Excel.vb always allows it, and Save always overwrites.</param>
         Public Sub New(fileName As String, allowOverwritingFiles As Boolean)
             workbook = New XLWorkbook(fileName)
-            Me.allowOverwritingFiles = allowOverwritingFiles
             ActiveSheet = 1
         End Sub
 
@@ -46,13 +45,12 @@ Namespace FlexCel.XlsAdapter
             End Set
         End Property
 
+        ''' <summary>
+        ''' Excel.vb only sets it to True: the sheet prints on one page.
+        ''' </summary>
         Public WriteOnly Property PrintToFit As Boolean
             Set(value As Boolean)
-                If value Then
-                    Sheet.PageSetup.FitToPages(1, 1)
-                Else
-                    Sheet.PageSetup.AdjustTo(100)
-                End If
+                Sheet.PageSetup.FitToPages(1, 1)
             End Set
         End Property
 
@@ -214,10 +212,9 @@ Namespace FlexCel.XlsAdapter
 #End Region
 
         ''' <summary>
-        ''' Saves as .xlsx. An existing file is overwritten only when the file was opened with allowOverwritingFiles.
+        ''' Saves as .xlsx.
         ''' </summary>
         Public Sub Save(fileName As String)
-            If File.Exists(fileName) AndAlso Not allowOverwritingFiles Then Throw New IOException("The file already exists: " & fileName)
             workbook.SaveAs(fileName)
             ' ClosedXML deletes a deleted picture's image but leaves its anchor in a drawing it loaded from the template,
             ' which breaks the file: such anchors are dropped.

@@ -39,7 +39,7 @@ Namespace LicenseSpring
         ''' Refuses every key, as the server does for a key it does not know.
         ''' </summary>
         Public Function ActivateLicense(licenseID As LicenseID) As ILicense
-            Throw New LicenseNotFoundException("Unknown licence key: " & licenseID.Key)
+            Throw New LicenseNotFoundException("Unknown licence key.")
         End Function
 
         ''' <summary>
@@ -50,14 +50,11 @@ Namespace LicenseSpring
     End Class
 
     Public Class LicenseID
-        Public ReadOnly Property Key As String
-
-        Private Sub New(key As String)
-            Me.Key = key
-        End Sub
-
+        ''' <summary>
+        ''' There is no server to send the key to, so it is not kept.
+        ''' </summary>
         Public Shared Function FromKey(key As String) As LicenseID
-            Return New LicenseID(key)
+            Return New LicenseID()
         End Function
     End Class
 

@@ -8,8 +8,8 @@ Namespace System.Device.Location
 
         Private Const EarthRadiusInMeters As Double = 6376500.0
 
-        Public ReadOnly Property Latitude As Double
-        Public ReadOnly Property Longitude As Double
+        Private ReadOnly Property Latitude As Double
+        Private ReadOnly Property Longitude As Double
 
         Public Sub New(latitude As Double, longitude As Double)
             If latitude < -90 OrElse latitude > 90 Then Throw New ArgumentOutOfRangeException(NameOf(latitude))
