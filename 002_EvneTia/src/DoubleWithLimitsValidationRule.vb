@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Controls
 
 ''' <summary>
 ''' Accepts text that parses as a number between Minimum and Maximum, both included.

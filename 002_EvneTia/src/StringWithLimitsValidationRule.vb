@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Controls
 
 ''' <summary>
 ''' Accepts text of at most MaxLength characters; Nothing counts as empty.
