@@ -188,12 +188,7 @@ Partial Public Class Database
     ''' </summary>
     Public Shared Function SetDayEvents(events As List(Of ValvobexLogEvent)) As Task
         Return WriteMachines(events, Function(e) e.MachineName,
-            Sub(transaction, items)
-                For Each day As Date In items.Select(Function(e) e.TimeStamp.Date).Distinct
-                    DeleteDay(transaction, "LogEvents", day)
-                Next
-                Insert(transaction, "LogEvents", EVENT_COLUMNS, items, AddressOf EventValues)
-            End Sub)
+            Sub(transaction, items) ReplaceDays(transaction, "LogEvents", EVENT_COLUMNS, items, Function(e) e.TimeStamp, AddressOf EventValues))
     End Function
 #End Region
 
@@ -254,12 +249,8 @@ Partial Public Class Database
     ''' </summary>
     Public Shared Function ImportWaypoints(waypoints As List(Of ValvobexLogWaypoint)) As Task
         Return WriteMachines(waypoints, Function(w) w.MachineName,
-            Sub(transaction, items)
-                For Each day As Date In items.Select(Function(w) w.TimeStamp.Date).Distinct
-                    DeleteDay(transaction, "Waypoints", day)
-                Next
-                Insert(transaction, "Waypoints", WAYPOINT_COLUMNS, items, Function(w) {w.MachineID, w.MachineName, w.TimeStamp, w.XCoord, w.YCoord, w.Label, w.Color})
-            End Sub)
+            Sub(transaction, items) ReplaceDays(transaction, "Waypoints", WAYPOINT_COLUMNS, items, Function(w) w.TimeStamp,
+                                                Function(w) {w.MachineID, w.MachineName, w.TimeStamp, w.XCoord, w.YCoord, w.Label, w.Color}))
     End Function
 #End Region
 
@@ -442,6 +433,13 @@ Partial Public Class Database
         For Each item In items
             Execute(transaction, $"INSERT OR REPLACE INTO {tableName} ({columns}) VALUES ({parameters});", values(item))
         Next
+    End Sub
+
+    Private Shared Sub ReplaceDays(Of T)(transaction As SQLiteTransaction, tableName As String, columns As String, items As List(Of T), timeStamp As Func(Of T, Date), values As Func(Of T, Object()))
+        For Each day As Date In items.Select(Function(item) timeStamp(item).Date).Distinct
+            DeleteDay(transaction, tableName, day)
+        Next
+        Insert(transaction, tableName, columns, items, values)
     End Sub
 
     Private Shared Sub DeleteDay(transaction As SQLiteTransaction, tableName As String, day As Date, Optional timeColumnName As String = "TimeStamp")
