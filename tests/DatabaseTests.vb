@@ -9,25 +9,11 @@ Imports Xunit
 ''' </summary>
 <Collection("Database")>
 Public Class DatabaseTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Inherits ProjectTests
 
     Public Sub New()
-        Directory.CreateDirectory(_folder)
-        Database.DatabasePath = NewProject("config.smfdata")
+        MyBase.New("Culvert", "Road", "Ditch", "Grader", "Transport")
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Database.DatabasePath = Nothing
-        Directory.Delete(_folder, True)
-    End Sub
-
-    Private Function NewProject(fileName As String) As String
-        Dim databasePath = Path.Combine(_folder, fileName)
-        Database.CreateNewDatabase(databasePath, New List(Of String) From {"Culvert", "Road", "Ditch", "Grader", "Transport"})
-        Return databasePath
-    End Function
 
     Private Shared Sub Execute(databasePath As String, sql As String)
         Using connection As New SQLiteConnection($"Data Source={databasePath}"), cmd As New SQLiteCommand(sql, connection)
@@ -189,7 +175,8 @@ Public Class DatabaseTests
         Await Database.Supervisors.Add(New Supervisor(1, "Here", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         Await Database.ImportedFiles.Add(New ImportedFile("kept.gsflogdb", 1))
         Dim projectPath = Database.DatabasePath
-        Database.DatabasePath = NewProject("other.smfdata")
+        Database.DatabasePath = Path.Combine(_folder, "other.smfdata")
+        Database.CreateNewDatabase(Database.DatabasePath, New List(Of String))
         Await Database.Supervisors.Add(New Supervisor(2, "There", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         Await Database.Worksites.Add(New Worksite("Site", "South", New Supervisor(2, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)))
         Await Database.EventsProfiles.Add(New ListProfile("P", {"Road"}.ToList))
