@@ -9,7 +9,8 @@ Imports Settings = PrisaVio.My.MySettings
 
 ''' <summary>
 ''' The cloud profiles window's job beneath its view model (which holds a Window, so it does not load here): the calls
-''' CloudProfilesViewModel's Upload and Download commands make, in their order, between Listes and the *Profiles tables.
+''' CloudProfilesViewModel's Upload, Download and cloud Delete commands make, in their order, between Listes and the
+''' *Profiles tables.
 ''' </summary>
 <Collection("Database")>
 Public Class CloudProfilesTests
@@ -33,7 +34,7 @@ Public Class CloudProfilesTests
     End Sub
 
     <Fact>
-    Public Async Function EventProfile_UploadedThenDownloaded_AddsOnlyNewEventsAndReplacesTheSameNamedProfile() As Task
+    Public Async Function EventProfile_UploadedDownloadedAndDeleted_AddsOnlyNewEventsAndReplacesTheSameNamedProfile() As Task
         ' Upload: the profile is exported to a temporary folder, whose files go to Listes.
         Dim upload = Directory.CreateDirectory(Path.Combine(_data, "up")).FullName
         ListProfile.ExportEvents(upload, New ListProfile("Day", {"road ", "Grading"}.ToList))
@@ -58,5 +59,8 @@ Public Class CloudProfilesTests
         Assert.Null((Await Database.Events.Query).Single(Function(e) e.Name = "Grading").IsPaid)
         Dim profile = (Await Database.EventsProfiles.Query).Single
         Assert.Equal({"Day", "road ", "Grading"}, {profile.Name}.Concat(profile.Values))
+
+        Await FTPManager.DeleteFilesOnFtp({cloudItem.Name}.ToList, "Listes")
+        Assert.Empty(Await FTPManager.GetFilesOnFtp("Listes"))
     End Function
 End Class

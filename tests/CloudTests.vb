@@ -144,19 +144,6 @@ Public Class CloudTests
     End Function
 
     <Fact>
-    Public Async Function ListProfiles_UploadListDownloadAndDeleteInListes() As Task
-        ListProfile.ExportOperators(_data, New ListProfile("North", {"Ann", "Bob"}.ToList))
-        Await FTPManager.UploadFile(Path.Combine(_data, "operateur_North.list"), FTPManager.LIST_PROFILES_FOLDER_NAME, Nothing, Nothing)
-        Assert.Equal({"operateur_North.list"}, (Await FTPManager.GetFilesOnFtp("Listes")).Select(Function(f) f.Name))
-
-        Dim localPath = Await FTPManager.DownloadFile("Listes/operateur_North.list", FTPManager.GetFtpDownloadPath(), Nothing, CancellationToken.None)
-        Assert.Equal({"Ann", "Bob"}, ListProfile.GetValues(localPath))
-
-        Await FTPManager.DeleteFilesOnFtp({"operateur_North.list"}.ToList, "Listes")
-        Assert.Empty(Await FTPManager.GetFilesOnFtp("Listes"))
-    End Function
-
-    <Fact>
     Public Async Function LogFiles_AreThoseOfTheActiveMachines() As Task
         For Each name In {"2024_05_14_Grader 12_G12.gsflogdb", "2024_05_13_Grader 12_G12_waypoint.geogsf", "2024_05_13_Truck 9_X9.gsflogdb", "notes.txt"}
             MakeCloudFile(name)
