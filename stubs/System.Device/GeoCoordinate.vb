@@ -1,6 +1,6 @@
 ' Stand-in for System.Device.Location.GeoCoordinate of the .NET Framework's System.Device.dll, which Mono lacks.
 ' Only the members EvneTia calls: the constructor (latitude, longitude) and GetDistanceTo, a great-circle
-' distance in metres (haversine, mean earth radius).
+' distance in metres (haversine, on a sphere of radius 6 376 500 m).
 
 Namespace System.Device.Location
 
