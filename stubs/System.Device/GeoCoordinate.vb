@@ -1,6 +1,6 @@
 ' Stand-in for System.Device.Location.GeoCoordinate of the .NET Framework's System.Device.dll, which Mono lacks.
 ' Only the members EvneTia calls: the constructor (latitude, longitude) and GetDistanceTo, a great-circle
-' distance in metres (haversine, mean earth radius).
+' distance in metres (haversine, on a sphere of radius 6 376 500 m).
 
 Namespace System.Device.Location
 
@@ -8,8 +8,8 @@ Namespace System.Device.Location
 
         Private Const EarthRadiusInMeters As Double = 6376500.0
 
-        Public ReadOnly Property Latitude As Double
-        Public ReadOnly Property Longitude As Double
+        Private ReadOnly Property Latitude As Double
+        Private ReadOnly Property Longitude As Double
 
         Public Sub New(latitude As Double, longitude As Double)
             If latitude < -90 OrElse latitude > 90 Then Throw New ArgumentOutOfRangeException(NameOf(latitude))
