@@ -55,8 +55,8 @@ Namespace Management
             End Get
         End Property
 
-        Public ReadOnly Property LocalText As String = "Profils locaux"
-        Public ReadOnly Property CloudText As String = "Profils infonuagiques"
+        Public ReadOnly Property LocalText As String = My.Resources.LocalProfiles
+        Public ReadOnly Property CloudText As String = My.Resources.CloudProfiles
 
         ''' <summary>
         ''' Raises PropertyChanged only when a new list is assigned. The commands depend on this to

@@ -209,6 +209,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Cloud profiles.
+        '''</summary>
+        Public ReadOnly Property CloudProfiles() As String
+            Get
+                Return ResourceManager.GetString("CloudProfiles", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to The format of the cloud settings file is invalid..
         '''</summary>
         Public ReadOnly Property CloudSettingsFileFormatIsInvalid() As String
@@ -790,6 +799,15 @@ Namespace My.Resources
         Public ReadOnly Property LesListesSuivantesVontÊtreÉcraséesSurLeCloudContinuer() As String
             Get
                 Return ResourceManager.GetString("LesListesSuivantesVontÊtreÉcraséesSurLeCloudContinuer", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to Local profiles.
+        '''</summary>
+        Public ReadOnly Property LocalProfiles() As String
+            Get
+                Return ResourceManager.GetString("LocalProfiles", resourceCulture)
             End Get
         End Property
         
