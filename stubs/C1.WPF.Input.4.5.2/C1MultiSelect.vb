@@ -2,9 +2,6 @@
 ' ticked. A plain control: it holds its items, the ticked ones and whether its list is open.
 
 Imports System.Collections.ObjectModel
-Imports System.Windows.Markup
-
-<Assembly: XmlnsDefinition("http://schemas.componentone.com/winfx/2006/xaml/input", "C1.WPF.Input")>
 
 Namespace C1.WPF.Input
 
