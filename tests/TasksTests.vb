@@ -1,17 +1,13 @@
 Imports System.IO
 Imports EvneTia
 Imports EvneTia.SQLite
-Imports NetTopologySuite.Features
-Imports NetTopologySuite.Geometries
-Imports NetTopologySuite.Geometries.Implementation
-Imports NetTopologySuite.IO.Esri
 Imports PrisaVio.Config
 Imports Xunit
 Imports Settings = PrisaVio.My.MySettings
 
 ''' <summary>
-''' PrisaVio's import, settings, time-zone, update and shapefile jobs. The import and the shapefile export are
-''' ProcessingTasks, whose types do not load without WPF, so their tests make the calls those tasks make.
+''' PrisaVio's import, settings, time-zone and update jobs. The import is a ProcessingTask, whose type does not load
+''' without WPF, so its tests make the calls that task makes.
 ''' </summary>
 <Collection("Database")>
 Public Class TasksTests
@@ -108,28 +104,5 @@ Public Class TasksTests
         Settings.Default.UpdateLocation = ""
         Assert.False((Await PrisaVio.UpdateManager.GetAvailableUpdate()).HasValue)
     End Function
-
-    ''' <summary>
-    ''' As ExportValvobexLogLinesToShapefile writes it: a point per line with coordinates, the path given without its
-    ''' extension, field names of at most 10 characters where SanitizeName has put "?" for the accented letters.
-    ''' </summary>
-    <Fact>
-    Public Sub Shapefile_PointsWrittenFromLinesAreReadBack()
-        Dim lines = ValvobexLogParser.ParseLogDBFile(LogFile("points.gsflogdb", TestLogFiles.Run("Grader 12", "G12", Day1.AddHours(13), 2, "Road")), TestLogFiles.TimeZone, New List(Of DbMachine)).Single.Lines
-        Dim features = lines.Select(Function(line)
-                                        Dim seq As CoordinateSequence = CoordinateArraySequenceFactory.Instance.Create(1, 2)
-                                        seq.SetOrdinate(0, Ordinate.X, line.XCoord.Value)
-                                        seq.SetOrdinate(0, Ordinate.Y, line.YCoord.Value)
-                                        Return New Feature(New Point(seq, GeometryFactory.Default), New AttributesTable(New Dictionary(Of String, Object) From {
-                                            {"Machine", line.MachineName}, {"X_coord", line.XCoord.Value}, {"Time_", line.TimeStamp.ToString("yyyy MM dd HH:mm:ss")},
-                                            {"ShakePct", line.ShakePercent}, {"?v?nement", "Road"}}))
-                                    End Function)
-
-        Shapefile.WriteAllFeatures(features, Path.Combine(_folder, "points"))
-
-        Dim read = Shapefile.ReadAllFeatures(Path.Combine(_folder, "points.shp"))
-        Assert.Equal(lines.Select(Function(l) (l.XCoord.Value, l.YCoord.Value)), read.Select(Function(f) (f.Geometry.Coordinate.X, f.Geometry.Coordinate.Y)))
-        Assert.Equal({"Grader 12", "2024 05 13 08:00:00", "Road"}, {read(0).Attributes("Machine"), read(0).Attributes("Time_"), read(0).Attributes("?v?nement")})
-    End Sub
 
 End Class
