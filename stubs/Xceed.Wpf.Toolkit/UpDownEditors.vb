@@ -1,5 +1,6 @@
 ' Stand-in for the up-down editors of Xceed's Xceed.Wpf.Toolkit.dll: IntegerUpDown, DoubleUpDown, TimeSpanUpDown,
-' DateTimeUpDown, DateTimePicker, their enumerations and SpinEventArgs. Plain controls holding their values.
+' DateTimeUpDown, DateTimePicker, their enumerations and SpinEventArgs. Text boxes on UpDownBase: each says how its value
+' steps; a date and time steps by the minute, and a long time typed keeps the date of the value.
 
 Imports Xceed.Wpf.Toolkit.Primitives
 
@@ -25,6 +26,11 @@ Namespace Xceed.Wpf.Toolkit
 
     Public Class IntegerUpDown
         Inherits UpDownBase(Of Integer?)
+
+        Protected Overrides Function Spin(value As Integer?, steps As Integer) As Integer?
+            Return If(value, 0) + steps
+        End Function
+
     End Class
 
     Public Class DoubleUpDown
@@ -41,6 +47,10 @@ Namespace Xceed.Wpf.Toolkit
             End Set
         End Property
 
+        Protected Overrides Function Spin(value As Double?, steps As Integer) As Double?
+            Return If(value, 0) + steps * If(Increment, 1)
+        End Function
+
     End Class
 
     Public Class TimeSpanUpDown
@@ -50,12 +60,17 @@ Namespace Xceed.Wpf.Toolkit
         ''' The part of the time the spinner changes.
         ''' </summary>
         Public Property CurrentDateTimePart As DateTimePart
+
+        Protected Overrides Function Spin(value As TimeSpan?, steps As Integer) As TimeSpan?
+            Return If(value, TimeSpan.Zero) + TimeSpan.FromMinutes(steps)
+        End Function
+
     End Class
 
     Public Class DateTimeUpDown
         Inherits UpDownBase(Of Date?)
 
-        Public Shared ReadOnly FormatProperty As DependencyProperty = DependencyProperty.Register("Format", GetType(DateTimeFormat), GetType(DateTimeUpDown))
+        Public Shared ReadOnly FormatProperty As DependencyProperty = DependencyProperty.Register("Format", GetType(DateTimeFormat), GetType(DateTimeUpDown), New PropertyMetadata(AddressOf OnShownValueChanged))
 
         Public Property Format As DateTimeFormat
             Get
@@ -65,6 +80,20 @@ Namespace Xceed.Wpf.Toolkit
                 SetValue(FormatProperty, value)
             End Set
         End Property
+
+        Protected Overrides Function GetFormat() As String
+            Return If(Format = DateTimeFormat.LongTime, "T", FormatString)
+        End Function
+
+        Protected Overrides Function ParseText(text As String) As Date?
+            Dim typed = MyBase.ParseText(text)
+            If Format = DateTimeFormat.LongTime AndAlso typed.HasValue AndAlso Value.HasValue Then Return Value.Value.Date + typed.Value.TimeOfDay
+            Return typed
+        End Function
+
+        Protected Overrides Function Spin(value As Date?, steps As Integer) As Date?
+            Return If(value, Date.Now).AddMinutes(steps)
+        End Function
 
     End Class
 
