@@ -1,7 +1,12 @@
 ' Stand-in for ComponentOne's C1.WPF.DataGrid.C1DataGrid (C1.WPF.DataGrid.4.5.2.dll), its selection, viewport and event
-' arguments. A plain control: it holds what the program sets and reads, and draws, scrolls and selects nothing itself.
+' arguments. WPF's own DataGrid: it shows a row per item of ItemsSource, selects rows (extended selection) and lets the
+' cells of columns that are not read-only be edited. C1's members map onto it: Columns holds the C1 columns, which are WPF
+' columns; Rows holds one DataGridRow per shown item; Selection and SelectedItems follow and set WPF's selection; the
+' selection, column-reorder and column-generation events are raised with C1's arguments. Group rows, BottomRows and the
+' Viewport offsets have no counterpart in WPF's grid: they hold what the program sets.
 
 Imports System.Collections.ObjectModel
+Imports System.Collections.Specialized
 
 Namespace C1.WPF.DataGrid
 
@@ -17,30 +22,21 @@ Namespace C1.WPF.DataGrid
     End Enum
 
     Public Class C1DataGrid
-        Inherits Control
+        Inherits System.Windows.Controls.DataGrid
 
-        Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = DependencyProperty.Register("ItemsSource", GetType(IEnumerable), GetType(C1DataGrid))
-        Public Shared ReadOnly AutoGenerateColumnsProperty As DependencyProperty = DependencyProperty.Register("AutoGenerateColumns", GetType(Boolean), GetType(C1DataGrid), New PropertyMetadata(True))
-        Public Shared ReadOnly CanUserAddRowsProperty As DependencyProperty = DependencyProperty.Register("CanUserAddRows", GetType(Boolean), GetType(C1DataGrid))
-        Public Shared ReadOnly CanUserDeleteProperty As DependencyProperty = DependencyProperty.Register("CanUserDelete", GetType(Boolean), GetType(C1DataGrid))
-        Public Shared ReadOnly CanUserEditRowsProperty As DependencyProperty = DependencyProperty.Register("CanUserEditRows", GetType(Boolean), GetType(C1DataGrid))
-        Public Shared ReadOnly HeadersVisibilityProperty As DependencyProperty = DependencyProperty.Register("HeadersVisibility", GetType(DataGridHeadersVisibility), GetType(C1DataGrid))
-        Public Shared ReadOnly SelectionModeProperty As DependencyProperty = DependencyProperty.Register("SelectionMode", GetType(DataGridSelectionMode), GetType(C1DataGrid))
-        Public Shared ReadOnly AllowDraggingProperty As DependencyProperty = DependencyProperty.Register("AllowDragging", GetType(DataGridAllowDragging), GetType(C1DataGrid))
-        Public Shared ReadOnly ClipboardCopyModeProperty As DependencyProperty = DependencyProperty.Register("ClipboardCopyMode", GetType(DataGridClipboardCopyMode), GetType(C1DataGrid))
-        Public Shared ReadOnly FrozenColumnCountProperty As DependencyProperty = DependencyProperty.Register("FrozenColumnCount", GetType(Integer), GetType(C1DataGrid))
-        Public Shared ReadOnly ShowColumnFootersProperty As DependencyProperty = DependencyProperty.Register("ShowColumnFooters", GetType(Boolean), GetType(C1DataGrid))
-        Public Shared ReadOnly ShowRowFootersProperty As DependencyProperty = DependencyProperty.Register("ShowRowFooters", GetType(Boolean), GetType(C1DataGrid))
-        Public Shared ReadOnly GridLinesVisibilityProperty As DependencyProperty = DependencyProperty.Register("GridLinesVisibility", GetType(DataGridGridLinesVisibility), GetType(C1DataGrid))
+        ''' <summary>
+        ''' C1's selection modes; each one selects rows as WPF's Extended mode does.
+        ''' </summary>
+        Public Shared Shadows ReadOnly SelectionModeProperty As DependencyProperty = DependencyProperty.Register("SelectionMode", GetType(DataGridSelectionMode), GetType(C1DataGrid))
 
         Public Event SelectionChanging As EventHandler(Of DataGridSelectionChangedEventArgs)
-        Public Event SelectionChanged As EventHandler(Of DataGridSelectionChangedEventArgs)
-        Public Event ColumnReordered As EventHandler(Of DataGridColumnEventArgs)
-        Public Event AutoGeneratingColumn As EventHandler(Of DataGridAutoGeneratingColumnEventArgs)
+        Public Shadows Event SelectionChanged As EventHandler(Of DataGridSelectionChangedEventArgs)
+        Public Shadows Event ColumnReordered As EventHandler(Of DataGridColumnEventArgs)
+        Public Shadows Event AutoGeneratingColumn As EventHandler(Of DataGridAutoGeneratingColumnEventArgs)
 
-        Public ReadOnly Property Columns As New ObservableCollection(Of DataGridColumn)
+        Public Shadows ReadOnly Property Columns As New ObservableCollection(Of DataGridColumn)
         Public ReadOnly Property Rows As New DataGridRowCollection()
-        Public ReadOnly Property Selection As New DataGridSelection()
+        Public ReadOnly Property Selection As DataGridSelection
         Public ReadOnly Property Viewport As New DataGridViewport()
 
         ''' <summary>
@@ -49,66 +45,23 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property BottomRows As New DataGridRowCollection()
 
         ''' <summary>
-        ''' Styles of the data rows' and the group rows' presenters.
+        ''' Style of the group rows' presenters.
         ''' </summary>
-        Public Property RowStyle As Style
         Public Property GroupRowStyle As Style
+        Public Property AllowDragging As DataGridAllowDragging
+        Public Property ShowColumnFooters As Boolean
+        Public Property ShowRowFooters As Boolean
 
-        Public Property ItemsSource As IEnumerable
-            Get
-                Return CType(GetValue(ItemsSourceProperty), IEnumerable)
-            End Get
-            Set(value As IEnumerable)
-                SetValue(ItemsSourceProperty, value)
-            End Set
-        End Property
+        Public Sub New()
+            _Selection = New DataGridSelection(Me)
+            ' As the stand-in had them: no row for a new item, and no row deleted by the Delete key.
+            CanUserAddRows = False
+            CanUserDeleteRows = False
+            AddHandler Columns.CollectionChanged, AddressOf Columns_CollectionChanged
+            AddHandler MyBase.Columns.CollectionChanged, AddressOf Columns_CollectionChanged
+        End Sub
 
-        Public Property AutoGenerateColumns As Boolean
-            Get
-                Return CBool(GetValue(AutoGenerateColumnsProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(AutoGenerateColumnsProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserAddRows As Boolean
-            Get
-                Return CBool(GetValue(CanUserAddRowsProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserAddRowsProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserDelete As Boolean
-            Get
-                Return CBool(GetValue(CanUserDeleteProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserDeleteProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserEditRows As Boolean
-            Get
-                Return CBool(GetValue(CanUserEditRowsProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserEditRowsProperty, value)
-            End Set
-        End Property
-
-        Public Property HeadersVisibility As DataGridHeadersVisibility
-            Get
-                Return CType(GetValue(HeadersVisibilityProperty), DataGridHeadersVisibility)
-            End Get
-            Set(value As DataGridHeadersVisibility)
-                SetValue(HeadersVisibilityProperty, value)
-            End Set
-        End Property
-
-        Public Property SelectionMode As DataGridSelectionMode
+        Public Shadows Property SelectionMode As DataGridSelectionMode
             Get
                 Return CType(GetValue(SelectionModeProperty), DataGridSelectionMode)
             End Get
@@ -117,112 +70,129 @@ Namespace C1.WPF.DataGrid
             End Set
         End Property
 
-        Public Property AllowDragging As DataGridAllowDragging
+        Public Property CanUserEditRows As Boolean
             Get
-                Return CType(GetValue(AllowDraggingProperty), DataGridAllowDragging)
-            End Get
-            Set(value As DataGridAllowDragging)
-                SetValue(AllowDraggingProperty, value)
-            End Set
-        End Property
-
-        Public Property ClipboardCopyMode As DataGridClipboardCopyMode
-            Get
-                Return CType(GetValue(ClipboardCopyModeProperty), DataGridClipboardCopyMode)
-            End Get
-            Set(value As DataGridClipboardCopyMode)
-                SetValue(ClipboardCopyModeProperty, value)
-            End Set
-        End Property
-
-        Public Property FrozenColumnCount As Integer
-            Get
-                Return CInt(GetValue(FrozenColumnCountProperty))
-            End Get
-            Set(value As Integer)
-                SetValue(FrozenColumnCountProperty, value)
-            End Set
-        End Property
-
-        Public Property ShowColumnFooters As Boolean
-            Get
-                Return CBool(GetValue(ShowColumnFootersProperty))
+                Return Not IsReadOnly
             End Get
             Set(value As Boolean)
-                SetValue(ShowColumnFootersProperty, value)
+                IsReadOnly = Not value
             End Set
         End Property
 
-        Public Property ShowRowFooters As Boolean
+        Public Property CanUserDelete As Boolean
             Get
-                Return CBool(GetValue(ShowRowFootersProperty))
+                Return CanUserDeleteRows
             End Get
             Set(value As Boolean)
-                SetValue(ShowRowFootersProperty, value)
-            End Set
-        End Property
-
-        Public Property GridLinesVisibility As DataGridGridLinesVisibility
-            Get
-                Return CType(GetValue(GridLinesVisibilityProperty), DataGridGridLinesVisibility)
-            End Get
-            Set(value As DataGridGridLinesVisibility)
-                SetValue(GridLinesVisibilityProperty, value)
+                CanUserDeleteRows = value
             End Set
         End Property
 
         ''' <summary>
-        ''' The data items of the selected rows.
+        ''' The data items of the selected rows, in row order.
         ''' </summary>
-        Public ReadOnly Property SelectedItems As IList(Of Object)
+        Public Shadows ReadOnly Property SelectedItems As IList(Of Object)
             Get
                 Return Selection.SelectedRows.Select(Function(row) row.DataItem).ToList()
             End Get
         End Property
 
-        Public ReadOnly Property SelectedItem As Object
-            Get
-                Return SelectedItems.FirstOrDefault()
-            End Get
-        End Property
+        ''' <summary>
+        ''' Keeps Columns and the shown columns the same: a C1 column added to or removed from either one is added to or
+        ''' removed from the other, so the columns of the XAML and the program show, and the generated ones join Columns.
+        ''' </summary>
+        Private Sub Columns_CollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+            Dim other As IList = If(sender Is Columns, MyBase.Columns, Columns)
+            For Each column In If(e.OldItems, New List(Of Object))
+                other.Remove(column)
+            Next
+            For Each column In If(e.NewItems, New List(Of Object))
+                If TypeOf column Is DataGridColumn AndAlso Not other.Contains(column) Then other.Add(column)
+            Next
+        End Sub
+
+        Protected Overrides Function GetContainerForItemOverride() As DependencyObject
+            Return New DataGridRowPresenter()
+        End Function
 
         ''' <summary>
-        ''' The stand-in draws no rows, so there is nothing to scroll to.
+        ''' Rows are made again once the grid has taken the change, so the selection it drops on the way is still reported
+        ''' with the rows as they stood.
         ''' </summary>
-        Public Sub ScrollIntoView(item As Object, column As DataGridColumn)
+        Protected Overrides Sub OnItemsChanged(e As NotifyCollectionChangedEventArgs)
+            MyBase.OnItemsChanged(e)
+            Rows.Reset(Items.Cast(Of Object)().Where(Function(item) item IsNot CollectionView.NewItemPlaceholder).Select(Function(item, index) New DataGridRow(Me, item, index)))
+        End Sub
+
+        Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
+            MyBase.OnSelectionChanged(e)
+            Dim removed As New DataGridCellsRange()
+            removed.Rows.AddRange(e.RemovedItems.Cast(Of Object)().Select(Function(item) Rows(item)).Where(Function(row) row IsNot Nothing))
+            Dim args As New DataGridSelectionChangedEventArgs()
+            args.RemovedRanges.Add(removed)
+            RaiseEvent SelectionChanging(Me, args)
+            RaiseEvent SelectionChanged(Me, args)
+        End Sub
+
+        Protected Overrides Sub OnColumnReordered(e As System.Windows.Controls.DataGridColumnEventArgs)
+            MyBase.OnColumnReordered(e)
+            RaiseEvent ColumnReordered(Me, New DataGridColumnEventArgs(TryCast(e.Column, DataGridColumn)))
         End Sub
 
         ''' <summary>
-        ''' The stand-in has no cell editors, so there is no pending edit to commit.
+        ''' A generated column is a C1 column, a check box column for a Boolean property and a text column otherwise, named
+        ''' after the property; the program's handler sees it before it is shown.
         ''' </summary>
-        Public Sub CommitEdit()
+        Protected Overrides Sub OnAutoGeneratingColumn(e As System.Windows.Controls.DataGridAutoGeneratingColumnEventArgs)
+            Dim column As DataGridBoundColumn = If(e.PropertyType Is GetType(Boolean), New DataGridCheckBoxColumn(), New DataGridTextColumn())
+            column.Name = e.PropertyName
+            column.Header = e.Column.Header
+            column.Binding = If(TryCast(TryCast(e.Column, System.Windows.Controls.DataGridBoundColumn)?.Binding, Binding), New Binding(e.PropertyName))
+            RaiseEvent AutoGeneratingColumn(Me, New DataGridAutoGeneratingColumnEventArgs(column))
+            e.Column = column
+            MyBase.OnAutoGeneratingColumn(e)
         End Sub
 
     End Class
 
     ''' <summary>
-    ''' The selected rows of a C1DataGrid.
+    ''' The selected rows of a C1DataGrid: the rows of the items WPF's grid has selected.
     ''' </summary>
     Public Class DataGridSelection
 
-        Private ReadOnly _selectedRows As New List(Of DataGridRow)
+        Private ReadOnly _dataGrid As C1DataGrid
 
+        Friend Sub New(dataGrid As C1DataGrid)
+            _dataGrid = dataGrid
+        End Sub
+
+        Private ReadOnly Property SelectedItems As IList
+            Get
+                Return CType(_dataGrid, System.Windows.Controls.DataGrid).SelectedItems
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The selected rows, in row order.
+        ''' </summary>
         Public ReadOnly Property SelectedRows As IList(Of DataGridRow)
             Get
-                Return _selectedRows
+                Return _dataGrid.Rows.Where(Function(row) SelectedItems.Contains(row.DataItem)).ToList()
             End Get
         End Property
 
         Public Sub Clear()
-            _selectedRows.Clear()
+            _dataGrid.UnselectAll()
         End Sub
 
         ''' <summary>
-        ''' Selects the range from startRow to endRow. The stand-in lays out no rows in between, so it keeps the two ends.
+        ''' Selects the rows from startRow to endRow, both included.
         ''' </summary>
         Public Sub Add(startRow As DataGridRow, endRow As DataGridRow)
-            _selectedRows.Add(startRow)
-            If endRow IsNot startRow Then _selectedRows.Add(endRow)
+            For index = Math.Min(startRow.Index, endRow.Index) To Math.Max(startRow.Index, endRow.Index)
+                Dim item = _dataGrid.Rows(index).DataItem
+                If Not SelectedItems.Contains(item) Then SelectedItems.Add(item)
+            Next
         End Sub
 
     End Class

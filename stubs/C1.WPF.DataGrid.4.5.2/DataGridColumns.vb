@@ -1,44 +1,38 @@
 ' Stand-in for ComponentOne's C1.WPF.DataGrid columns (C1.WPF.DataGrid.4.5.2.dll): DataGridColumn, DataGridBoundColumn,
-' DataGridTextColumn, DataGridNumericColumn, DataGridCheckBoxColumn and DataGridLength. The columns hold what the XAML and
-' the program set; the stand-in grid creates no cells from them.
+' DataGridTextColumn, DataGridNumericColumn, DataGridCheckBoxColumn and DataGridLength. Each column is a WPF DataGrid
+' column: its cells show what CreateCellContent makes and BindCellContent fills for the cell's row (a text column a
+' TextBlock showing its Binding, a check box column a tick bound both ways), and its Width in C1's type sets WPF's.
 
 Imports System.ComponentModel
 Imports System.Globalization
+Imports System.Windows.Controls.Primitives
 
 Namespace C1.WPF.DataGrid
 
     Public MustInherit Class DataGridColumn
-        Inherits DependencyObject
+        Inherits System.Windows.Controls.DataGridColumn
 
-        Public Shared ReadOnly HeaderProperty As DependencyProperty = DependencyProperty.Register("Header", GetType(Object), GetType(DataGridColumn))
-        Public Shared ReadOnly WidthProperty As DependencyProperty = DependencyProperty.Register("Width", GetType(DataGridLength), GetType(DataGridColumn))
+        Public Shared Shadows ReadOnly WidthProperty As DependencyProperty = DependencyProperty.Register("Width", GetType(DataGridLength), GetType(DataGridColumn), New PropertyMetadata(AddressOf OnWidthChanged))
         Public Shared ReadOnly HorizontalAlignmentProperty As DependencyProperty = DependencyProperty.Register("HorizontalAlignment", GetType(HorizontalAlignment), GetType(DataGridColumn))
         Public Shared ReadOnly VerticalAlignmentProperty As DependencyProperty = DependencyProperty.Register("VerticalAlignment", GetType(VerticalAlignment), GetType(DataGridColumn))
         Public Shared ReadOnly HorizontalContentAlignmentProperty As DependencyProperty = DependencyProperty.Register("HorizontalContentAlignment", GetType(HorizontalAlignment), GetType(DataGridColumn))
         Public Shared ReadOnly VerticalContentAlignmentProperty As DependencyProperty = DependencyProperty.Register("VerticalContentAlignment", GetType(VerticalAlignment), GetType(DataGridColumn))
-        Public Shared ReadOnly IsReadOnlyProperty As DependencyProperty = DependencyProperty.Register("IsReadOnly", GetType(Boolean), GetType(DataGridColumn))
-        Public Shared ReadOnly CanUserSortProperty As DependencyProperty = DependencyProperty.Register("CanUserSort", GetType(Boolean), GetType(DataGridColumn))
-        Public Shared ReadOnly CanUserReorderProperty As DependencyProperty = DependencyProperty.Register("CanUserReorder", GetType(Boolean), GetType(DataGridColumn))
-        Public Shared ReadOnly CanUserResizeProperty As DependencyProperty = DependencyProperty.Register("CanUserResize", GetType(Boolean), GetType(DataGridColumn))
-        Public Shared ReadOnly SortMemberPathProperty As DependencyProperty = DependencyProperty.Register("SortMemberPath", GetType(String), GetType(DataGridColumn))
 
         Public Property Name As String
         Public Property Tag As Object
-        Public Property DisplayIndex As Integer
         Public Property CanUserFilter As Boolean
-        Public ReadOnly Property Index As Integer
         Public ReadOnly Property HeaderPresenter As DataGridColumnHeaderPresenter
 
-        Public Property Header As Object
+        ''' <summary>
+        ''' The column's place in its grid's Columns, or -1 outside a grid.
+        ''' </summary>
+        Public ReadOnly Property Index As Integer
             Get
-                Return GetValue(HeaderProperty)
+                Return If(TryCast(DataGridOwner, C1DataGrid)?.Columns.IndexOf(Me), -1)
             End Get
-            Set(value As Object)
-                SetValue(HeaderProperty, value)
-            End Set
         End Property
 
-        Public Property Width As DataGridLength
+        Public Shadows Property Width As DataGridLength
             Get
                 Return CType(GetValue(WidthProperty), DataGridLength)
             End Get
@@ -46,6 +40,11 @@ Namespace C1.WPF.DataGrid
                 SetValue(WidthProperty, value)
             End Set
         End Property
+
+        Private Shared Sub OnWidthChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+            Dim width = CType(e.NewValue, DataGridLength)
+            CType(d, System.Windows.Controls.DataGridColumn).Width = New System.Windows.Controls.DataGridLength(width.Value, If(width.Type = GridUnitType.Star, DataGridLengthUnitType.Star, CType(width.Type, DataGridLengthUnitType)))
+        End Sub
 
         Public Property HorizontalAlignment As HorizontalAlignment
             Get
@@ -83,60 +82,15 @@ Namespace C1.WPF.DataGrid
             End Set
         End Property
 
-        Public Property IsReadOnly As Boolean
-            Get
-                Return CBool(GetValue(IsReadOnlyProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(IsReadOnlyProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserSort As Boolean
-            Get
-                Return CBool(GetValue(CanUserSortProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserSortProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserReorder As Boolean
-            Get
-                Return CBool(GetValue(CanUserReorderProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserReorderProperty, value)
-            End Set
-        End Property
-
-        Public Property CanUserResize As Boolean
-            Get
-                Return CBool(GetValue(CanUserResizeProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(CanUserResizeProperty, value)
-            End Set
-        End Property
-
-        Public Property SortMemberPath As String
-            Get
-                Return CStr(GetValue(SortMemberPathProperty))
-            End Get
-            Set(value As String)
-                SetValue(SortMemberPathProperty, value)
-            End Set
-        End Property
-
         ''' <summary>
-        ''' The element a cell of this column shows; the stand-in makes none.
+        ''' The element a cell of this column shows; the base column makes none.
         ''' </summary>
         Public Overridable Function CreateCellContent(row As DataGridRow) As FrameworkElement
             Return Nothing
         End Function
 
         ''' <summary>
-        ''' Binds a cell's element to its row; the stand-in has no cells to bind.
+        ''' Binds a cell's element to its row.
         ''' </summary>
         Public Overridable Sub BindCellContent(cellContent As FrameworkElement, row As DataGridRow)
         End Sub
@@ -146,6 +100,24 @@ Namespace C1.WPF.DataGrid
         ''' </summary>
         Public Overridable Function GetCellContentRecyclingKey(row As DataGridRow) As Object
             Return [GetType]()
+        End Function
+
+        ''' <summary>
+        ''' A cell shows the element CreateCellContent makes for the item's row, bound by BindCellContent, in a
+        ''' DataGridCellPresenter that names the column.
+        ''' </summary>
+        Protected Overrides Function GenerateElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
+            Dim row = If(TryCast(DataGridOwner, C1DataGrid)?.Rows(dataItem), New DataGridRow(Nothing, dataItem, -1))
+            Dim content = CreateCellContent(row)
+            If content IsNot Nothing Then BindCellContent(content, row)
+            Return New DataGridCellPresenter(Me, content)
+        End Function
+
+        ''' <summary>
+        ''' A cell is edited through the element it shows, such as a check box's tick.
+        ''' </summary>
+        Protected Overrides Function GenerateEditingElement(cell As System.Windows.Controls.DataGridCell, dataItem As Object) As FrameworkElement
+            Return GenerateElement(cell, dataItem)
         End Function
 
     End Class
@@ -175,6 +147,17 @@ Namespace C1.WPF.DataGrid
             Return copy
         End Function
 
+        ''' <summary>
+        ''' A text cell: a TextBlock showing Binding, read from the row's item.
+        ''' </summary>
+        Public Overrides Function CreateCellContent(row As DataGridRow) As FrameworkElement
+            Return New TextBlock() With {.Margin = New Thickness(4, 2, 4, 2)}
+        End Function
+
+        Public Overrides Sub BindCellContent(cellContent As FrameworkElement, row As DataGridRow)
+            cellContent.SetBinding(TextBlock.TextProperty, CopyBinding(Binding, row.DataItem))
+        End Sub
+
     End Class
 
     Public Class DataGridTextColumn
@@ -201,6 +184,21 @@ Namespace C1.WPF.DataGrid
         Inherits DataGridBoundColumn
 
         Public Property AllowNull As Boolean
+
+        ''' <summary>
+        ''' A tick, which can be changed unless the column is read-only.
+        ''' </summary>
+        Public Overrides Function CreateCellContent(row As DataGridRow) As FrameworkElement
+            Return New CheckBox() With {.HorizontalAlignment = HorizontalAlignment.Center, .IsThreeState = AllowNull, .IsEnabled = Not IsReadOnly}
+        End Function
+
+        ''' <summary>
+        ''' The tick is bound both ways to Binding, read from the row's item.
+        ''' </summary>
+        Public Overrides Sub BindCellContent(cellContent As FrameworkElement, row As DataGridRow)
+            cellContent.SetBinding(ToggleButton.IsCheckedProperty, CopyBinding(Binding, row.DataItem))
+        End Sub
+
     End Class
 
     ''' <summary>
