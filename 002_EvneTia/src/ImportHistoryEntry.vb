@@ -39,7 +39,7 @@ Public Class ImportHistoryEntry
     End Property
 
     Private _timestamp As Date
-    Private _importedFiles As List(Of ImportedFileInfo)
+    Private _importedFiles As IReadOnlyList(Of ImportedFileInfo)
 
     Public Sub New(id As Long, timestamp As Date, importedFiles As List(Of ImportedFileInfo))
         Me.ID = id
