@@ -95,7 +95,7 @@ Public Class LogWeek
     Public Shared Function GetWeekNumberFromDate([date] As Date, firstDayOfWeek As DayOfWeek, weekNumberAdjustment As Integer) As Integer
         ' Moving back by the adjustment in weeks makes week numbers count from a later start.
         Dim adjustedDate As Date = [date].AddDays(weekNumberAdjustment * -7)
-        Return CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(adjustedDate, CalendarWeekRule.FirstFullWeek, firstDayOfWeek)
+        Return CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(adjustedDate, CalendarWeekRule.FirstFullWeek, firstDayOfWeek)
     End Function
 
     Public Shared Function GetYearFromDate([date] As Date, firstDayOfWeek As DayOfWeek, weekNumberAdjustment As Integer) As Integer
