@@ -85,7 +85,7 @@ Public Class ValvobexLogDBParser
                             Dim shakeDevDictionary As New Dictionary(Of Double, Integer)
 
                             'Gets the shake percent value.
-                            For Each singleShake As String In shakeStringh.Split(",")
+                            For Each singleShake As String In CStr(If(shakeStringh, "")).Split(",")
 
                                 ' An entry without a colon gives one element, so First and Last
                                 ' are the same text.
@@ -231,7 +231,7 @@ Public Class ValvobexLogDBParser
                         Return Nothing
                     End If
                     ' Only the first row's Comment value is used; any further rows are ignored.
-                    Dim stringcom As String = reader("Comment").ToString()
+                    Dim stringcom As Object = reader("Comment")
                     If IsDBNull(stringcom) Then
                         Return Nothing
                     End If
