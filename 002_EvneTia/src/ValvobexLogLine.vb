@@ -159,7 +159,7 @@ Public Class ValvobexLogLine
 
     ''' <summary>
     ''' Speed in km/h from the previous point. Returns 0 when the previous line is Nothing, a
-    ''' coordinate is missing, or the points are more than 24 seconds apart.
+    ''' coordinate is missing, or the points have the same time or are more than 24 seconds apart.
     ''' </summary>
     Public Function GetSpeed(previousLine As ValvobexLogLine) As Double
         If previousLine Is Nothing Then Return 0
@@ -175,7 +175,7 @@ Public Class ValvobexLogLine
 
         ' The absolute value means the two lines can be given in either order.
         Dim timeDifferenceSeconds As Double = Math.Abs((Me.TimeStamp - previousLine.TimeStamp).TotalSeconds)
-        If timeDifferenceSeconds > 24 Then
+        If timeDifferenceSeconds = 0 OrElse timeDifferenceSeconds > 24 Then
             'Too big a time gap for speed calculation
             Return 0
         End If
