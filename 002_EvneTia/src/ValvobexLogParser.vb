@@ -251,8 +251,8 @@ Public Class ValvobexLogParser
                 sValues.Add(e.MachineName)
                 ' Written in the UTC form that ParseLine reads back as UTC.
                 sValues.Add(e.TimeStampUTC.ToString("yyyy-MM-dd HH:mm:ss"))
-                sValues.Add(If(e.XCoord?.ToString, ""))
-                sValues.Add(If(e.YCoord?.ToString, ""))
+                sValues.Add(If(e.XCoord?.ToString(CultureInfo.InvariantCulture), ""))
+                sValues.Add(If(e.YCoord?.ToString(CultureInfo.InvariantCulture), ""))
                 sValues.Add(e.ShakeString)
                 ' Fields 5 to 9 are written as zeros, so the shake values and signal quality
                 ' parsed from them come back as 0.
