@@ -78,11 +78,13 @@ Public Class ParserTests
         Assert.Null(ValvobexLogParser.ParseLogDBFile(noTimes, TestLogFiles.TimeZone, New List(Of DbMachine)))
         Assert.Null(ValvobexLogDBParser.GetCommentIfExists(noTimes))
 
-        ' A row without a shake string is read without shakes.
+        ' A row without a shake string is read without shakes; one with the time of the row before adds no speed.
         Dim rows = TestLogFiles.Run("Grader 12", "G12", Day1.AddHours(13), 1, "Road")
         rows(0).ShakeString = Nothing
+        rows(1).TimeStampUtc = rows(0).TimeStampUtc
         Dim lines = ValvobexLogParser.ParseLogDBFile(TestLogFiles.WriteGsflogdb(Path.Combine(folder, "c.gsflogdb"), rows), TestLogFiles.TimeZone, New List(Of DbMachine)).Single.Lines
         Assert.Equal({0, 100, 100, 100, 100}, lines.Select(Function(l) l.ShakePercent).OrderBy(Function(p) p))
+        Assert.Equal(0.0, ValvobexLogStatistics.ComputeAverageSpeed(lines))
 
         Dim noShakes = TestLogFiles.WriteWaypoints(Path.Combine(folder, "b.gsflogdb"), {})
         Assert.ThrowsAny(Of Exception)(Sub() ValvobexLogParser.ParseLogDBFile(noShakes, TestLogFiles.TimeZone, New List(Of DbMachine)))

@@ -328,7 +328,7 @@ Public Class ValvobexLogStatistics
             End If
 
             If groupOfEntries.Any Then
-                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > 0.08333333333333333) Then
+                If (groupOfEntries.First.Value.TimeStampAsDecimalHour - entry.TimeStampAsDecimalHour > 0.08333333333333333) Then
                     groupOfEntries.Clear()
                 End If
             End If
@@ -432,8 +432,8 @@ Public Class ValvobexLogStatistics
                 Dim currentLocation = New GeoCoordinate(line.YCoord.Value, line.XCoord.Value)
                 Dim previousLocation = New GeoCoordinate(previousLine.YCoord.Value, previousLine.XCoord.Value)
                 Dim timeDiff As Double = Math.Abs((line.TimeStamp - previousLine.TimeStamp).TotalSeconds)
-                ' Pairs more than two log intervals (24 s) apart are not used.
-                If timeDiff > 2 * LOG_FILE_LINE_INTERVAL_IN_SECONDS Then
+                ' Pairs more than two log intervals (24 s) apart, or with the same time, are not used.
+                If timeDiff = 0 OrElse timeDiff > 2 * LOG_FILE_LINE_INTERVAL_IN_SECONDS Then
                     Continue For
                 End If
                 Dim distance As Double = currentLocation.GetDistanceTo(previousLocation) / 1000
