@@ -103,9 +103,14 @@ Public Class DatabaseSettings
 	                                                ""Key""	TEXT NOT NULL PRIMARY KEY,
 	                                                ""Value""	TEXT
                                                 );"
-        Using command As New SQLiteCommand(tableCommand, dbConnection)
-            command.ExecuteNonQuery()
-        End Using
+        Try
+            Using command As New SQLiteCommand(tableCommand, dbConnection)
+                command.ExecuteNonQuery()
+            End Using
+        Catch
+            dbConnection.Dispose()
+            Throw
+        End Try
 
         Return dbConnection
     End Function
