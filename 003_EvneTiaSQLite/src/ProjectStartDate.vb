@@ -42,7 +42,8 @@ Public Class ProjectStartDate
     Protected Overrides Async Function ReadItems(reader As Common.DbDataReader) As Task(Of List(Of Date?))
         Dim dates As New List(Of Date?)
         Do While Await reader.ReadAsync
-            dates.Add(CType(reader(Schema.START_DATE_COLUMN_NAME), Date?))
+            Dim value As Object = reader(Schema.START_DATE_COLUMN_NAME)
+            dates.Add(If(TypeOf value Is DBNull, Nothing, CType(value, Date?)))
         Loop
         Return dates
     End Function
