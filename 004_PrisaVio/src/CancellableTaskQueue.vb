@@ -47,9 +47,11 @@ Public Class CancellableTaskQueue
     Public Sub Cancel()
         ' Signals every registered job, including the one running; entries stay in the dictionary
         ' until each job's Finally removes its own.
-        For Each cancellationTokenSource In _cancellationTokenSources.Values
-            cancellationTokenSource.Cancel()
-        Next
+        SyncLock _cancellationTokenSources
+            For Each cancellationTokenSource In _cancellationTokenSources.Values
+                cancellationTokenSource.Cancel()
+            Next
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -81,8 +83,10 @@ Public Class CancellableTaskQueue
             Finally
                 ' Only this call removes its own key, so the loop is expected to end on its first
                 ' pass.
-                While _cancellationTokenSources.TryRemove(taskGuid, Nothing) = False
-                End While
+                SyncLock _cancellationTokenSources
+                    While _cancellationTokenSources.TryRemove(taskGuid, Nothing) = False
+                    End While
+                End SyncLock
                 _semaphoreSlim.Release()
             End Try
         End Using
@@ -111,7 +115,7 @@ Public Class CancellableTaskQueue
                 ' cancel sweeps and the Finally removals of the ExecuteTask overloads and
                 ' ExecuteTaskAsync.
                 SyncLock _cancellationTokenSources
-                    'CancellationTokenSource will be disposed in the functionToExecute.
+                    'Each job disposes its own CancellationTokenSource when it ends.
                     For Each tokenSource In _cancellationTokenSources.Values
                         ' Skips only this call's own source (same instance), so a new request
                         ' cancels every older job, waiting or running, and the newest one is left
@@ -132,6 +136,7 @@ Public Class CancellableTaskQueue
             SyncLock _cancellationTokenSources
                 While _cancellationTokenSources.TryRemove(taskGuid, Nothing) = False
                 End While
+                cancellationTokenSource.Dispose()
             End SyncLock
             _semaphoreSlim.Release()
         End Try
@@ -152,7 +157,7 @@ Public Class CancellableTaskQueue
         Await System.Threading.Tasks.Task.Run(
             Sub()
                 SyncLock _cancellationTokenSources
-                    'CancellationTokenSource will be disposed in the functionToExecute.
+                    'Each job disposes its own CancellationTokenSource when it ends.
                     For Each tokenSource In _cancellationTokenSources.Values
                         If cancellationTokenSource.Equals(tokenSource) Then Continue For
                         tokenSource.Cancel()
@@ -172,6 +177,7 @@ Public Class CancellableTaskQueue
             SyncLock _cancellationTokenSources
                 While _cancellationTokenSources.TryRemove(taskGuid, Nothing) = False
                 End While
+                cancellationTokenSource.Dispose()
             End SyncLock
             _semaphoreSlim.Release()
         End Try
@@ -198,7 +204,7 @@ Public Class CancellableTaskQueue
             Await System.Threading.Tasks.Task.Run(
                 Sub()
                     SyncLock _cancellationTokenSources
-                        'CancellationTokenSource will be disposed in the functionToExecute.
+                        'Each job disposes its own CancellationTokenSource when it ends.
                         For Each tokenSource In _cancellationTokenSources.Values
                             If cancellationTokenSource.Equals(tokenSource) Then Continue For
                             tokenSource.Cancel()
@@ -243,7 +249,7 @@ Public Class CancellableTaskQueue
             Await System.Threading.Tasks.Task.Run(
                 Sub()
                     SyncLock _cancellationTokenSources
-                        'CancellationTokenSource will be disposed in the functionToExecute.
+                        'Each job disposes its own CancellationTokenSource when it ends.
                         For Each tokenSource In _cancellationTokenSources.Values
                             If cancellationTokenSource.Equals(tokenSource) Then Continue For
                             tokenSource.Cancel()
