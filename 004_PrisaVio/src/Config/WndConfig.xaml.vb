@@ -276,6 +276,7 @@ Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyC
         tableNames.Add(My.Resources.Resources.Grader)
         tableNames.Add(My.Resources.Resources.Transport)
         Database.CreateNewDatabase(fullDatabasePath, tableNames)
+        _isNewDatabase = True
         AddRecentDataPath(folderBrowser.SelectedPath)
         cboDatabasePath.SelectedItem = folderBrowser.SelectedPath
     End Sub
@@ -567,7 +568,13 @@ Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyC
     End Sub
 
     Private Async Sub RadProdDevProto_OnChecked(sender As Object, e As RoutedEventArgs)
-        Await RefreshClients()
+        Try
+            Await RefreshClients()
+        Catch ex As ApplicationException
+            MessageBox.Show(Me, ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Information)
+        Catch ex As Exception
+            WndUnexpectedException.Show(ex, Me)
+        End Try
     End Sub
 End Class
 End Namespace
