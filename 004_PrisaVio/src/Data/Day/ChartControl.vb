@@ -445,18 +445,23 @@ Public Class ChartControl
             _fullWidthPen.Freeze()
             _halfWidthPen.Freeze()
             _whitePen.Freeze()
-
-            ' Keep the chart always up to date with user's settings
-            AddHandler My.Settings.PropertyChanged, Sub(sender As Object, args As System.ComponentModel.PropertyChangedEventArgs)
-                                                        If args.PropertyName = "VibrationColor" OrElse args.PropertyName = "BatteryColor" Then
-                                                            InvalidateVisual()
-                                                        End If
-                                                    End Sub
         End Sub
         Public Event OnRefreshed As EventHandler(Of EventArgs)
 
         Private Sub OnLoaded(sender As Object, e As EventArgs) Handles Me.Loaded
+            ' Keep the chart always up to date with user's settings while it is loaded
+            RemoveHandler My.Settings.PropertyChanged, AddressOf OnSettingsPropertyChanged
+            AddHandler My.Settings.PropertyChanged, AddressOf OnSettingsPropertyChanged
+        End Sub
 
+        Private Sub OnUnloaded(sender As Object, e As EventArgs) Handles Me.Unloaded
+            RemoveHandler My.Settings.PropertyChanged, AddressOf OnSettingsPropertyChanged
+        End Sub
+
+        Private Sub OnSettingsPropertyChanged(sender As Object, args As System.ComponentModel.PropertyChangedEventArgs)
+            If args.PropertyName = "VibrationColor" OrElse args.PropertyName = "BatteryColor" Then
+                InvalidateVisual()
+            End If
         End Sub
 
 #End Region
