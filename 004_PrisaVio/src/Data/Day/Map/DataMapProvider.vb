@@ -88,9 +88,9 @@ Namespace Data.Day.Map
             ' The formula grows without bound toward the poles, so latitudes beyond ±86° bypass
             ' it.
             If (lat > 86.0) Then
-                lat = originShift
+                lat = originShift / 2.0
             ElseIf (lat < -86.0) Then
-                lat = -originShift
+                lat = -originShift / 2.0
             Else
                 ' For example, 45° gives ln(1 + 1.4142) ≈ 0.8814, and times 6378137 that is about
                 ' 5,621,521 m.
