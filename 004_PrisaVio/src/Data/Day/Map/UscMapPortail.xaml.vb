@@ -47,6 +47,7 @@ Namespace Data.Day.Map
         ''' </summary>
         Dim _waypointColors As New Dictionary(Of String, String)
         Private _createEnvironmentTask As Task(Of CoreWebView2Environment)
+        Private _documentCreatedScriptId As String
         ''' <summary>
         ''' Started as a field initializer, so the login request is sent before the constructor body
         ''' runs, using the settings current at that moment. OnConfigChanged replaces it when
@@ -135,6 +136,7 @@ Namespace Data.Day.Map
         ''' are sent as longitude and latitude.
         ''' </summary>
         Private Sub RefreshMapMarkerHighlight()
+            If webView.CoreWebView2 Is Nothing Then Return
             Dim vm = Me.DayViewModel
             If vm Is Nothing Then
                 webView.CoreWebView2.PostWebMessageAsString("")
@@ -400,6 +402,10 @@ Namespace Data.Day.Map
         End Sub
 
         Private Async Sub WebView_OnNavigationStarting(sender As Object, e As CoreWebView2NavigationStartingEventArgs)
+            If _documentCreatedScriptId IsNot Nothing Then
+                webView.CoreWebView2.RemoveScriptToExecuteOnDocumentCreated(_documentCreatedScriptId)
+                _documentCreatedScriptId = Nothing
+            End If
             Dim hideMachinesScriptPortionStr As String
             ' For this one username, a client ID is required. Without one, nothing is injected. On
             ' the page, if no client is selected, the timestamp cookies are cleared and the page
@@ -437,7 +443,7 @@ Namespace Data.Day.Map
             ' The message listener drives the highlight marker. An empty string removes it, and a
             ' [lng, lat] array moves it, adding it to the map only if it is not already there. The
             ' marker element is created once and kept on map.
-            Dim res = Await webView.CoreWebView2.ExecuteScriptWithResultAsync($"
+            _documentCreatedScriptId = Await webView.CoreWebView2.AddScriptToExecuteOnDocumentCreatedAsync($"
             window.chrome.webview.addEventListener('message',  function (event) {{
                 if(typeof map.prisaVioHighlightMarker === 'undefined')
                 {{
@@ -480,12 +486,6 @@ Namespace Data.Day.Map
             }});
             ")
 
-            ' Script failures are raised only under a debugger and are otherwise ignored.
-            If Debugger.IsAttached Then
-                If Not res.Succeeded Then
-                    Throw New Exception(res.Exception.Message)
-                End If
-            End If
         End Sub
 
         ''' <summary>
