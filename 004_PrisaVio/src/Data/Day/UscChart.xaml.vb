@@ -373,7 +373,7 @@ Public Class UscChart
         Next
 
         'Add new items
-        Dim dataViewModel = Me._currentDayViewModel.DataViewModel
+        Dim dataViewModel = Me._currentDayViewModel?.DataViewModel
         If dataViewModel IsNot Nothing Then
             ' Custom column items go right after the item tagged "menuItemComment", in the order
             ' of CustomColumns. Single throws if that item is missing.
@@ -421,6 +421,7 @@ Public Class UscChart
         ''' </summary>
         Public Async Sub Execute(parameter As Object) Implements ICommand.Execute
             Try
+                If _uscChart._currentDayViewModel?.DataViewModel Is Nothing Then Return
                 Dim d = New SaveFileDialog()
                 d.Filter = My.Resources.FichierPNGPngPngFichierJPEGJpgJpg
 
