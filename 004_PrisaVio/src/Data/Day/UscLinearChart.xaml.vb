@@ -199,6 +199,7 @@ Public Class UscLinearChart
                 _toolTip.lblComment.Content = valvobexLogEvent.Comment
             Else
                 _toolTip.lblEvent.Content = ""
+                _toolTip.lblComment.Content = ""
             End If
         End If
 
