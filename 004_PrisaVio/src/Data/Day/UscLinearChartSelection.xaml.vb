@@ -62,7 +62,7 @@ Namespace Data.Day
             End If
             Margin = New Thickness(XFrom, 0, 0, 0)
             Width = Math.Max(XTo - XFrom, 0)
-            Height = _chart.ActualHeight - _chart.PlotMargin.Bottom
+            Height = Math.Max(_chart.ActualHeight - _chart.PlotMargin.Bottom, 0)
         End Sub
     End Class
 End Namespace
