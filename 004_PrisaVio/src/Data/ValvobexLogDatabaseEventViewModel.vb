@@ -169,7 +169,7 @@ Namespace Data
         End Sub
 
         ''' <summary>
-        ''' Tests whether this event overlaps the window, using strict comparisons. It is true when
+        ''' Tests whether this event overlaps the window. It is true when
         ''' the event starts inside the window, ends inside it, or covers the whole window. An event
         ''' that only touches a window edge does not count. Example: an event at 09:00 lasting 1.5
         ''' hours ends at 10:30. It overlaps the window 10:00 to 11:00 because its end lies inside.
@@ -181,7 +181,7 @@ Namespace Data
             Dim eventEnd As Date = TimeStamp.Value.AddHours(EventIntervalAsDecimalHours)
             If (startTime < eventStart AndAlso eventStart < endTime) OrElse
                     (startTime < eventEnd AndAlso eventEnd < endTime) OrElse
-                    (startTime > eventStart AndAlso endTime < eventEnd) Then
+                    (startTime >= eventStart AndAlso endTime <= eventEnd) Then
                 Return True
             Else
                 Return False
