@@ -85,7 +85,7 @@ Public Class WndValvobexLogEventStatistics
                     LineMarker.Content = _toolTip
 
                     ' Add event
-                    Dim ev As ValvobexLogEvent = _events.FirstOrDefault(Function(evt) evt.TimeStamp < time AndAlso time < evt.TimeStamp.AddHours(evt.EventIntervalAsDecimalHours))
+                    Dim ev As ValvobexLogEvent = _events?.FirstOrDefault(Function(evt) evt.TimeStamp < time AndAlso time < evt.TimeStamp.AddHours(evt.EventIntervalAsDecimalHours))
                     If ev IsNot Nothing Then
                         Dim eventType As String = ev.EventType
                         ' No-data events show no type label, but their comment is still shown.
@@ -96,6 +96,7 @@ Public Class WndValvobexLogEventStatistics
                         _toolTip.lblComment.Content = ev.Comment
                     Else
                         _toolTip.lblEvent.Content = ""
+                        _toolTip.lblComment.Content = ""
                     End If
                 End If
 
