@@ -139,14 +139,16 @@ Public Class FTPManager
     ''' </summary> 
     Private Shared Async Function ConnectToFtp() As Task(Of SftpClient)
         Dim config = Await GetFtpConfiguration()
-        Dim client As SftpClient
+        Dim client As SftpClient = Nothing
 
         Try
             client = New SftpClient(config.Host, config.Port, config.Username, config.Password)
             Await client.ConnectAsync(Threading.CancellationToken.None)
         Catch ex As SshAuthenticationException
+            client?.Dispose()
             Throw New ApplicationException(My.Resources.UnableToAuthenticateToTheCloud)
         Catch ex As Exception
+            client?.Dispose()
             Throw New ApplicationException(My.Resources.UnableToConnectToCloudHost)
         End Try
 
@@ -155,6 +157,7 @@ Public Class FTPManager
                 client.ChangeDirectory(config.Folder)
             End If
         Catch ex As Exception
+            client.Dispose()
             Throw New ApplicationException(My.Resources.UnableToAccessFolderCloud)
         End Try
 
@@ -188,7 +191,7 @@ Public Class FTPManager
     Public Shared Async Function DeleteFilesOnFtp(filesToDelete As List(Of String), Optional path As String = "") As Task
         Using ftp = Await ConnectToFtp()
             For Each fileName In filesToDelete
-                Await ftp.DeleteFileAsync(path & "/" & fileName, Threading.CancellationToken.None)
+                Await ftp.DeleteFileAsync(If(String.IsNullOrEmpty(path), fileName, path & "/" & fileName), Threading.CancellationToken.None)
             Next
         End Using
     End Function
@@ -224,7 +227,7 @@ Public Class FTPManager
         While Await enumerator.MoveNextAsync()
             Dim file As ISftpFile = enumerator.Current
             If Not IO.Path.GetInvalidFileNameChars.Any(Function(c) file.Name.Contains(c)) Then
-                files.Add(New ValvobexLogFtpEntry(file.Name, path & "/" & file.Name, file.Length, file.LastWriteTime, False, New List(Of ValvobexLogFtpEntry)))
+                files.Add(New ValvobexLogFtpEntry(file.Name, path & "/" & file.Name, file.Length, file.LastWriteTime, file.IsDirectory, New List(Of ValvobexLogFtpEntry)))
             End If
         End While
 
@@ -302,7 +305,7 @@ Public Class FTPManager
                 End If
 
                 Try
-                    ftp.UploadFile(fileStream, remotePath, True, Nothing)
+                    ftp.UploadFile(fileStream, remotePath, True, Sub(uploaded) DirectCast(progressIndicator, IProgress(Of KeyValuePair(Of Long, Long))).Report(New KeyValuePair(Of Long, Long)(CLng(uploaded), fileStream.Length)))
                 Catch
                     If cancellationToken IsNot Nothing Then
                         cancellationToken.Value.ThrowIfCancellationRequested()
