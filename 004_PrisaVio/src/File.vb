@@ -98,7 +98,7 @@ Public Class File
         End If
 
         Dim dirName As String = GetRandomFileName()
-        While IO.File.Exists(Path.Combine(TempFolderPath, dirName))
+        While IO.File.Exists(Path.Combine(TempFolderPath, dirName)) OrElse Directory.Exists(Path.Combine(TempFolderPath, dirName))
             dirName = GetRandomFileName()
         End While
 
@@ -127,7 +127,7 @@ Public Class File
 
         ' Removes trailing characters found in the set. "Report12" gives "Report". If every
         ' character would go, as with "123", the input is returned unchanged.
-        While charactersToTrim.Contains(output.Last())
+        While output.Length > 0 AndAlso charactersToTrim.Contains(output.Last())
             output = output.Substring(0, output.Length - 1)
             If output.Length = 0 Then
                 Return str
