@@ -34,8 +34,8 @@ Public Class ApplyEventsPaidUnpaidDefaultValuesTask
             ' missing approval flag.
             If evt.IsPaid IsNot Nothing Then
                 ' Keys are upper-cased and trimmed so event types match regardless of case or
-                ' padding; a second event with the same key makes Add throw.
-                pairs.Add(evt.Name.ToUpper.Trim, evt.IsPaid.Value)
+                ' padding; a later event with the same key replaces the earlier value.
+                pairs(evt.Name.ToUpper.Trim) = evt.IsPaid.Value
             End If
         Next
         Dim allMachines = Await Database.QueryLogMachines()
@@ -49,7 +49,7 @@ Public Class ApplyEventsPaidUnpaidDefaultValuesTask
                 Me.CancellationTokenSource.Token.ThrowIfCancellationRequested()
                 ' Only missing flags are filled; existing approvals are never overwritten.
                 If logEvent.IsApproved Is Nothing Then
-                    Dim upperKey = logEvent.EventType.ToUpper.Trim
+                    Dim upperKey = If(logEvent.EventType, "").ToUpper.Trim
                     If pairs.ContainsKey(upperKey) Then
                         logEvent.IsApproved = pairs(upperKey)
                         logEventsToUpdate.Add(logEvent)
