@@ -11,8 +11,8 @@ Namespace Management
         Inherits DataGridTextColumn
 
         Public Property FormatString As String = ""
-        Public Property Maximum As Double
-        Public Property Minimum As Double
+        Public Property Maximum As Double = Double.MaxValue
+        Public Property Minimum As Double = Double.MinValue
         Public Property TextAlignment As TextAlignment
         Protected Overrides Sub OnBindingChanged(oldBinding As System.Windows.Data.BindingBase, newBinding As System.Windows.Data.BindingBase)
             MyBase.OnBindingChanged(oldBinding, newBinding)
@@ -38,7 +38,7 @@ Namespace Management
         End Function
 
         Protected Overrides Function GenerateEditingElement(cell As DataGridCell, dataItem As Object) As FrameworkElement
-            ' Minimum and Maximum default to 0, so a column that sets neither is clamped to 0.
+            ' Minimum and Maximum default to the full Double range, so a column that sets neither is not clamped.
             Dim element = New DoubleUpDown With {
                 .Maximum = Maximum,
                 .Minimum = Minimum,
@@ -74,7 +74,7 @@ Namespace Management
             ' keystroke is not lost.
             If TypeOf editingEventArgs Is Input.TextCompositionEventArgs Then
                 FindChild(Of Controls.TextBox)(typedElement, "").Text = CType(editingEventArgs, Input.TextCompositionEventArgs).Text
-                FindChild(Of Controls.TextBox)(typedElement, "").CaretIndex = typedElement.Value.ToString.Length
+                FindChild(Of Controls.TextBox)(typedElement, "").CaretIndex = CType(editingEventArgs, Input.TextCompositionEventArgs).Text.Length
             End If
             ' The DataGrid keeps this value and restores it if the edit is cancelled.
             Return typedElement.Value
