@@ -231,8 +231,8 @@ Public Class WndEvents : Inherits DialogWindow : Implements INotifyPropertyChang
                 Dim logEvents = Database.QueryValvobexLogEvents(machine)
                 For Each logEvent In logEvents
                     ' Log types are deduplicated ignoring case and surrounding spaces; the first
-                    ' spelling seen is kept, and a null type is compared as "".
-                    If Not eventTypes.Any(Function(eventType) eventType.ToLower.Trim = If(logEvent.EventType, "").ToLower.Trim) Then
+                    ' spelling seen is kept, and a null type is skipped.
+                    If logEvent.EventType IsNot Nothing AndAlso Not eventTypes.Any(Function(eventType) eventType.ToLower.Trim = logEvent.EventType.ToLower.Trim) Then
                         eventTypes.Add(logEvent.EventType)
                     End If
                 Next
