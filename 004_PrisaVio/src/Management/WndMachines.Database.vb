@@ -99,7 +99,7 @@ Partial Public Class WndMachines
 			If Not table.Rows.OfType(Of DataRow).Any(Function(r) r("Name") = machine.Key) Then
 				Dim r = table.NewRow
 				r("Name") = machine.Key
-				r("ID") = String.Join(",", machine.Select(Function(m) m.ID))
+				r("ID") = String.Join(",", machine.Select(Function(m) m.ID).Distinct)
 				r("Hidden") = False
 				table.Rows.Add(r)
 			End If
