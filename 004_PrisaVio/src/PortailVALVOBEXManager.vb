@@ -204,7 +204,7 @@ Public Class PortailVALVOBEXManager
         Try
             response = Await _httpClient.PostAsync(url, content)
         Catch ex As HttpRequestException
-            Throw New ApplicationException(ex.InnerException.Message)
+            Throw New ApplicationException(ex.InnerException.Message, ex)
         End Try
 
         Dim responseContent As String
@@ -277,9 +277,9 @@ Public Class PortailVALVOBEXManager
         If _httpClient.DefaultRequestHeaders.Authorization Is Nothing OrElse refreshToken Then
             Try
                 Await SetupToken()
-            Catch ex As Net.Http.HttpRequestException
-                ' The cached password is returned only when token setup throws an
-                ' HttpRequestException and a cached value exists.
+            Catch ex As Exception When TypeOf ex Is Net.Http.HttpRequestException OrElse TypeOf ex.InnerException Is Net.Http.HttpRequestException
+                ' The cached password is returned only when token setup fails with a
+                ' transport error and a cached value exists.
                 If Not String.IsNullOrEmpty(My.Settings.PortailVALVOBEXLastPWD) Then
                     ' Use Cached Password
                     Return My.Settings.PortailVALVOBEXLastPWD
@@ -544,9 +544,9 @@ punt_getClients_request:
         If _httpClient.DefaultRequestHeaders.Authorization Is Nothing OrElse refreshToken Then
             Try
                 Await SetupToken()
-            Catch ex As Net.Http.HttpRequestException
-                ' Falls back to the cached IDs only when token setup throws an
-                ' HttpRequestException and the cache holds at least one string.
+            Catch ex As Exception When TypeOf ex Is Net.Http.HttpRequestException OrElse TypeOf ex.InnerException Is Net.Http.HttpRequestException
+                ' Falls back to the cached IDs only when token setup fails with a
+                ' transport error and the cache holds at least one string.
                 If My.Settings.PortailVALVOBEXLastMachineIDs IsNot Nothing AndAlso My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).Any Then
                     ' Use Cached Data
                     Dim list As List(Of String) = My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).ToList()
@@ -718,9 +718,11 @@ get_request:
                     Case System.Net.HttpStatusCode.Unauthorized
                         If Not refreshToken Then
                             Await SetupToken()
-                            ' The retry passes True, so a second 401 returns without an error. Any
-                            ' status not listed here also completes without an error.
+                            ' The retry passes True, so a second 401 throws. Any
+                            ' status not listed here also throws.
                             Await ExportValvobexLogEvents(gsflogEvents, gsflogEventAdjustments, dbWeek, dbMachine, startTimeStamp, endTimeStamp, timeZone, True)
+                        Else
+                            Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
                         End If
 
                     Case System.Net.HttpStatusCode.InternalServerError
@@ -728,7 +730,7 @@ get_request:
                         Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
 
                     Case Else
-
+                        Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
                 End Select
             Catch ex As Net.Http.HttpRequestException
                 Throw New ApplicationException(ex.InnerException.Message)
@@ -773,11 +775,13 @@ get_request:
                     Case System.Net.HttpStatusCode.OK
 
                     Case System.Net.HttpStatusCode.Unauthorized
-                        ' The retry passes True, so a second 401 returns without an error. Other
-                        ' unlisted statuses also complete silently.
+                        ' The retry passes True, so a second 401 throws. Other
+                        ' unlisted statuses also throw.
                         If Not refreshToken Then
                             Await SetupToken()
                             Await SetWorkEventSettings(True)
+                        Else
+                            Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
                         End If
 
                     Case System.Net.HttpStatusCode.InternalServerError
@@ -785,7 +789,7 @@ get_request:
                         Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
 
                     Case Else
-
+                        Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
                 End Select
             Catch ex As Net.Http.HttpRequestException
                 Throw New ApplicationException(ex.InnerException.Message)
