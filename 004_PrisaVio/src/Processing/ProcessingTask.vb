@@ -119,7 +119,7 @@ Namespace Processing
             End If
         End Sub
         Private Sub ShowProgress(taskProgress As TaskProgress)
-            If HideProgressWindow = False Then
+            If HideProgressWindow = False AndAlso _taskProgressWindow IsNot Nothing Then
                 _taskProgressWindow.Progress = taskProgress.Progress
                 _taskProgressWindow.Status = taskProgress.Status
                 _taskProgressWindow.SubProgress = taskProgress.SubProgress
