@@ -73,7 +73,7 @@ Public Class ContractorTreeViewItem
     End Property
     Public Overrides ReadOnly Property SubItems As IEnumerable(Of TreeViewItem)
         Get
-            Return If(Supervisors, New List(Of Supervisor))
+            Return If(Supervisors, New List(Of SupervisorTreeViewItem))
         End Get
     End Property
 
