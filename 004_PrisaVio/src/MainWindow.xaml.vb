@@ -474,7 +474,8 @@ Public Class MainWindow
                 }
                 startDateWindow.ShowDialog()
 
-                Await Database.ProjectStartDate.Add(startDateWindow.SelectedDate)
+                ' Without a date nothing is stored, so the window asks again on the next check.
+                If startDateWindow.SelectedDate.HasValue Then Await Database.ProjectStartDate.Add(startDateWindow.SelectedDate.Value)
             End If
         Catch ex As Database.DatabaseMissingException
             Throw New ApplicationException(My.Resources.UnableToFindDatabaseInDataLocation)

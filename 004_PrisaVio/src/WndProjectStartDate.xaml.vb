@@ -6,10 +6,10 @@ Imports System.Windows.Input
 Public Class WndProjectStartDate
     Inherits WPF.DialogWindow
 
-    Public ReadOnly Property SelectedDate As DateTime
+    Public ReadOnly Property SelectedDate As DateTime?
         Get
-            ' Throws when no date was picked, and confirming does not require one.
-            Return Me.DatePicker.SelectedDate.Value
+            ' Nothing when no date was picked, since confirming does not require one.
+            Return Me.DatePicker.SelectedDate
         End Get
     End Property
 
