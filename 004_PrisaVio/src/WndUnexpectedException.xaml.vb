@@ -17,10 +17,7 @@ Public Class WndUnexpectedException
     End Sub
 
     Private Sub btnSendErrorReport_Click(sender As Object, e As RoutedEventArgs) Handles btnSendErrorReport.Click
-        Dim mailtoUri = String.Format("mailto:support@vendor.example?subject=DALNOREL Windows : Rapport d'erreur&body={0}", GetExceptionDisplayString(_exception))
-        ' Line breaks become %0D%0A, the encoded new line a mailto body needs, so the report keeps
-        ' its layout in the mail client.
-        mailtoUri = mailtoUri.Replace(vbCrLf, "%0D%0A")
+        Dim mailtoUri = String.Format("mailto:support@vendor.example?subject=DALNOREL Windows : Rapport d'erreur&body={0}", Uri.EscapeDataString(GetExceptionDisplayString(_exception)))
         Process.Start(mailtoUri)
     End Sub
 
