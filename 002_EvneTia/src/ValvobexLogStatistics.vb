@@ -288,7 +288,7 @@ Public Class ValvobexLogStatistics
             If groupOfEntries.Any Then
                 ' The newest line sits at the front. A jump of more than 5 minutes since it drops
                 ' the whole window, so a window never spans a data gap.
-                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > 0.08333333333333333) Then
+                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME) Then
                     groupOfEntries.Clear()
                 End If
             End If
@@ -297,7 +297,7 @@ Public Class ValvobexLogStatistics
             If groupOfEntries.Any Then
                 ' Keep filling until the window covers more than 5 minutes, which is about 26
                 ' lines at 12 s each. Only then is the oldest line dropped and the window tested.
-                If groupOfEntries.First.Value.TimeStampAsDecimalHour - groupOfEntries.Last.Value.TimeStampAsDecimalHour <= 0.08333333333333333 Then
+                If groupOfEntries.First.Value.TimeStampAsDecimalHour - groupOfEntries.Last.Value.TimeStampAsDecimalHour <= TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME Then
                     Continue For
                 End If
                 groupOfEntries.RemoveLast()
@@ -328,14 +328,14 @@ Public Class ValvobexLogStatistics
             End If
 
             If groupOfEntries.Any Then
-                If (groupOfEntries.First.Value.TimeStampAsDecimalHour - entry.TimeStampAsDecimalHour > 0.08333333333333333) Then
+                If (groupOfEntries.First.Value.TimeStampAsDecimalHour - entry.TimeStampAsDecimalHour > TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME) Then
                     groupOfEntries.Clear()
                 End If
             End If
 
             groupOfEntries.AddFirst(entry)
             If groupOfEntries.Any Then
-                If groupOfEntries.Last.Value.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour <= 0.08333333333333333 Then
+                If groupOfEntries.Last.Value.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour <= TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME Then
                     Continue For
                 End If
                 groupOfEntries.RemoveLast()
