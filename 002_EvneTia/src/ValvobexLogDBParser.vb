@@ -254,8 +254,7 @@ Public Class ValvobexLogDBParser
         Using DBQuery As SQLiteCommand = New SQLiteCommand("SELECT * FROM sqlite_master WHERE type='table';", sqLiteConnection)
             Using reader As SQLiteDataReader = DBQuery.ExecuteReader()
                 While reader.Read
-                    Dim machineID = reader("name")
-                    listOfTable.Add((machineID.ToString()))
+                    listOfTable.Add(reader("name").ToString())
                 End While
             End Using
         End Using

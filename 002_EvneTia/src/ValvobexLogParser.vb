@@ -283,26 +283,26 @@ Public Class ValvobexLogParser
     ''' source yields no groups.
     ''' </summary>
     Private Shared Iterator Function GroupWhile(Of T)(source As IEnumerable(Of T), condition As Func(Of T, T, Boolean)) As IEnumerable(Of IEnumerable(Of T))
-        Dim prev As T = Nothing
-        Dim groups As New List(Of T)
-        For Each [group] In source
-            If prev IsNot Nothing AndAlso Not condition(prev, [group]) Then
+        Dim previous As T = Nothing
+        Dim group As New List(Of T)
+        For Each item In source
+            If previous IsNot Nothing AndAlso Not condition(previous, item) Then
 
-                If groups.Any Then
-                    Yield groups
+                If group.Any Then
+                    Yield group
                     ' A new list is started after each yield, so a yielded group is not changed
                     ' afterwards.
-                    groups = New List(Of T)
+                    group = New List(Of T)
                 End If
 
             End If
 
-            groups.Add([group])
-            prev = [group]
+            group.Add(item)
+            previous = item
         Next
 
-        If groups.Any Then
-            Yield groups
+        If group.Any Then
+            Yield group
         End If
     End Function
 

@@ -253,11 +253,11 @@ Public Class ValvobexLogStatistics
         ' Merging can leave neighbours with the same type, worksite and operator, so they are
         ' joined again. Their lengths are summed, and the first event's description and comment
         ' are kept.
-        Dim eventGroups = GroupWhile(resultingEvents, Function(group1, group2) group1.MachineName = group2.MachineName AndAlso
-                                                                               group1.MachineID = group2.MachineID AndAlso
-                                                                               group1.EventType = group2.EventType AndAlso
-                                                                               group1.Worksite = group2.Worksite AndAlso
-                                                                               group1.Operator = group2.Operator).ToList()
+        Dim eventGroups = GroupWhile(resultingEvents, Function(event1, event2) event1.MachineName = event2.MachineName AndAlso
+                                                                               event1.MachineID = event2.MachineID AndAlso
+                                                                               event1.EventType = event2.EventType AndAlso
+                                                                               event1.Worksite = event2.Worksite AndAlso
+                                                                               event1.Operator = event2.Operator).ToList()
 
         resultingEvents.Clear()
         For Each eventGroup In eventGroups
