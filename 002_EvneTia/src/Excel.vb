@@ -255,12 +255,12 @@ Public Class Excel
                                                                                                  Distinct()))
         End If
 
-        Dim reseauNamedRange = xlsFile.GetNamedRange("Contracteur", xlsFile.ActiveSheet)
+        Dim contractorNamedRange = xlsFile.GetNamedRange("Contracteur", xlsFile.ActiveSheet)
         ' machines is distinct by reference, so a contractor shared by two machines is listed once
         ' per machine.
         Dim uniqueContractors = machines.Where(Function(c) c?.Contractor IsNot Nothing).Select(Function(c) c.Contractor)
-        If uniqueContractors.Any AndAlso reseauNamedRange IsNot Nothing Then
-            xlsFile.SetCellValue(reseauNamedRange.Top, reseauNamedRange.Left, String.Join(", ", uniqueContractors.Select(Function(c) c.Name)))
+        If uniqueContractors.Any AndAlso contractorNamedRange IsNot Nothing Then
+            xlsFile.SetCellValue(contractorNamedRange.Top, contractorNamedRange.Left, String.Join(", ", uniqueContractors.Select(Function(c) c.Name)))
         End If
 
         ' Deleting first turns a locked or read-only output file into a localized message with the

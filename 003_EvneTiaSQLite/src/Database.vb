@@ -77,8 +77,8 @@ Partial Public Class Database
     End Function
 
     Private Shared Function NewSQLiteConnection(path As String) As SQLiteConnection
-        Dim sqlConnection = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(path)}
-        Return New SQLiteConnection(sqlConnection.ConnectionString)
+        Dim connectionStringBuilder = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(path)}
+        Return New SQLiteConnection(connectionStringBuilder.ConnectionString)
     End Function
 
     Private Shared Sub CheckDatabasePath()

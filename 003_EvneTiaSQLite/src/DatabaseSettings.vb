@@ -92,8 +92,8 @@ Public Class DatabaseSettings
 #Region "Utils"
     Private Shared Async Function OpenSQLiteConnectionAsync(ByVal databasePath As String) As Task(Of SQLiteConnection)
         ' Writable mode is needed because the table may be created here.
-        Dim sqlConnection = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(databasePath)}
-        Dim dbConnection As New SQLiteConnection(sqlConnection.ConnectionString)
+        Dim connectionStringBuilder = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(databasePath)}
+        Dim dbConnection As New SQLiteConnection(connectionStringBuilder.ConnectionString)
         Await dbConnection.OpenAsync
 
         ' This runs on every open, so callers never need a setup step, and IF NOT EXISTS makes
