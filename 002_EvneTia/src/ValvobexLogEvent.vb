@@ -86,7 +86,7 @@ Public Class ValvobexLogEvent
         ' Both start and length must differ by under five minutes; only the first such event is
         ' returned, or Nothing.
         Return events.FirstOrDefault(Function(e)
-                                         Return Abs((newEvent.TimeStamp - e.TimeStamp).TotalMinutes) < 5 AndAlso Abs(CDbl(newEvent.EventIntervalAsDecimalHours) - CDbl(e.EventIntervalAsDecimalHours)) < 5 / 60
+                                         Return Abs((newEvent.TimeStamp - e.TimeStamp).TotalMinutes) < 5 AndAlso Abs(newEvent.EventIntervalAsDecimalHours - e.EventIntervalAsDecimalHours) < 5 / 60
                                      End Function)
     End Function
 

@@ -138,7 +138,7 @@ Public Class ValvobexLogParser
     Private Shared Function GetGroupLengthAsDecimalHours(group As IEnumerable(Of ValvobexLogLine)) As Double
         ' Every line counts as 12 seconds, so 300 lines give 3600 s = 1.0 h and 5 lines give 60 s
         ' ≈ 0.0167 h.
-        Return TimeSpan.FromSeconds(group.Count * 12).TotalHours
+        Return TimeSpan.FromSeconds(group.Count * ValvobexLogStatistics.LOG_FILE_LINE_INTERVAL_IN_SECONDS).TotalHours
     End Function
 
     Private Shared Function ParseLine(line As String, timeZone As TimeZoneInfo) As ValvobexLogLine
