@@ -410,8 +410,7 @@ Public Class ValvobexLogStatistics
                 ' in metres.
                 Dim currentLocation = New GeoCoordinate(line.YCoord.Value, line.XCoord.Value)
                 Dim previousLocation = New GeoCoordinate(previousLine.YCoord.Value, previousLine.XCoord.Value)
-                Dim pointDistance As Double = currentLocation.GetDistanceTo(previousLocation)
-                totalDistance += pointDistance
+                totalDistance += currentLocation.GetDistanceTo(previousLocation)
             End If
             ' A line without coordinates still becomes previousLine, so the distance across it is
             ' not counted. The time between lines is not checked here.
@@ -451,8 +450,7 @@ Public Class ValvobexLogStatistics
                 previousLine = line
             End Try
         Next
-        Dim averageSpeed As Double = If(speeds.Any, speeds.Average, 0)
-        Return averageSpeed
+        Return If(speeds.Any, speeds.Average, 0)
     End Function
 
     Private Shared Iterator Function GroupWhile(Of T)(source As IEnumerable(Of T), condition As Func(Of T, T, Boolean)) As IEnumerable(Of IEnumerable(Of T))

@@ -32,8 +32,7 @@ Public Class DatabaseSettings
                 dbCommand.Parameters.AddWithValue("@key", key)
                 Using dataReader = Await dbCommand.ExecuteReaderAsync
                     If Await dataReader.ReadAsync Then
-                        Dim value As T = JsonConvert.DeserializeObject(Of T)(dataReader(SettingsSchema.VALUE_COLUMN_NAME).ToString)
-                        Return value
+                        Return JsonConvert.DeserializeObject(Of T)(dataReader(SettingsSchema.VALUE_COLUMN_NAME).ToString)
                     Else
                         ' A missing key yields the default of T, for example 0 for Integer,
                         ' which can't be told apart from a stored 0.
