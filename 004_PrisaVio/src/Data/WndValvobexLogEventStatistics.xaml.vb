@@ -176,17 +176,17 @@ Public Class WndValvobexLogEventStatistics
         Dim lines As List(Of ValvobexLogLine) = Await Database.QueryValvobexLogLinesAsync(_machine, _startTime, _endTime)
 
         Dim frequencies As New List(Of Integer)
-        Dim nextLine As ValvobexLogLine = Nothing
+        Dim previousLine As ValvobexLogLine = Nothing
         For Each line In lines
-            If nextLine IsNot Nothing Then
+            If previousLine IsNot Nothing Then
                 ' Gaps are taken between neighbouring lines, and the absolute value makes the
                 ' result independent of line order.
-                Dim diff As Double = (nextLine.TimeStamp - line.TimeStamp).TotalSeconds
+                Dim diff As Double = (previousLine.TimeStamp - line.TimeStamp).TotalSeconds
                 ' Save the abs value, because awp files from genio have losts seconds (they're not incremented constantly)
                 ' Use rounval so diff on genio files doesn't result in e.g. 11.96666 which rounds to 11.
                 frequencies.Add(CInt(Math.Round(Math.Abs(diff))))
             End If
-            nextLine = line
+            previousLine = line
         Next
 
         If frequencies.Any Then
@@ -220,14 +220,14 @@ Public Class WndValvobexLogEventStatistics
 
         ' Each counted log line is taken as 12 s of data. For example, 300 lines give 3600 s,
         ' which is 1.0 h after dividing by 3600, and that is subtracted from the total duration.
-        Dim nrNoDataLines As Integer? = Await Database.QueryValvobexLogLineCountAsync(_machine, _startTime, _endTime) * 12
-        Dim hoursNoDataMinutes As Double = nrNoDataLines.Value / 3600
-        Dim hoursData As Double = hours - hoursNoDataMinutes
-        tvalue = cv.Convert(Math.Round(hoursData, 2, MidpointRounding.AwayFromZero), GetType(String), Nothing, System.Globalization.CultureInfo.InvariantCulture)
+        Dim dataSeconds As Integer? = Await Database.QueryValvobexLogLineCountAsync(_machine, _startTime, _endTime) * ValvobexLogStatistics.LOG_FILE_LINE_INTERVAL_IN_SECONDS
+        Dim dataHours As Double = dataSeconds.Value / 3600
+        Dim noDataHours As Double = hours - dataHours
+        tvalue = cv.Convert(Math.Round(noDataHours, 2, MidpointRounding.AwayFromZero), GetType(String), Nothing, System.Globalization.CultureInfo.InvariantCulture)
 
         lblDurationNoData.Content = tvalue
         ' 0.009 h is 32.4 s, fewer than three 12 s samples.
-        If hoursData > 0.009 Then ' Unable to reach 1 min (0.01666 hours) with a static hour (0.002777)
+        If noDataHours > 0.009 Then ' Unable to reach 1 min (0.01666 hours) with a static hour (0.002777)
             lblDurationNoData.Foreground = Brushes.Red
             lblDistanceNoData.Foreground = Brushes.Red
         End If
@@ -266,20 +266,20 @@ Public Class WndValvobexLogEventStatistics
             ' Compute distance between first and last no-data point
             Dim firstNoDataLine As ValvobexLogLine = noDataLines.First
             Dim lastNoDataLine As ValvobexLogLine = noDataLines.Last
-            Dim noDataLinesWithoutGeoData = lines.Except(noDataLines).Where(Function(l) l.XCoord IsNot Nothing AndAlso l.YCoord IsNot Nothing).ToList
-            If noDataLinesWithoutGeoData.Any Then
+            Dim dataLinesWithCoordinates = lines.Except(noDataLines).Where(Function(l) l.XCoord IsNot Nothing AndAlso l.YCoord IsNot Nothing).ToList
+            If dataLinesWithCoordinates.Any Then
                 ' Takes the lines with coordinates that lie nearest in time to the first and last
                 ' no-data lines.
-                Dim firstPoint As ValvobexLogLine = noDataLinesWithoutGeoData.OrderBy(Function(l) Math.Abs((firstNoDataLine.TimeStamp - l.TimeStamp).TotalHours)).First
-                Dim lastPoint As ValvobexLogLine = noDataLinesWithoutGeoData.OrderBy(Function(l) Math.Abs((lastNoDataLine.TimeStamp - l.TimeStamp).TotalHours)).First
+                Dim firstPoint As ValvobexLogLine = dataLinesWithCoordinates.OrderBy(Function(l) Math.Abs((firstNoDataLine.TimeStamp - l.TimeStamp).TotalHours)).First
+                Dim lastPoint As ValvobexLogLine = dataLinesWithCoordinates.OrderBy(Function(l) Math.Abs((lastNoDataLine.TimeStamp - l.TimeStamp).TotalHours)).First
                 ' GeoCoordinate takes latitude first, so YCoord is used as latitude and XCoord as
                 ' longitude. The distance is in metres.
-                Dim totalDistance2 As Double = New GeoCoordinate(CType(firstPoint.YCoord, Double), CType(firstPoint.XCoord, Double)).GetDistanceTo(New GeoCoordinate(CType(lastPoint.YCoord, Double), CType(lastPoint.XCoord, Double)))
+                Dim noDataDistance As Double = New GeoCoordinate(CType(firstPoint.YCoord, Double), CType(firstPoint.XCoord, Double)).GetDistanceTo(New GeoCoordinate(CType(lastPoint.YCoord, Double), CType(lastPoint.XCoord, Double)))
 
-                If totalDistance2 < 1000 Then
-                    lblDistanceNoData.Content = String.Concat(Convert.ToInt32(Math.Round(totalDistance2)).ToString, " m")
+                If noDataDistance < 1000 Then
+                    lblDistanceNoData.Content = String.Concat(Convert.ToInt32(Math.Round(noDataDistance)).ToString, " m")
                 Else
-                    lblDistanceNoData.Content = String.Concat(Math.Round(totalDistance2 / 1000.0, 2).ToString("0.0"), " km")
+                    lblDistanceNoData.Content = String.Concat(Math.Round(noDataDistance / 1000.0, 2).ToString("0.0"), " km")
                 End If
             End If
         End If
@@ -289,12 +289,12 @@ Public Class WndValvobexLogEventStatistics
 
         ' Convert no data periods to ValvobexLogEvents. Since events have aggregation of 1 hour, create 1 event for each 
         ' hour of no data.
-        For Each day As IEnumerable(Of ValvobexLogLine) In groups
+        For Each noDataRun As IEnumerable(Of ValvobexLogLine) In groups
             ' Each consecutive run of VALVOBEX_NO_DATA lines becomes one event at the run's first
             ' timestamp. Its length in hours is the line count times 12 s, so 300 lines give 1.0
             ' h.
-            dbEvents.Add(New ValvobexLogEvent(day.First.MachineName, day.First.MachineID, day.First.TimeStamp, day.First.FinalWorkType, day.First.WorkDescription, day.First.WorkSite, day.First.Operator, Nothing,
-                                         (day.Count * 12) / 3600, Nothing, "", False, Nothing))
+            dbEvents.Add(New ValvobexLogEvent(noDataRun.First.MachineName, noDataRun.First.MachineID, noDataRun.First.TimeStamp, noDataRun.First.FinalWorkType, noDataRun.First.WorkDescription, noDataRun.First.WorkSite, noDataRun.First.Operator, Nothing,
+                                         (noDataRun.Count * ValvobexLogStatistics.LOG_FILE_LINE_INTERVAL_IN_SECONDS) / 3600, Nothing, "", False, Nothing))
         Next
 
         ' No-data events are appended after the database events. Sorting keeps the list in time

@@ -75,22 +75,22 @@ Namespace Data.Day.Map
         Private Function LatLngToWebMercator(ByVal latLng As GMap.NET.PointLatLng) As (Double, Double)
             ' This is the equator's circumference, 2πR ≈ 40,075,017 m. Divided by 360 it gives
             ' about 111,319.5 m per degree of longitude.
-            Dim originShift As Double = 6378137.0 * Math.PI * 2.0
+            Dim equatorCircumference As Double = 6378137.0 * Math.PI * 2.0
 
-            Dim mapSize As Double = originShift / 360.0
+            Dim metresPerDegree As Double = equatorCircumference / 360.0
 
             Dim Deg2Rad As Double = Math.PI / 180.0
 
-            Dim lng As Double = latLng.Lng * mapSize
+            Dim lng As Double = latLng.Lng * metresPerDegree
 
             Dim lat As Double = latLng.Lat
 
             ' The formula grows without bound toward the poles, so latitudes beyond ±86° bypass
             ' it.
             If (lat > 86.0) Then
-                lat = originShift / 2.0
+                lat = equatorCircumference / 2.0
             ElseIf (lat < -86.0) Then
-                lat = -originShift / 2.0
+                lat = -equatorCircumference / 2.0
             Else
                 ' For example, 45° gives ln(1 + 1.4142) ≈ 0.8814, and times 6378137 that is about
                 ' 5,621,521 m.
