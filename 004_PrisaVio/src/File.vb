@@ -156,7 +156,7 @@ Public Class File
 
     Public Shared Function GetUniqueOutputPath(outputPath As String) As String
         Dim directory As String = Path.GetDirectoryName(outputPath)
-        Dim filenameWithExt As String = Path.GetFileNameWithoutExtension(outputPath)
+        Dim fileNameWithoutExtension As String = Path.GetFileNameWithoutExtension(outputPath)
         ' Trailing digits are trimmed, then underscores at either end. "scan_4" becomes "scan".
         Dim filename As String = TrimTrailingNumbers(Path.GetFileNameWithoutExtension(outputPath))
         filename = filename.Trim("_"c)
@@ -166,7 +166,7 @@ Public Class File
 
         ' The original name is tried first. Later candidates are "scan_2.pdf", "scan_3.pdf" and so
         ' on.
-        outputPath = Path.Combine(directory, filenameWithExt + extension)
+        outputPath = Path.Combine(directory, fileNameWithoutExtension + extension)
         While IO.File.Exists(outputPath)
             outputPath = Path.Combine(directory, filename & "_" & i.ToString() + extension)
             i = i + 1

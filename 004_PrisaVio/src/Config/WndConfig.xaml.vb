@@ -505,26 +505,26 @@ Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyC
                 Return
             End If
 
-            Dim tablesToKeep As New List(Of String)
-            If dataKeeper.chkClients.IsChecked <> True Then tablesToKeep.Add(Database.Clients.TableSchema.TableName)
-            If dataKeeper.chkContractors.IsChecked <> True Then tablesToKeep.Add(Database.Contractors.TableSchema.TableName)
-            If dataKeeper.chkEvents.IsChecked <> True Then tablesToKeep.Add(Database.Events.TableSchema.TableName)
-            If dataKeeper.chkMachines.IsChecked <> True Then tablesToKeep.Add("Machines")
-            If dataKeeper.chkOperators.IsChecked <> True Then tablesToKeep.Add(Database.Operators.TableSchema.TableName)
+            Dim tablesNotCarriedOver As New List(Of String)
+            If dataKeeper.chkClients.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Clients.TableSchema.TableName)
+            If dataKeeper.chkContractors.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Contractors.TableSchema.TableName)
+            If dataKeeper.chkEvents.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Events.TableSchema.TableName)
+            If dataKeeper.chkMachines.IsChecked <> True Then tablesNotCarriedOver.Add("Machines")
+            If dataKeeper.chkOperators.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Operators.TableSchema.TableName)
             If dataKeeper.chkProfiles.IsChecked <> True Then
-                tablesToKeep.Add(Database.EventsProfiles.TableSchema.TableName)
-                tablesToKeep.Add(Database.OperatorsProfiles.TableSchema.TableName)
-                tablesToKeep.Add(Database.WorksitesProfiles.TableSchema.TableName)
+                tablesNotCarriedOver.Add(Database.EventsProfiles.TableSchema.TableName)
+                tablesNotCarriedOver.Add(Database.OperatorsProfiles.TableSchema.TableName)
+                tablesNotCarriedOver.Add(Database.WorksitesProfiles.TableSchema.TableName)
             End If
-            If dataKeeper.chkSupervisors.IsChecked <> True Then tablesToKeep.Add(Database.Supervisors.TableSchema.TableName)
-            If dataKeeper.chkWorksites.IsChecked <> True Then tablesToKeep.Add(Database.Worksites.TableSchema.TableName)
+            If dataKeeper.chkSupervisors.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Supervisors.TableSchema.TableName)
+            If dataKeeper.chkWorksites.IsChecked <> True Then tablesNotCarriedOver.Add(Database.Worksites.TableSchema.TableName)
 
-            tablesToKeep.Add(Database.ImportHistory.TableSchema.TableName)
+            tablesNotCarriedOver.Add(Database.ImportHistory.TableSchema.TableName)
 
             Await Database.CreateNewProject(
                                             fullDatabasePath,
                                             fullDestinationPath,
-                                            tablesToKeep
+                                            tablesNotCarriedOver
                                            )
 
             ' Also migrate config

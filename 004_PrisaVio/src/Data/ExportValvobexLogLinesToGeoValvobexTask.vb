@@ -58,9 +58,9 @@ Namespace Data
         ''' </summary>
         Public Function RemoveAccents(accentedStr As String)
             ' I need to write the VALVOBEX in UTF8 so PowerBI recognize the accent, but SQLite has no syntaxes for BLOB
-            Dim asciiBytes As Byte() =
+            Dim iso88598Bytes As Byte() =
                 Text.Encoding.GetEncoding("ISO-8859-8").GetBytes(accentedStr)
-            Return Text.Encoding.UTF8.GetString(asciiBytes)
+            Return Text.Encoding.UTF8.GetString(iso88598Bytes)
         End Function
 
         Private Function GetApprobationLabel(gsflogEvent As ValvobexLogEvent) As String

@@ -74,11 +74,11 @@ Public Class ExportValvobexLogLinesToShapefile
     ''' Labels that share their first 10 characters give one key, and the later assignment wins.
     ''' </summary>
     Public Function SanitizeName(accentedStr As String) As Object
-        Dim win1250Bytes() As Byte
-        win1250Bytes = System.Text.Encoding.GetEncoding("ISO-8859-8").GetBytes(accentedStr)
+        Dim iso88598Bytes() As Byte
+        iso88598Bytes = System.Text.Encoding.GetEncoding("ISO-8859-8").GetBytes(accentedStr)
 
         Dim utf8Str As String
-        utf8Str = System.Text.Encoding.UTF8.GetString(win1250Bytes)
+        utf8Str = System.Text.Encoding.UTF8.GetString(iso88598Bytes)
 
         Return String.Join("", utf8Str.Take(10))
     End Function

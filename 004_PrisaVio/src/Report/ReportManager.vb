@@ -216,7 +216,7 @@ Namespace Report
             ' A day with lines but with no events and no adjustments also yields no chart.
             If Not dayEvents.Any Then Return False
 
-            Dim scrollViewer As New Controls.Viewbox
+            Dim viewbox As New Controls.Viewbox
             Dim vm As New PrisaVio.Data.Day.DayViewModel(machine, day, lines, dayEvents, dayStats, waypoints, Nothing)
             Dim chart As PrisaVio.Data.Day.UscChart
             If customColumns IsNot Nothing Then
@@ -237,13 +237,13 @@ Namespace Report
             ' the chart is measured.
             chart.Dispatcher.Invoke(Sub()
                                     End Sub, DispatcherPriority.ContextIdle)
-            scrollViewer.Child = chart
-            scrollViewer.Measure(chart.RenderSize)
-            scrollViewer.Arrange(New Rect(New Point(0, 0), chart.RenderSize))
-            scrollViewer.UpdateLayout()
+            viewbox.Child = chart
+            viewbox.Measure(chart.RenderSize)
+            viewbox.Arrange(New Rect(New Point(0, 0), chart.RenderSize))
+            viewbox.UpdateLayout()
             ' ActualWidth and ActualHeight below are read only after this final flush, once the
             ' Viewbox layout has settled.
-            scrollViewer.Dispatcher.Invoke(Sub()
+            viewbox.Dispatcher.Invoke(Sub()
                                            End Sub, DispatcherPriority.ContextIdle)
 
             Dim width As Double = chart.ActualWidth
@@ -305,7 +305,7 @@ Namespace Report
             ' Lines alone are not enough, at least one event or adjustment is needed.
             If Not dayEvents.Any Then Return False
 
-            Dim scrollViewer As New Controls.Viewbox
+            Dim viewbox As New Controls.Viewbox
             Dim vm As New PrisaVio.Data.Day.DayViewModel(machine, day, lines, dayEvents, dayStats, waypoints, Nothing)
             Dim chart As PrisaVio.Data.Day.UscChart
             If customColumns IsNot Nothing Then
@@ -323,11 +323,11 @@ Namespace Report
             chart.Width = 512
             chart.Dispatcher.Invoke(Sub()
                                     End Sub, DispatcherPriority.ContextIdle)
-            scrollViewer.Child = chart
-            scrollViewer.Measure(chart.RenderSize)
-            scrollViewer.Arrange(New Rect(New Point(0, 0), chart.RenderSize))
-            scrollViewer.UpdateLayout()
-            scrollViewer.Dispatcher.Invoke(Sub()
+            viewbox.Child = chart
+            viewbox.Measure(chart.RenderSize)
+            viewbox.Arrange(New Rect(New Point(0, 0), chart.RenderSize))
+            viewbox.UpdateLayout()
+            viewbox.Dispatcher.Invoke(Sub()
                                            End Sub, DispatcherPriority.ContextIdle)
 
             Dim width As Double = chart.ActualWidth
