@@ -134,8 +134,8 @@ Public Class WndWorksites
     Private Sub MenuItemDelete_OnClick(ByVal sender As Object, ByVal e As RoutedEventArgs)
         ' The selection is copied first, because deleting rows changes SelectedItems during the
         ' loop.
-        For Each dataView In dataGrid.SelectedItems.OfType(Of DataRowView).ToList()
-            dataView.Delete()
+        For Each rowView In dataGrid.SelectedItems.OfType(Of DataRowView).ToList()
+            rowView.Delete()
         Next
     End Sub
 
@@ -224,32 +224,32 @@ Public Class WndWorksites
             Me.Validate()
 
             'Query LogMachines and import their machine worksites
-            Dim tbl = Await Database.QueryLogMachines
+            Dim logMachines = Await Database.QueryLogMachines
             Dim machineWorksites = New List(Of String)
 
-            For Each logMachine In tbl
+            For Each logMachine In logMachines
                 Dim workSiteEvents = Database.QueryValvobexLogEvents(logMachine)
-                For Each log In workSiteEvents
+                For Each logEvent In workSiteEvents
                     ' Names are compared trimmed and case-insensitively. The first spelling found
                     ' is kept, trimmed.
-                    If (Not String.IsNullOrEmpty(log.Worksite) AndAlso Not machineWorksites.Any(Function(worksite) worksite.ToLower.Trim = (If(log.Worksite, "")).ToLower.Trim)) Then
-                        machineWorksites.Add(log.Worksite.Trim())
+                    If (Not String.IsNullOrEmpty(logEvent.Worksite) AndAlso Not machineWorksites.Any(Function(worksite) worksite.ToLower.Trim = (If(logEvent.Worksite, "")).ToLower.Trim)) Then
+                        machineWorksites.Add(logEvent.Worksite.Trim())
                     End If
                 Next
             Next
 
-            'Filter already added worksites (fix Bug #3948)
+            'Filter already added worksites
             Dim toImport As List(Of String) = machineWorksites.Where(Function(worksite) Not Me.WorksitesDataView.OfType(Of DataRowView).Any(Function(r) r("Name").tolower.trim = worksite.ToLower.Trim)).ToList()
 
-            ' If every machine name is already listed, the user gets an information message
+            ' If every worksite is already listed, the user gets an information message
             ' instead.
             If Not toImport.Any Then
                 Throw New ApplicationException(My.Resources.NoWorksitesToImport)
             End If
 
-            For Each tl In toImport
+            For Each worksiteName In toImport
                 Dim row = Me.WorksitesDataView.AddNew()
-                row.Item("Name") = tl
+                row.Item("Name") = worksiteName
                 row.EndEdit()
             Next
         Catch ex As ApplicationException

@@ -144,7 +144,7 @@ Public Class MachineTreeViewItem
         ' Weeks without a DbWeekViewModel are not watched and never trigger
         ' ApprobationRefreshNeeded.
         For Each dbWeek In weekViewModels.Select(Function(w) w.DbWeekViewModel).Where(Function(w) w IsNot Nothing)
-            AddHandler dbWeek.PropertyChanged, AddressOf e_PropertyChanged
+            AddHandler dbWeek.PropertyChanged, AddressOf DbWeekViewModel_PropertyChanged
         Next
         _collectionViewSource = New CollectionViewSource
         _collectionViewSource.Source = weekViewModels
@@ -154,7 +154,7 @@ Public Class MachineTreeViewItem
         WeeksView.GroupDescriptions.Add(New WeekGroupDescription)
     End Sub
 
-    Private Sub e_PropertyChanged(sender As Object, args As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub DbWeekViewModel_PropertyChanged(sender As Object, args As System.ComponentModel.PropertyChangedEventArgs)
         ' The name must match the one the week raises exactly; any other property change is
         ' ignored.
         If args.PropertyName = "Approbation" Then

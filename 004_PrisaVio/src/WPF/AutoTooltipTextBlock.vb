@@ -9,7 +9,7 @@ Namespace WPF
 		''' <summary>
 		''' Rebuilds the tooltip when the DataContext changes, the same way OnInitialized does.
 		''' </summary>
-		Private Sub test() Handles Me.DataContextChanged
+		Private Sub AutoTooltipTextBlock_DataContextChanged() Handles Me.DataContextChanged
 			Dim contentBlock As New TextBlock()
 			contentBlock.TextWrapping = Windows.TextWrapping.Wrap
 

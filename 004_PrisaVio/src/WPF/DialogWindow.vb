@@ -44,7 +44,7 @@ Namespace WPF
 			DataContext = Me
 			WindowStartupLocation = WindowStartupLocation.CenterOwner
 			UseLayoutRounding = True
-			AddHandler Loaded, AddressOf rx
+			AddHandler Loaded, AddressOf LockSizeByResizeRule
 		End Sub
 
 		''' <summary>
@@ -69,7 +69,7 @@ Namespace WPF
 		''' Locks the size as laid out at Loaded on each axis the rule forbids. Horizontal fixes the
 		''' height, Vertical fixes the width, and None fixes both.
 		''' </summary>
-		Private Sub rx()
+		Private Sub LockSizeByResizeRule()
 			If ResizeRule = ResizeRules.Horizontal Or ResizeRule = ResizeRules.None Then
 				Me.MinHeight = Me.ActualHeight
 				Me.MaxHeight = Me.ActualHeight

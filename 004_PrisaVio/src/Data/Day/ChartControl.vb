@@ -639,13 +639,13 @@ Public Class ChartControl
                 ' the whole hour, and steps 0, 3 and 6 (on the hour and the half hour) use the
                 ' thicker pen. Step 6 lands on the next hour's step 0, so those ticks are drawn
                 ' twice. Hour 3 sits at 45°, and its ticks run from 45° to 60°.
-                For halfHour As Integer = 0 To 6
-                    Dim segmentAngle As Double = angle + 2.5F * halfHour
+                For tenMinuteStep As Integer = 0 To 6
+                    Dim segmentAngle As Double = angle + 2.5F * tenMinuteStep
 
                     drawingContext.PushTransform(New RotateTransform(segmentAngle + 180))
                     drawingContext.PushTransform(radiusInnerCircleTransform)
                     Dim tickPen As Pen
-                    If {0, 3, 6}.Contains(halfHour) Then
+                    If {0, 3, 6}.Contains(tenMinuteStep) Then
                         tickPen = _fullWidthPen
                     Else
                         tickPen = _halfWidthPen
@@ -664,8 +664,8 @@ Public Class ChartControl
 
             ' Steps by 1 from 0.5, giving 24 labels, one at every half hour, placed 17 px outward
             ' from the inner circle.
-            For halfHour As Double = 0.5 To 23.5
-                Dim angle As Double = halfHour / 24 * 360
+            For tenMinuteStep As Double = 0.5 To 23.5
+                Dim angle As Double = tenMinuteStep / 24 * 360
 
                 drawingContext.PushTransform(New RotateTransform(angle + 180))
                 drawingContext.PushTransform(New TranslateTransform(0, radiusInnerCircle + THIRTY_MINS_OFFSET))
@@ -1198,7 +1198,7 @@ Public Class ChartControl
             ' Because the difference is the complement, a difference under π means the drawn sweep
             ' exceeds 180°, which is exactly when the large-arc flag must be set. The 2-to-5
             ' example gives 315°, so the flag is False and the 45° arc is used.
-            Dim arafIsLarge As Boolean = differenceAngle < Math.PI
+            Dim isLargeArc As Boolean = differenceAngle < Math.PI
 
             Dim startLargePoint As Point = center + New Vector(Math.Cos(startAnglePositive), Math.Sin(startAnglePositive)) * largeRadius
             Dim endLargePoint As Point = center + New Vector(Math.Cos(endAnglePositive), Math.Sin(endAnglePositive)) * largeRadius
@@ -1206,20 +1206,20 @@ Public Class ChartControl
             Dim startSmallPoint As Point = center + New Vector(Math.Cos(startAnglePositive), Math.Sin(startAnglePositive)) * smallRadius
             Dim endSmallPoint As Point = center + New Vector(Math.Cos(endAnglePositive), Math.Sin(endAnglePositive)) * smallRadius
 
-            Dim someList As List(Of PathSegment) = New List(Of PathSegment)
+            Dim arcSegments As List(Of PathSegment) = New List(Of PathSegment)
 
-            someList.Add(New ArcSegment(endLargePoint, New Size(largeRadius, largeRadius), 0, arafIsLarge, drawingDirection, True))
-            someList.Add(New LineSegment(endSmallPoint, True))
+            arcSegments.Add(New ArcSegment(endLargePoint, New Size(largeRadius, largeRadius), 0, isLargeArc, drawingDirection, True))
+            arcSegments.Add(New LineSegment(endSmallPoint, True))
             ' The inner arc runs back in the opposite direction with the same large-arc flag, so
             ' the four segments outline an annular sector.
-            someList.Add(New ArcSegment(startSmallPoint, New Size(smallRadius, smallRadius), 0, arafIsLarge, If(drawingDirection = SweepDirection.Clockwise, SweepDirection.Counterclockwise, SweepDirection.Clockwise), True))
-            someList.Add(New LineSegment(startLargePoint, True))
+            arcSegments.Add(New ArcSegment(startSmallPoint, New Size(smallRadius, smallRadius), 0, isLargeArc, If(drawingDirection = SweepDirection.Clockwise, SweepDirection.Counterclockwise, SweepDirection.Clockwise), True))
+            arcSegments.Add(New LineSegment(startLargePoint, True))
 
             Dim figures As List(Of PathFigure) = New List(Of PathFigure)
 
             ' The last LineSegment returns to startLargePoint, so the outline meets itself even
             ' with IsClosed False.
-            figures.Add(New PathFigure(startLargePoint, someList, True) With {.IsClosed = False})
+            figures.Add(New PathFigure(startLargePoint, arcSegments, True) With {.IsClosed = False})
             Return New PathGeometry(figures, FillRule.EvenOdd, Nothing)
         End Function
 

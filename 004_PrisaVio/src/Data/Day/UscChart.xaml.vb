@@ -241,9 +241,9 @@ Public Class UscChart
     ''' </summary>
     Private Sub ChartControl_OnOnHourRangeSelected(sender As Object, e As HourRangeSelectedEventArgs)
         ' Used only as a check that a view model is present before any time arithmetic.
-        Dim selectedHours = _currentDayViewModel?.Date
+        Dim currentDay = _currentDayViewModel?.Date
 
-        If Not selectedHours Is Nothing Then
+        If Not currentDay Is Nothing Then
             Dim dateFrom As Date
             Dim dateTo As Date
 
