@@ -32,10 +32,10 @@ Public Class WndUnexpectedException
     End Sub
 
     Shared Function GetExceptionDisplayString(ex As Exception) As String
-        Dim strBuilder = ""
+        Dim report = ""
         Dim appVersion = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).FileVersion
         appVersion = appVersion.Substring(0, appVersion.LastIndexOf("."))
-        strBuilder &= appVersion & vbCrLf & vbCrLf
-        Return strBuilder & ex.ToAsyncString().Replace("(?)", ".MoveNext()")
+        report &= appVersion & vbCrLf & vbCrLf
+        Return report & ex.ToAsyncString().Replace("(?)", ".MoveNext()")
     End Function
 End Class

@@ -25,13 +25,13 @@ Partial Public Class DataViewModel
         Dim events = Await EvneTia.SQLite.Database.Events.Query
         ' No definition with this name gives Nothing, so the type still changes but approval is
         ' left alone.
-        Dim eventM = events.FirstOrDefault(Function(ev) ev.Name = newType)
+        Dim eventDefinition = events.FirstOrDefault(Function(ev) ev.Name = newType)
         For Each ev In eventViewModels
             ev.EventType = newType
             ' Approval is copied only for database events and only when the matching definition
             ' has an IsPaid value. Otherwise each event keeps its current approval.
-            If TypeOf ev Is ValvobexLogDatabaseEventViewModel AndAlso eventM IsNot Nothing AndAlso eventM.IsPaid IsNot Nothing Then
-                ev.IsApproved = eventM.IsPaid
+            If TypeOf ev Is ValvobexLogDatabaseEventViewModel AndAlso eventDefinition IsNot Nothing AndAlso eventDefinition.IsPaid IsNot Nothing Then
+                ev.IsApproved = eventDefinition.IsPaid
             End If
         Next
 
@@ -41,7 +41,7 @@ Partial Public Class DataViewModel
     Public Async Function EditCustomColumn(eventViewModels As List(Of ValvobexLogEventViewModel), column As CustomColumn) As Task
         ' Only events with a value for this column are compared. The dialog opens with a value
         ' only when they all share one; mixed values open it empty.
-        Dim vals = (From eventM In eventViewModels Where eventM.Metadata IsNot Nothing AndAlso eventM.Metadata.ContainsKey(column.Name) Select eventM.Metadata(column.Name) Distinct).ToList
+        Dim vals = (From eventViewModel In eventViewModels Where eventViewModel.Metadata IsNot Nothing AndAlso eventViewModel.Metadata.ContainsKey(column.Name) Select eventViewModel.Metadata(column.Name) Distinct).ToList
         Dim val As Object = Nothing
         If vals.Count = 1 Then
             val = vals.Single

@@ -65,13 +65,13 @@ Partial Public Class DataViewModel
         End If
 
         Dim eventTypes = Await Database.QueryValvobexLogEventTypes(Me.Machine)
-        Dim lastEvents = Await Database.Events.Query()
+        Dim eventDefinitions = Await Database.Events.Query()
 
         ' Offer the known event names and the machine's event types, without duplicates and in
         ' sorted order.
-        Dim lastNames = (From e In lastEvents Select e.Name).Concat(eventTypes).Distinct.OrderBy(Function(e) e).ToList
-        Dim event1 = valvobexLogEventViewModel.EventType
-        Dim wndSplitEvent As New WndSplitEvent(startTime, splitTime, endTime, lastNames, valvobexLogEventViewModel.EventType) With {.Owner = Me.Window}
+        Dim eventNames = (From e In eventDefinitions Select e.Name).Concat(eventTypes).Distinct.OrderBy(Function(e) e).ToList
+        Dim originalEventType = valvobexLogEventViewModel.EventType
+        Dim wndSplitEvent As New WndSplitEvent(startTime, splitTime, endTime, eventNames, valvobexLogEventViewModel.EventType) With {.Owner = Me.Window}
         If Not wndSplitEvent.ShowDialog Then Return
         ' Use the time confirmed in the dialog, which may differ from the proposed one, for
         ' comments and durations.
@@ -82,13 +82,13 @@ Partial Public Class DataViewModel
 
         ' The paid status changes only if the chosen type differs from the original type and a
         ' known event has that name. Otherwise the original approval is kept.
-        If wndSplitEvent.Event1 <> event1 Then
-            Dim lastEvent As [Event] = lastEvents.FirstOrDefault(Function(e) e.Name = wndSplitEvent.Event1)
-            If lastEvent IsNot Nothing Then event1IsApproved = lastEvent.IsPaid
+        If wndSplitEvent.Event1 <> originalEventType Then
+            Dim eventDefinition As [Event] = eventDefinitions.FirstOrDefault(Function(e) e.Name = wndSplitEvent.Event1)
+            If eventDefinition IsNot Nothing Then event1IsApproved = eventDefinition.IsPaid
         End If
-        If wndSplitEvent.Event2 <> event1 Then
-            Dim lastEvent As [Event] = lastEvents.FirstOrDefault(Function(e) e.Name = wndSplitEvent.Event2)
-            If lastEvent IsNot Nothing Then event2IsApproved = lastEvent.IsPaid
+        If wndSplitEvent.Event2 <> originalEventType Then
+            Dim eventDefinition As [Event] = eventDefinitions.FirstOrDefault(Function(e) e.Name = wndSplitEvent.Event2)
+            If eventDefinition IsNot Nothing Then event2IsApproved = eventDefinition.IsPaid
         End If
         Dim comment = valvobexLogEventViewModel.Comment
 

@@ -30,8 +30,8 @@ Partial Public Class DataViewModel
 
         ' Each day is queried once, however many selected events fall on it. Days without
         ' statistics are skipped.
-        For Each newestDate In eventViewModels.Select(Function(e) e.Date).Distinct()
-            Dim stats = Await Database.QueryStatistics(Machine, newestDate)
+        For Each eventDate In eventViewModels.Select(Function(e) e.Date).Distinct()
+            Dim stats = Await Database.QueryStatistics(Machine, eventDate)
             If stats Is Nothing Then Continue For
             stats.KeepEvents = True
             Await Database.UpdateStatistics({stats}.ToList)

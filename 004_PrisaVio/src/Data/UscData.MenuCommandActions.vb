@@ -13,23 +13,23 @@ Partial Public Class UscData
     Inherits System.Windows.Controls.UserControl
 
     Private Async Function EditSelectedRowsOperator() As Task
-        Dim events As New List(Of DataGridRow)
-        events.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
+        Dim selectedRows As New List(Of DataGridRow)
+        selectedRows.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
         ' A selected group row stands for all of its child rows.
-        events.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow).SelectMany(Function(r) CType(r, DataGridGroupRow).Rows))
-        Dim evts = (From r In events Select r.DataItem).OfType(Of ValvobexLogEventViewModel).ToList()
-        If evts.Any Then
-            Await DataViewModel.EditEventsOperator(evts)
+        selectedRows.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow).SelectMany(Function(r) CType(r, DataGridGroupRow).Rows))
+        Dim eventViewModels = (From r In selectedRows Select r.DataItem).OfType(Of ValvobexLogEventViewModel).ToList()
+        If eventViewModels.Any Then
+            Await DataViewModel.EditEventsOperator(eventViewModels)
         End If
     End Function
 
     Private Async Function EditSelectedRowsClient() As Task
-        Dim events As New List(Of DataGridRow)
-        events.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
-        events.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow).SelectMany(Function(r) CType(r, DataGridGroupRow).Rows))
-        Dim evts = (From r In events Select r.DataItem).OfType(Of ValvobexLogEventViewModel).ToList()
-        If evts.Any Then
-            Await DataViewModel.EditEventsClient(evts)
+        Dim selectedRows As New List(Of DataGridRow)
+        selectedRows.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
+        selectedRows.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow).SelectMany(Function(r) CType(r, DataGridGroupRow).Rows))
+        Dim eventViewModels = (From r In selectedRows Select r.DataItem).OfType(Of ValvobexLogEventViewModel).ToList()
+        If eventViewModels.Any Then
+            Await DataViewModel.EditEventsClient(eventViewModels)
         End If
     End Function
 

@@ -30,8 +30,8 @@ Partial Public Class UscData
             Case Else
                 ' The Any check keeps Single from throwing when no column matches. Single still
                 ' throws if two custom columns share this name.
-                If DataViewModel IsNot Nothing AndAlso DataViewModel.CustomColumns.Any(Function(px) px.Name = columnName) Then
-                    Await EditSelectedRowCustomColumn(DataViewModel.CustomColumns.Single(Function(px) px.Name = columnName))
+                If DataViewModel IsNot Nothing AndAlso DataViewModel.CustomColumns.Any(Function(existingColumn) existingColumn.Name = columnName) Then
+                    Await EditSelectedRowCustomColumn(DataViewModel.CustomColumns.Single(Function(existingColumn) existingColumn.Name = columnName))
                 End If
         End Select
     End Function
@@ -39,12 +39,12 @@ Partial Public Class UscData
     Private Async Function EditSelectedRowsComment() As Task
         Dim selectedItems As New List(Of DataGridRow)
         selectedItems.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
-        Dim dataGridSWS = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
+        Dim selectedGroupRows = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
         ' A selected summary group contributes all of its child rows, so the user can edit a whole
         ' group by selecting its header.
-        selectedItems.AddRange(dataGridSWS.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
+        selectedItems.AddRange(selectedGroupRows.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
         ' Rows whose DataItem is not a log event are dropped here.
-        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(ux) ux.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
+        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(selectedRow) selectedRow.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
         ' With nothing usable selected, no edit dialog or call is made.
         If selectedViewModels.Any Then Await DataViewModel.EditEventsComment(selectedViewModels)
     End Function
@@ -59,18 +59,18 @@ Partial Public Class UscData
     Private Async Function EditSelectedRowsType() As Task
         Dim selectedItems As New List(Of DataGridRow)
         selectedItems.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
-        Dim dataGridSWS = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
-        selectedItems.AddRange(dataGridSWS.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
-        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(ux) ux.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
+        Dim selectedGroupRows = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
+        selectedItems.AddRange(selectedGroupRows.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
+        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(selectedRow) selectedRow.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
         If selectedViewModels.Any Then Await DataViewModel.EditEventsType(selectedViewModels)
     End Function
 
     Private Async Function EditSelectedRowsWorksite() As Task
         Dim selectedItems As New List(Of DataGridRow)
         selectedItems.AddRange(dataGrid.Selection.SelectedRows.OfType(Of DataGridRow))
-        Dim dataGridSWS = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
-        selectedItems.AddRange(dataGridSWS.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
-        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(ux) ux.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
+        Dim selectedGroupRows = dataGrid.Selection.SelectedRows.OfType(Of DataGridGroupWithSummaryRow)()
+        selectedItems.AddRange(selectedGroupRows.SelectMany(Function(r As DataGridGroupWithSummaryRow) r.Rows))
+        Dim selectedViewModels As List(Of ValvobexLogEventViewModel) = selectedItems.Select(Function(selectedRow) selectedRow.DataItem).OfType(Of ValvobexLogEventViewModel).ToList
         If selectedViewModels.Any Then Await DataViewModel.EditEventsWorksite(selectedViewModels)
     End Function
 

@@ -39,13 +39,13 @@ Namespace Data
         ''' </summary>
         Private Async Sub WndValvobexLogEventStatistics_OnLoaded(sender As Object, e As RoutedEventArgs)
 
-            For Each line In _lines
+            For Each sequenceLines In _lines
 
 
                 Dim splitDebugControl = New UscSplitDebug()
                 ' The filled list spans the first to the last timestamp. Its VALVOBEX_NO_DATA entries
                 ' are plotted again as their own series.
-                Dim filledList = ValvobexLogStatistics.FillGapsWithNoData(line, line.First().TimeStamp, line.Last().TimeStamp).ToList()
+                Dim filledList = ValvobexLogStatistics.FillGapsWithNoData(sequenceLines, sequenceLines.First().TimeStamp, sequenceLines.Last().TimeStamp).ToList()
                 splitDebugControl.DataSeries.ItemsSource = filledList
 
                 splitDebugControl.NoDataSeries.ItemsSource = filledList.Where(Function(l) l.FinalWorkType = "VALVOBEX_NO_DATA").ToList()
@@ -60,7 +60,7 @@ Namespace Data
                 For Each groupedEvent In groupedEvents
                     ' Each entry counts as 12 seconds, and the result is in hours. For example,
                     ' 300 entries give 3600 s, which is 1.0 h.
-                    Dim duration = (groupedEvent.Count() * 12) / 3600
+                    Dim duration = (groupedEvent.Count() * ValvobexLogStatistics.LOG_FILE_LINE_INTERVAL_IN_SECONDS) / 3600
                     Dim finalWorktype As String
                     If groupedEvent.First.FinalWorkType = "VALVOBEX_PAUSE_AUTO" Then
                         Dim d As TimeSpan = TimeSpan.FromHours(duration)
@@ -100,10 +100,10 @@ Namespace Data
                                                                                      ' The owning control is found through the visual
                                                                                      ' tree so that its own scrollbar is skipped as the
                                                                                      ' source.
-                                                                                     Dim me_ = axeScrollBar.Parent.FindVisualAncestor(Of UscSplitDebug)()
+                                                                                     Dim sourceControl = axeScrollBar.Parent.FindVisualAncestor(Of UscSplitDebug)()
 
                                                                                      For Each splitDebugControl In StackPanel.Children.OfType(Of UscSplitDebug)()
-                                                                                         If Not me_.Equals(splitDebugControl) Then
+                                                                                         If Not sourceControl.Equals(splitDebugControl) Then
                                                                                              ' Lower and upper are set one after the other, so
                                                                                              ' between the two assignments the target briefly
                                                                                              ' holds a mixed range.

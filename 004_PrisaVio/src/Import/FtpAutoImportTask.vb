@@ -47,12 +47,12 @@ Namespace Import
 																OrElse f.FileName.ToLower.EndsWith(ValvobexLogFileInfo.GSFLOG_WAYPOINT_SUFFIX.ToLower) AndAlso (System.DateTime.Now - f.FileDate).TotalDays < DAYS_TO_DOWNLOAD).ToList()
 
 			'group by machine
-			Dim filesByClassAndMachine = filesToDownload.GroupBy(Function(f) New LogMachine(f.MachineID, f.MachineName))
+			Dim filesByMachine = filesToDownload.GroupBy(Function(f) New LogMachine(f.MachineID, f.MachineName))
 
 			Dim itemsToDownload = New List(Of (Date, List(Of PrisaVio.FTP.ValvobexLogFtpEntry)))()
 			Dim hiddenMachines = Await EvneTia.SQLite.Database.HiddenMachines.Query()
 
-			For Each g In filesByClassAndMachine
+			For Each g In filesByMachine
 				Dim machine = g.Key
 
 				If String.IsNullOrEmpty(machine.Name) OrElse String.IsNullOrEmpty(machine.ID) Then
@@ -65,38 +65,38 @@ Namespace Import
 
 				' A file counts as imported only if the stored size is at least the FTP size, so a
 				' file that has grown since its import is fetched again.
-				Dim filesToDownloadForClass = g.Where(Function(f) Not importedFiles.Any(Function(imported) imported.FileName = f.FileName AndAlso imported.FileSize >= f.FileSize)) _
+				Dim machineFilesToDownload = g.Where(Function(f) Not importedFiles.Any(Function(imported) imported.FileName = f.FileName AndAlso imported.FileSize >= f.FileSize)) _
 																	.Where(Function(ftpEntry) Not String.IsNullOrEmpty(ftpEntry.MachineName) _
 																						AndAlso Not String.IsNullOrEmpty(ftpEntry.MachineID) _
 																						AndAlso ftpEntry.LogDate IsNot Nothing) _
 																	.Where(Function(ftpEntry) Math.Abs((System.DateTime.Now - ftpEntry.FileDate).TotalDays) <= 30)
 
 				If projectStartDate.HasValue Then
-					filesToDownloadForClass = filesToDownloadForClass.Where(Function(ftpEntry) CBool(ftpEntry.LogDate >= projectStartDate))
+					machineFilesToDownload = machineFilesToDownload.Where(Function(ftpEntry) CBool(ftpEntry.LogDate >= projectStartDate))
 				End If
 
-				If Not filesToDownloadForClass.Any Then
+				If Not machineFilesToDownload.Any Then
 
 				Else
-					Dim dbLogDaysGroup = Await Database.QueryDates(machine)
-					Dim latestDbDayGroup As Date
+					Dim databaseDays = Await Database.QueryDates(machine)
+					Dim latestDatabaseDay As Date
 					Dim dbDatesList As List(Of Date)
 
 					' The latest day in the database is left out of dbDatesList, so a file for
 					' that day still counts as adding data; days before it never count.
-					If Not dbLogDaysGroup.Any() Then
-						latestDbDayGroup = Date.MinValue
-						dbDatesList = dbLogDaysGroup
+					If Not databaseDays.Any() Then
+						latestDatabaseDay = Date.MinValue
+						dbDatesList = databaseDays
 					Else
-						latestDbDayGroup = dbLogDaysGroup.OrderByDescending(Function(d) d).First()
-						dbDatesList = dbLogDaysGroup.Except({latestDbDayGroup}).ToList
+						latestDatabaseDay = databaseDays.OrderByDescending(Function(d) d).First()
+						dbDatesList = databaseDays.Except({latestDatabaseDay}).ToList
 					End If
 
 					Dim ftpEntriesToDownload = New List(Of PrisaVio.FTP.ValvobexLogFtpEntry)
 
 					' Newest first; only each chosen file's LogDate is marked as present, so an
 					' older .logpkg is still taken if any of its other days are missing.
-					For Each ftpEntry In filesToDownloadForClass.OrderByDescending(Function(f) f.LogDate)
+					For Each ftpEntry In machineFilesToDownload.OrderByDescending(Function(f) f.LogDate)
 
 						'compute days covered by the fileToDownload
 						Dim days = New List(Of Date)
@@ -111,7 +111,7 @@ Namespace Import
 						End If
 
 						'if fileToDownload includes days not already in db, add fileToDownload to download list
-						Dim addedDays = days.Where(Function(d) d >= latestDbDayGroup).Except(dbDatesList)
+						Dim addedDays = days.Where(Function(d) d >= latestDatabaseDay).Except(dbDatesList)
 
 						If addedDays.Any Then
 							ftpEntriesToDownload.Add(ftpEntry)
@@ -123,7 +123,7 @@ Namespace Import
 					If ftpEntriesToDownload.Any Then
 						' The latest database day goes on to the import task, or Date.MinValue
 						' when the machine has no data.
-						itemsToDownload.Add((latestDbDayGroup, ftpEntriesToDownload))
+						itemsToDownload.Add((latestDatabaseDay, ftpEntriesToDownload))
 					End If
 				End If
 

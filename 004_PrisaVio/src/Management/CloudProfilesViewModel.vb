@@ -102,13 +102,13 @@ Namespace Management
             For Each entry As ISftpFile In ftpEntries
                 ' The extension test ignores case, but the prefix test below is case-sensitive.
                 If entry.Name.ToLower.EndsWith(".list".ToLower) Then
-                    Dim profileName = ListProfile.GetFilePrefixFromType(Me.Type)
-                    If entry.Name.StartsWith(profileName) Then
+                    Dim typePrefix = ListProfile.GetFilePrefixFromType(Me.Type)
+                    If entry.Name.StartsWith(typePrefix) Then
                         ' Skips the type prefix plus one separator character, then drops the
                         ' ".list" extension. For a 6-character prefix and the entry
                         ' "PREFIX_North.list", Substring(7) gives "North.list" and trimming 5
                         ' characters gives "North".
-                        Dim name = entry.Name.Substring(profileName.Length + 1)
+                        Dim name = entry.Name.Substring(typePrefix.Length + 1)
                         name = name.Substring(0, name.Length - ".list".Length)
                         Me.CloudItems.Add(New CloudItem(entry.Name, name, entry.LastWriteTime))
                     End If

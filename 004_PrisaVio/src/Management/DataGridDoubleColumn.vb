@@ -90,9 +90,9 @@ Namespace Management
             For i As Integer = 0 To System.Windows.Media.VisualTreeHelper.GetChildrenCount(parent) - 1
                 Dim child = System.Windows.Media.VisualTreeHelper.GetChild(parent, i)
 
-                Dim childType = TryCast(child, T)
+                Dim typedChild = TryCast(child, T)
 
-                If childType Is Nothing Then
+                If typedChild Is Nothing Then
                     ' Only children that are not of type T are searched further. A T whose name
                     ' doesn't match is skipped together with its subtree.
                     foundChild = FindChild(Of T)(child, childName)

@@ -71,16 +71,16 @@ Namespace Management
                 Try
                     ''On demande le nom du profile
                     If Not _editProfilesViewModel._dataTable.Rows.OfType(Of DataRow).Any Then Throw New ApplicationException(String.Format(My.Resources.VousDevezAjouterAuMoinsUneValeurAvantDeCréerUnProfile, _editProfilesViewModel.ItemName))
-                    Dim dxp As New WPF.WndInputBox(My.Resources.NomDuProfile, _editProfilesViewModel._Window.Title, "", False) With {.Owner = _editProfilesViewModel._Window}
+                    Dim nameInputBox As New WPF.WndInputBox(My.Resources.NomDuProfile, _editProfilesViewModel._Window.Title, "", False) With {.Owner = _editProfilesViewModel._Window}
                     ' Cancelling the input box leaves the profile list unchanged.
-                    If Not dxp.ShowDialog Then Exit Sub
+                    If Not nameInputBox.ShowDialog Then Exit Sub
                     ' In VB a Nothing string compares equal to "", so both are rejected here.
-                    If dxp.Value = "" Then Throw New ApplicationException(My.Resources.VousDevezSpécifierLeNomDuNouveauProfil)
+                    If nameInputBox.Value = "" Then Throw New ApplicationException(My.Resources.VousDevezSpécifierLeNomDuNouveauProfil)
                     ''Vérification que le profile n'existe pas déjà
-                    If _editProfilesViewModel.Profiles.Any(Function(p) p.Name = dxp.Value) Then Throw New ApplicationException(My.Resources.ProfileAlreadyExists)
+                    If _editProfilesViewModel.Profiles.Any(Function(p) p.Name = nameInputBox.Value) Then Throw New ApplicationException(My.Resources.ProfileAlreadyExists)
 
                     ' The new profile starts from a copy of the table's current values.
-                    Dim profilesViewModel As New ProfilesViewModel(dxp.Value, _editProfilesViewModel._dataTable.Copy(), _editProfilesViewModel._primaryColumn, _editProfilesViewModel)
+                    Dim profilesViewModel As New ProfilesViewModel(nameInputBox.Value, _editProfilesViewModel._dataTable.Copy(), _editProfilesViewModel._primaryColumn, _editProfilesViewModel)
                     _editProfilesViewModel.Profiles.Add(profilesViewModel)
                     ' Setting this raises PropertyChanged, so the delete command re-queries
                     ' CanExecute.

@@ -22,9 +22,9 @@ Namespace Data.Commands
             If Not CanExecute(parameter) Then Exit Sub
             Try
                 ' The dialog is owned by the main window and blocks until closed.
-                Dim vm As New WndSetWeekComment(_dataViewModel.WeekViewModel.DbWeekViewModel)
-                vm.Owner = _dataViewModel.Window
-                vm.ShowDialog()
+                Dim commentWindow As New WndSetWeekComment(_dataViewModel.WeekViewModel.DbWeekViewModel)
+                commentWindow.Owner = _dataViewModel.Window
+                commentWindow.ShowDialog()
             Catch ex As ApplicationException
                 MessageBox.Show(_dataViewModel.Window, ex.Message, _dataViewModel.Window.Title, MessageBoxButton.OK, MessageBoxImage.Information)
             Catch ex As Exception

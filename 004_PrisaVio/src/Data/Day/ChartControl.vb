@@ -350,7 +350,7 @@ Public Class ChartControl
         Private Shared ReadOnly _fullWidthPen As Pen = New Pen(Brushes.DimGray, 2)
         Private Shared ReadOnly _halfWidthPen As Pen = New Pen(Brushes.DimGray, 1)
 
-        Private Shared ReadOnly _whitePen As Pen = New Pen(Brushes.White, 30)
+        Private Shared ReadOnly _whitePen As Pen = New Pen(Brushes.White, CENTER_WHITE_STROKE_THICKNESS)
 
         Private Shared ReadOnly _blueColor As Color = CType(ColorConverter.ConvertFromString("#4158B1"), Color)
         Private Shared ReadOnly _greenColor As Color = CType(ColorConverter.ConvertFromString("#006D3D"), Color)
