@@ -1,7 +1,6 @@
 Imports System.Data.Common
 Imports System.Data.SQLite
 Imports Newtonsoft.Json
-Imports EvneTia.Utilities
 
 ''' <summary>
 ''' Each call opens and closes its own connection, so no state is kept between calls.

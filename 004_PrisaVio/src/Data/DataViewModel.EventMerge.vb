@@ -3,7 +3,6 @@ Imports System.Data
 Imports System.Windows
 Imports System.Windows.Input
 Imports C1.WPF.DataGrid
-Imports GongSolutions.Wpf.DragDrop
 Imports EvneTia
 Imports EvneTia.SQLite
 Imports PrisaVio.Config

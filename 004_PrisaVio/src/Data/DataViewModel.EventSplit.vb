@@ -1,8 +1,6 @@
-Imports C1.Data
 Imports C1.WPF
 Imports GMap.NET
 Imports GMap.NET.WindowsPresentation
-Imports GongSolutions.Wpf.DragDrop
 Imports NetTopologySuite.Geometries
 Imports EvneTia
 Imports EvneTia.SQLite

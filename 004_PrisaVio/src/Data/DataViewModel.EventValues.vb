@@ -1,13 +1,8 @@
-Imports GeoAPI.Geometries
 Imports Ookii.Dialogs.Wpf
-Imports EvneTia.ImportExport
-Imports EvneTia.ImportExport.GpsGate
-Imports EvneTia.ImportExport.VPCX
 Imports EvneTia.SQLite
 Imports System.ComponentModel
 Imports System.Security
 Imports EvneTia
-Imports EvneTia.TopologyFeatures
 Imports System.Web
 
 Namespace Data

@@ -2,10 +2,6 @@ Imports System.Windows
 Imports C1.WPF.DataGrid
 Imports C1.WPF.DataGrid.Summaries
 Imports EvneTia
-Imports EvneTia.FullDatabaseEvents
-Imports EvneTia.QueryFilters
-Imports EvneTia.TableDefinitions
-Imports PrisaVio.Views
 
 
 Namespace Data

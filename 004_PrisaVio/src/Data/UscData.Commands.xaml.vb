@@ -1,6 +1,5 @@
 Imports System.Windows.Markup
 Imports C1.WPF
-Imports C1.WPF.Extensions
 Imports GMap.NET.WindowsPresentation
 Imports EvneTia
 Imports System.Windows
@@ -9,7 +8,6 @@ Imports System.Windows.Controls
 Imports PrisaVio.Data
 Imports EvneTia.SQLite
 Imports System.Windows.Threading
-Imports PrisaVio.Map
 Imports C1.WPF.DataGrid
 Imports Newtonsoft.Json
 Imports System.Math

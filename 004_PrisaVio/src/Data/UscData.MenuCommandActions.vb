@@ -1,10 +1,6 @@
 Imports C1.WPF.DataGrid
 Imports C1.WPF.DataGrid.Summaries
-Imports C1.WPF.FlexGrid
-Imports DALNOREL.Data
 Imports System.Runtime.CompilerServices
-Imports DALNOREL.Events
-Imports PrisaVio.Extensions
 Imports System.Windows
 Imports System.Windows.Input
 

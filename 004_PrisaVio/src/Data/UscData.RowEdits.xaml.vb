@@ -1,14 +1,9 @@
 Imports C1.WPF.DataGrid
 Imports C1.WPF.DataGrid.Summaries
-Imports C1.WPF.FlexGrid
-Imports GeoAPI
 Imports NetTopologySuite
 Imports NetTopologySuite.Geometries
 Imports NetTopologySuite.IO
 Imports EvneTia
-Imports PrisaVio.Exports
-Imports PrisaVio.Gis
-Imports PrisaVio.Global
 Namespace Data
 Partial Public Class UscData
     Inherits System.Windows.Controls.UserControl

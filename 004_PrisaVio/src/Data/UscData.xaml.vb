@@ -4,7 +4,6 @@ Imports C1.WPF.DataGrid
 Imports C1.WPF.DataGrid.Summaries
 Imports EvneTia
 Imports PrisaVio.Data.Day
-Imports PrisaVio.Utils
 Imports Xceed.Wpf.Toolkit
 
 Namespace Data

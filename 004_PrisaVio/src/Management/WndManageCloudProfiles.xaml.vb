@@ -4,9 +4,7 @@ Imports C1.WPF
 Imports System.Windows.Controls
 Imports EvneTia
 Imports Renci.SshNet.Sftp
-Imports PrisaVio.Export
 Imports PrisaVio.FTP
-Imports PrisaVio.IO
 Imports PrisaVio.WPF
 
 Namespace Management

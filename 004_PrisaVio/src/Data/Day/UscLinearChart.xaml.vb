@@ -9,7 +9,6 @@ Imports System.Windows.Media.Imaging
 Imports C1.WPF.Chart
 Imports C1.WPF.Chart.Interaction
 Imports EvneTia
-Imports EvneTia.Events
 Imports PrisaVio.Converters
 Imports PrisaVio.Data.Day.Map
 

@@ -8,7 +8,6 @@ Imports System.Windows.Threading
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json.Linq
 Imports EvneTia
-Imports PrisaVio.MapManager
 
 Namespace Data.Day.Map
     ''' <summary>
