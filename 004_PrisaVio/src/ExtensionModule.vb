@@ -33,7 +33,7 @@ Friend Module ExtensionModule
     ''' </summary>
     <Runtime.CompilerServices.Extension>
     Public Function ItemNoDbNull(reader As Common.DbDataReader, columnName As String, Optional valueIfDbNull As Object = Nothing) As Object
-        Dim value = CType(reader(columnName), Object)
+        Dim value = reader(columnName)
         If IsDBNull(value) Then
             Return valueIfDbNull
         Else

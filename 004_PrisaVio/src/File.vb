@@ -236,8 +236,8 @@ Public Class File
                     ' Checked once per block. Cancelling leaves a partly written target file.
                     cancellationToken.ThrowIfCancellationRequested()
 
-                    totalBytes += CInt(currentBlockSize)
-                    dest.Write(buffer, 0, CInt(currentBlockSize))
+                    totalBytes += currentBlockSize
+                    dest.Write(buffer, 0, currentBlockSize)
                     ' For a 3 MiB file, the first block gives 1/3*100 = 33.3, which rounds to 33.
                     ' An empty file never enters the loop, so no progress is reported.
                     Dim percentageComplete As Integer = CInt(CDbl(totalBytes) / CDbl(fileSize) * 100)

@@ -13,7 +13,7 @@ Public Class DayCommentAggregate
 
         ' Shows the comment of the first event's day. It is empty when no row holds a
         ' ValvobexLogDatabaseEventViewModel, and a DayViewModel with that date must exist.
-        Return If(source Is Nothing, "", CType(CType(rows.First.DataGrid.DataContext, DataViewModel).DayViewModels.FirstOrDefault(Function(d) d.Date = source.Date), Day.DayViewModel).Statistics.Comment)
+        Return If(source Is Nothing, "", CType(rows.First.DataGrid.DataContext, DataViewModel).DayViewModels.FirstOrDefault(Function(d) d.Date = source.Date).Statistics.Comment)
 
     End Function
 

@@ -280,7 +280,7 @@ Partial Public Class UscData
 
             ' The converter parameter must be the CustomColumn, or DirectCast throws.
             Dim customColumn = DirectCast(parameter, CustomColumn)
-            Dim res = CType(Nothing, Object)
+            Dim res As Object = Nothing
 
             ' With no Metadata or no matching key, res stays Nothing.
             DirectCast(value, ValvobexLogEventViewModel).Metadata?.TryGetValue(customColumn.Name, res)

@@ -107,7 +107,7 @@ Public Class WndImportHistory
     End Sub
 
     Private Async Function LoadImportHistory() As Task
-        Dim entries = Await CType(Database.ImportHistory, ItemTable(Of ImportHistoryEntry)).Query()
+        Dim entries = Await Database.ImportHistory.Query()
         Me.ImportHistoryEntries = entries.OrderByDescending(Function(e) e.Timestamp).ToList()
     End Function
 
