@@ -366,8 +366,7 @@ get_request:
                     End If
 
                 Case System.Net.HttpStatusCode.OK
-                    Dim responseContent = Await response.Content.ReadAsStringAsync()
-                    Return responseContent
+                    Return Await response.Content.ReadAsStringAsync()
 
                 Case System.Net.HttpStatusCode.Unauthorized
                     Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
@@ -549,8 +548,7 @@ punt_getClients_request:
                 ' transport error and the cache holds at least one string.
                 If My.Settings.PortailVALVOBEXLastMachineIDs IsNot Nothing AndAlso My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).Any Then
                     ' Use Cached Data
-                    Dim list As List(Of String) = My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).ToList()
-                    Return list
+                    Return My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).ToList()
                 Else
                     Throw
                 End If
@@ -714,7 +712,7 @@ get_request:
                         End If
 
                     Case System.Net.HttpStatusCode.OK
-                        Dim reponse = My.Resources.Resources.EventHasBeenInsertedIntoCloud
+
                     Case System.Net.HttpStatusCode.Unauthorized
                         If Not refreshToken Then
                             Await SetupToken()

@@ -19,14 +19,13 @@ Namespace Converters
                 Return "0" + sizeSuffixes(0)
             End If
 
-            Dim bytes2 As Long = Math.Abs(bytes)
+            Dim absoluteBytes As Long = Math.Abs(bytes)
             ' Unit index is floor(log base 1024): 1023 gives 0 (B), 1536 gives 1 (KB).
-            Dim place As Integer = System.Convert.ToInt32(Math.Floor(Math.Log(bytes2, 1024)))
+            Dim place As Integer = System.Convert.ToInt32(Math.Floor(Math.Log(absoluteBytes, 1024)))
             ' Rounds to whole units, to even: 1536 bytes gives "2 KB".
-            Dim num As Double = Math.Round(bytes2 / Math.Pow(1024, place), 0)
+            Dim num As Double = Math.Round(absoluteBytes / Math.Pow(1024, place), 0)
             ' The sign is restored after formatting the absolute value.
-            Dim formatString As String = String.Format("{0} {1}", Math.Sign(bytes) * num, sizeSuffixes(place))
-            Return formatString
+            Return String.Format("{0} {1}", Math.Sign(bytes) * num, sizeSuffixes(place))
         End Function
 
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
