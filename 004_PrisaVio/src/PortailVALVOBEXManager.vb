@@ -291,7 +291,6 @@ Public Class PortailVALVOBEXManager
 
         url = New Uri($"https://{Host}/api/Auth/getPWD")
         Using request As New HttpRequestMessage(HttpMethod.Get, url)
-get_request:
             ' There is no per-request header here, so this call depends on the shared default
             ' header that SetupToken sets.
             response = Await _httpClient.SendAsync(request)
@@ -353,7 +352,6 @@ get_request:
             ' The token is set on this request only, so the shared default header stays unchanged.
             request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-get_request:
             Dim response As HttpResponseMessage = Await _httpClient.SendAsync(request)
 
             Select Case response.StatusCode
@@ -400,7 +398,6 @@ get_request:
     Public Shared Async Function ValidateLogin(username As String, password As String, environment As Environment) As Task
         Dim url As Uri, response As HttpResponseMessage, token As String
 
-loginPassword:
         url = New Uri($"https://{PortailVALVOBEXManager.Host(environment)}/api/Auth/login")
 
         Dim values = New Dictionary(Of String, String) From {
@@ -409,7 +406,6 @@ loginPassword:
         }
         Dim content = New FormUrlEncodedContent(values)
 
-login_post:
         ' An ApplicationException propagates unchanged. Every other failure, including network
         ' errors, becomes the generic message.
         Try
@@ -435,11 +431,9 @@ login_post:
         ' The admin account is validated by login only and skips the getPWD check.
         If username.ToLower <> "admin@portal.example" Then
 
-getPWD:
             url = New Uri($"https://{Host(environment)}/api/Auth/getPWD")
             Using request As New HttpRequestMessage(HttpMethod.Get, url)
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
-getPWD_request:
                 response = Await _httpClient.SendAsync(request)
 
                 Select Case response.StatusCode
@@ -476,7 +470,6 @@ getPWD_request:
         Dim url As Uri, response As HttpResponseMessage, token As String
 
         Try
-punt_loginPassword:
             url = New Uri($"https://{host}/api/Auth/login")
 
             Dim values = New Dictionary(Of String, String) From {
@@ -485,7 +478,6 @@ punt_loginPassword:
             }
             Dim content = New FormUrlEncodedContent(values)
 
-punt_login_post:
             response = Await _httpClient.PostAsync(url, content)
 
             Dim responseContent As String
@@ -500,13 +492,11 @@ punt_login_post:
 
             token = JsonConvert.DeserializeObject(Of AuthResponse)(responseContent).accessToken
 
-punt_getClients:
             url = New Uri($"https://{host}/api/Clients/getClients")
             Using request As New HttpRequestMessage(HttpMethod.Get, url)
 
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-punt_getClients_request:
                 response = Await _httpClient.SendAsync(request)
 
                 Select Case response.StatusCode
@@ -557,7 +547,6 @@ punt_getClients_request:
 
         url = New Uri($"https://{Host}/api/Machines/getActiveMachines")
         Using request As New HttpRequestMessage(HttpMethod.Get, url)
-get_request:
             response = Await _httpClient.SendAsync(request)
 
             Select Case response.StatusCode
