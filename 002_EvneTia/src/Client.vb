@@ -190,10 +190,10 @@ Public Class Client
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         ' TypeOf also accepts subclasses of Client, and it guards the conversion on the next line.
         If TypeOf obj Is Client Then
-            Dim cli As Client = obj
+            Dim otherClient As Client = obj
             ' Identity is the ID alone: two clients with the same ID are equal even when every
             ' other property differs. Nothing and objects of other types fall through to False.
-            Return cli.ID = Me.ID
+            Return otherClient.ID = Me.ID
         Else
             Return False
         End If

@@ -82,11 +82,11 @@ Public Class CustomColumn
     ''' <returns><c>True</c> when the two objects are the same, <c>False</c> otherwise</returns>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         If TypeOf obj Is CustomColumn Then
-            Dim val As CustomColumn = obj
+            Dim otherColumn As CustomColumn = obj
             ' Columns match by Name only, so two columns of different Type with the same name are
             ' equal, and renaming a column changes what it equals. VB string comparison treats
             ' Nothing and an empty string as equal.
-            Return val.Name = Me.Name
+            Return otherColumn.Name = Me.Name
         Else
             Return False
         End If

@@ -63,8 +63,8 @@ Public Class Excel
         For Each log In valvobexLogEvents
             ' Excluded events get no row and do not advance i, so the rows stay contiguous.
             If log.IsExcluded Then Continue For
-            Dim EventType = log.EventType
-            If EventType = "VALVOBEX_NO_DATA" Then EventType = My.Resources.NoData
+            Dim eventTypeLabel = log.EventType
+            If eventTypeLabel = "VALVOBEX_NO_DATA" Then eventTypeLabel = My.Resources.NoData
             ' Machines are matched by name only. If no name matches, dbMachine is Nothing and
             ' columns 17 and 18 stay empty.
             Dim dbMachine = dbMachines.FirstOrDefault(Function(m) m.Name = log.MachineName)
@@ -73,7 +73,7 @@ Public Class Excel
             xlsFile.SetCellValue(i, 2, log.MachineName)
             xlsFile.SetCellValue(i, 3, log.TimeStamp)
             xlsFile.SetCellValue(i, 4, log.TimeStamp.Date)
-            xlsFile.SetCellValue(i, 5, EventType)
+            xlsFile.SetCellValue(i, 5, eventTypeLabel)
             xlsFile.SetCellValue(i, 6, log.Comment)
             ' Spreadsheet durations are fractions of a day, so 6 hours is written as 0.25. Column
             ' 8 keeps the same value in hours.
@@ -148,12 +148,12 @@ Public Class Excel
         '~~~~~~~~~~~~~~~~~~~~~~~~~~
         'On groupe par machine
         '~~~~~~~~~~~~~~~~~~~~~~~~~~
-        Dim machineByMachine = valvobexLogEvents.GroupBy(Function(g) g.MachineID & g.MachineName).ToList()
+        Dim eventsByMachine = valvobexLogEvents.GroupBy(Function(g) g.MachineID & g.MachineName).ToList()
         Dim machineSheetIndex = ValidateAndGetSheetIndex(xlsFile, "Machine")
         ' The template "Machine" sheet serves the first machine, and copies are inserted right
         ' after it. With no events the template sheet keeps its name and content.
-        If machineByMachine.Count > 1 Then
-            xlsFile.InsertAndCopySheets(machineSheetIndex, machineSheetIndex + 1, machineByMachine.Count - 1)
+        If eventsByMachine.Count > 1 Then
+            xlsFile.InsertAndCopySheets(machineSheetIndex, machineSheetIndex + 1, eventsByMachine.Count - 1)
         End If
         Dim machineSheetNames = New List(Of String)
         Dim currentSheetIndex = machineSheetIndex
@@ -258,9 +258,9 @@ Public Class Excel
         Dim contractorNamedRange = xlsFile.GetNamedRange("Contracteur", xlsFile.ActiveSheet)
         ' machines is distinct by reference, so a contractor shared by two machines is listed once
         ' per machine.
-        Dim uniqueContractors = machines.Where(Function(c) c?.Contractor IsNot Nothing).Select(Function(c) c.Contractor)
-        If uniqueContractors.Any AndAlso contractorNamedRange IsNot Nothing Then
-            xlsFile.SetCellValue(contractorNamedRange.Top, contractorNamedRange.Left, String.Join(", ", uniqueContractors.Select(Function(c) c.Name)))
+        Dim machineContractors = machines.Where(Function(c) c?.Contractor IsNot Nothing).Select(Function(c) c.Contractor)
+        If machineContractors.Any AndAlso contractorNamedRange IsNot Nothing Then
+            xlsFile.SetCellValue(contractorNamedRange.Top, contractorNamedRange.Left, String.Join(", ", machineContractors.Select(Function(c) c.Name)))
         End If
 
         ' Deleting first turns a locked or read-only output file into a localized message with the
@@ -506,14 +506,14 @@ Public Class Excel
         Dim i = 2
         For Each log In valvobexLogEventsWithDbWeeks.Keys
             If log.IsExcluded Then Continue For
-            Dim EventType = log.EventType
-            If EventType = "VALVOBEX_NO_DATA" Then EventType = My.Resources.NoData
+            Dim eventTypeLabel = log.EventType
+            If eventTypeLabel = "VALVOBEX_NO_DATA" Then eventTypeLabel = My.Resources.NoData
             Dim dbMachine = dbMachines.FirstOrDefault(Function(m) m.Name = log.MachineName)
             xlsFile.SetCellValue(i, 1, log.MachineID)
             xlsFile.SetCellValue(i, 2, log.MachineName)
             xlsFile.SetCellValue(i, 3, log.TimeStamp)
             xlsFile.SetCellValue(i, 4, log.TimeStamp.Date)
-            xlsFile.SetCellValue(i, 5, EventType)
+            xlsFile.SetCellValue(i, 5, eventTypeLabel)
             xlsFile.SetCellValue(i, 6, log.Comment)
             xlsFile.SetCellValue(i, 7, log.EventIntervalAsDecimalHours / 24)
             xlsFile.SetCellValue(i, 8, log.EventIntervalAsDecimalHours)

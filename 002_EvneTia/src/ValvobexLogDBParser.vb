@@ -49,7 +49,7 @@ Public Class ValvobexLogDBParser
 
                     ' Expects text such as "Battery Level: 85%, Plugged: AC," with the trailing
                     ' comma; group 1 is the percent and group 2 the plug state.
-                    Dim isPluggedInRegEx = New Regex("Battery Level: ([0-9]+)%, Plugged: ([a-zA-Z]+),")
+                    Dim batteryRegex = New Regex("Battery Level: ([0-9]+)%, Plugged: ([a-zA-Z]+),")
 
 
                     Do While reader.Read()
@@ -148,15 +148,15 @@ Public Class ValvobexLogDBParser
                             ' match: level -1 and plugged in.
                             Dim isPluggedIn = True
                             If batteryLevelOrdinal > -1 Then
-                                Dim iso = isPluggedInRegEx.Match(reader.ItemNoDbNull(batteryLevelOrdinal, "").ToString())
-                                If iso.Success Then
+                                Dim batteryMatch = batteryRegex.Match(reader.ItemNoDbNull(batteryLevelOrdinal, "").ToString())
+                                If batteryMatch.Success Then
                                     ' The group holds digits only, so this fails only on overflow,
                                     ' and then TryParse sets batteryLevel to 0, not -1.
-                                    Integer.TryParse(iso.Groups(1).Value, batteryLevel)
+                                    Integer.TryParse(batteryMatch.Groups(1).Value, batteryLevel)
 
                                     ' The match is case-sensitive, and any word other than
                                     ' "UNPLUGGED" counts as plugged in.
-                                    isPluggedIn = Not iso.Groups(2).Value = "UNPLUGGED"
+                                    isPluggedIn = Not batteryMatch.Groups(2).Value = "UNPLUGGED"
                                 End If
 
                             End If
