@@ -138,7 +138,7 @@ Public Class ValvobexLogParser
     Private Shared Function GetGroupLengthAsDecimalHours(group As IEnumerable(Of ValvobexLogLine)) As Double
         ' Every line counts as 12 seconds, so 300 lines give 3600 s = 1.0 h and 5 lines give 60 s
         ' ≈ 0.0167 h.
-        Return TimeSpan.FromSeconds(group.Count * 12).TotalHours
+        Return TimeSpan.FromSeconds(group.Count * ValvobexLogStatistics.LOG_FILE_LINE_INTERVAL_IN_SECONDS).TotalHours
     End Function
 
     Private Shared Function ParseLine(line As String, timeZone As TimeZoneInfo) As ValvobexLogLine
@@ -251,8 +251,8 @@ Public Class ValvobexLogParser
                 sValues.Add(e.MachineName)
                 ' Written in the UTC form that ParseLine reads back as UTC.
                 sValues.Add(e.TimeStampUTC.ToString("yyyy-MM-dd HH:mm:ss"))
-                sValues.Add(If(e.XCoord?.ToString, ""))
-                sValues.Add(If(e.YCoord?.ToString, ""))
+                sValues.Add(If(e.XCoord?.ToString(CultureInfo.InvariantCulture), ""))
+                sValues.Add(If(e.YCoord?.ToString(CultureInfo.InvariantCulture), ""))
                 sValues.Add(e.ShakeString)
                 ' Fields 5 to 9 are written as zeros, so the shake values and signal quality
                 ' parsed from them come back as 0.
@@ -283,26 +283,26 @@ Public Class ValvobexLogParser
     ''' source yields no groups.
     ''' </summary>
     Private Shared Iterator Function GroupWhile(Of T)(source As IEnumerable(Of T), condition As Func(Of T, T, Boolean)) As IEnumerable(Of IEnumerable(Of T))
-        Dim prev As T = Nothing
-        Dim groups As New List(Of T)
-        For Each [group] In source
-            If prev IsNot Nothing AndAlso Not condition(prev, [group]) Then
+        Dim previous As T = Nothing
+        Dim group As New List(Of T)
+        For Each item In source
+            If previous IsNot Nothing AndAlso Not condition(previous, item) Then
 
-                If groups.Any Then
-                    Yield groups
+                If group.Any Then
+                    Yield group
                     ' A new list is started after each yield, so a yielded group is not changed
                     ' afterwards.
-                    groups = New List(Of T)
+                    group = New List(Of T)
                 End If
 
             End If
 
-            groups.Add([group])
-            prev = [group]
+            group.Add(item)
+            previous = item
         Next
 
-        If groups.Any Then
-            Yield groups
+        If group.Any Then
+            Yield group
         End If
     End Function
 

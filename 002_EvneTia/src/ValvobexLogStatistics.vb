@@ -253,11 +253,11 @@ Public Class ValvobexLogStatistics
         ' Merging can leave neighbours with the same type, worksite and operator, so they are
         ' joined again. Their lengths are summed, and the first event's description and comment
         ' are kept.
-        Dim eventGroups = GroupWhile(resultingEvents, Function(group1, group2) group1.MachineName = group2.MachineName AndAlso
-                                                                               group1.MachineID = group2.MachineID AndAlso
-                                                                               group1.EventType = group2.EventType AndAlso
-                                                                               group1.Worksite = group2.Worksite AndAlso
-                                                                               group1.Operator = group2.Operator).ToList()
+        Dim eventGroups = GroupWhile(resultingEvents, Function(event1, event2) event1.MachineName = event2.MachineName AndAlso
+                                                                               event1.MachineID = event2.MachineID AndAlso
+                                                                               event1.EventType = event2.EventType AndAlso
+                                                                               event1.Worksite = event2.Worksite AndAlso
+                                                                               event1.Operator = event2.Operator).ToList()
 
         resultingEvents.Clear()
         For Each eventGroup In eventGroups
@@ -288,7 +288,7 @@ Public Class ValvobexLogStatistics
             If groupOfEntries.Any Then
                 ' The newest line sits at the front. A jump of more than 5 minutes since it drops
                 ' the whole window, so a window never spans a data gap.
-                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > 0.08333333333333333) Then
+                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME) Then
                     groupOfEntries.Clear()
                 End If
             End If
@@ -297,7 +297,7 @@ Public Class ValvobexLogStatistics
             If groupOfEntries.Any Then
                 ' Keep filling until the window covers more than 5 minutes, which is about 26
                 ' lines at 12 s each. Only then is the oldest line dropped and the window tested.
-                If groupOfEntries.First.Value.TimeStampAsDecimalHour - groupOfEntries.Last.Value.TimeStampAsDecimalHour <= 0.08333333333333333 Then
+                If groupOfEntries.First.Value.TimeStampAsDecimalHour - groupOfEntries.Last.Value.TimeStampAsDecimalHour <= TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME Then
                     Continue For
                 End If
                 groupOfEntries.RemoveLast()
@@ -328,14 +328,14 @@ Public Class ValvobexLogStatistics
             End If
 
             If groupOfEntries.Any Then
-                If (entry.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour > 0.08333333333333333) Then
+                If (groupOfEntries.First.Value.TimeStampAsDecimalHour - entry.TimeStampAsDecimalHour > TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME) Then
                     groupOfEntries.Clear()
                 End If
             End If
 
             groupOfEntries.AddFirst(entry)
             If groupOfEntries.Any Then
-                If groupOfEntries.Last.Value.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour <= 0.08333333333333333 Then
+                If groupOfEntries.Last.Value.TimeStampAsDecimalHour - groupOfEntries.First.Value.TimeStampAsDecimalHour <= TIME_INTERVAL_CONSIDERED_FOR_START_END_TIME Then
                     Continue For
                 End If
                 groupOfEntries.RemoveLast()
@@ -410,8 +410,7 @@ Public Class ValvobexLogStatistics
                 ' in metres.
                 Dim currentLocation = New GeoCoordinate(line.YCoord.Value, line.XCoord.Value)
                 Dim previousLocation = New GeoCoordinate(previousLine.YCoord.Value, previousLine.XCoord.Value)
-                Dim pointDistance As Double = currentLocation.GetDistanceTo(previousLocation)
-                totalDistance += pointDistance
+                totalDistance += currentLocation.GetDistanceTo(previousLocation)
             End If
             ' A line without coordinates still becomes previousLine, so the distance across it is
             ' not counted. The time between lines is not checked here.
@@ -432,8 +431,8 @@ Public Class ValvobexLogStatistics
                 Dim currentLocation = New GeoCoordinate(line.YCoord.Value, line.XCoord.Value)
                 Dim previousLocation = New GeoCoordinate(previousLine.YCoord.Value, previousLine.XCoord.Value)
                 Dim timeDiff As Double = Math.Abs((line.TimeStamp - previousLine.TimeStamp).TotalSeconds)
-                ' Pairs more than two log intervals (24 s) apart are not used.
-                If timeDiff > 2 * LOG_FILE_LINE_INTERVAL_IN_SECONDS Then
+                ' Pairs more than two log intervals (24 s) apart, or with the same time, are not used.
+                If timeDiff = 0 OrElse timeDiff > 2 * LOG_FILE_LINE_INTERVAL_IN_SECONDS Then
                     Continue For
                 End If
                 Dim distance As Double = currentLocation.GetDistanceTo(previousLocation) / 1000
@@ -451,8 +450,7 @@ Public Class ValvobexLogStatistics
                 previousLine = line
             End Try
         Next
-        Dim averageSpeed As Double = If(speeds.Any, speeds.Average, 0)
-        Return averageSpeed
+        Return If(speeds.Any, speeds.Average, 0)
     End Function
 
     Private Shared Iterator Function GroupWhile(Of T)(source As IEnumerable(Of T), condition As Func(Of T, T, Boolean)) As IEnumerable(Of IEnumerable(Of T))

@@ -1,7 +1,6 @@
 Imports System.Data.Common
 Imports System.Data.SQLite
 Imports Newtonsoft.Json
-Imports EvneTia.Utilities
 
 ''' <summary>
 ''' Each call opens and closes its own connection, so no state is kept between calls.
@@ -32,8 +31,7 @@ Public Class DatabaseSettings
                 dbCommand.Parameters.AddWithValue("@key", key)
                 Using dataReader = Await dbCommand.ExecuteReaderAsync
                     If Await dataReader.ReadAsync Then
-                        Dim value As T = JsonConvert.DeserializeObject(Of T)(dataReader(SettingsSchema.VALUE_COLUMN_NAME).ToString)
-                        Return value
+                        Return JsonConvert.DeserializeObject(Of T)(dataReader(SettingsSchema.VALUE_COLUMN_NAME).ToString)
                     Else
                         ' A missing key yields the default of T, for example 0 for Integer,
                         ' which can't be told apart from a stored 0.
@@ -92,8 +90,8 @@ Public Class DatabaseSettings
 #Region "Utils"
     Private Shared Async Function OpenSQLiteConnectionAsync(ByVal databasePath As String) As Task(Of SQLiteConnection)
         ' Writable mode is needed because the table may be created here.
-        Dim sqlConnection = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(databasePath)}
-        Dim dbConnection As New SQLiteConnection(sqlConnection.ConnectionString)
+        Dim connectionStringBuilder = New SQLiteConnectionStringBuilder With {.ReadOnly = False, .DataSource = SQLiteHelper.GetNetworkPathCompatibleDataSource(databasePath)}
+        Dim dbConnection As New SQLiteConnection(connectionStringBuilder.ConnectionString)
         Await dbConnection.OpenAsync
 
         ' This runs on every open, so callers never need a setup step, and IF NOT EXISTS makes
@@ -103,9 +101,14 @@ Public Class DatabaseSettings
 	                                                ""Key""	TEXT NOT NULL PRIMARY KEY,
 	                                                ""Value""	TEXT
                                                 );"
-        Using command As New SQLiteCommand(tableCommand, dbConnection)
-            command.ExecuteNonQuery()
-        End Using
+        Try
+            Using command As New SQLiteCommand(tableCommand, dbConnection)
+                command.ExecuteNonQuery()
+            End Using
+        Catch
+            dbConnection.Dispose()
+            Throw
+        End Try
 
         Return dbConnection
     End Function

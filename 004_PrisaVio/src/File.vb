@@ -98,7 +98,7 @@ Public Class File
         End If
 
         Dim dirName As String = GetRandomFileName()
-        While IO.File.Exists(Path.Combine(TempFolderPath, dirName))
+        While IO.File.Exists(Path.Combine(TempFolderPath, dirName)) OrElse Directory.Exists(Path.Combine(TempFolderPath, dirName))
             dirName = GetRandomFileName()
         End While
 
@@ -127,7 +127,7 @@ Public Class File
 
         ' Removes trailing characters found in the set. "Report12" gives "Report". If every
         ' character would go, as with "123", the input is returned unchanged.
-        While charactersToTrim.Contains(output.Last())
+        While output.Length > 0 AndAlso charactersToTrim.Contains(output.Last())
             output = output.Substring(0, output.Length - 1)
             If output.Length = 0 Then
                 Return str
@@ -156,7 +156,7 @@ Public Class File
 
     Public Shared Function GetUniqueOutputPath(outputPath As String) As String
         Dim directory As String = Path.GetDirectoryName(outputPath)
-        Dim filenameWithExt As String = Path.GetFileNameWithoutExtension(outputPath)
+        Dim fileNameWithoutExtension As String = Path.GetFileNameWithoutExtension(outputPath)
         ' Trailing digits are trimmed, then underscores at either end. "scan_4" becomes "scan".
         Dim filename As String = TrimTrailingNumbers(Path.GetFileNameWithoutExtension(outputPath))
         filename = filename.Trim("_"c)
@@ -166,7 +166,7 @@ Public Class File
 
         ' The original name is tried first. Later candidates are "scan_2.pdf", "scan_3.pdf" and so
         ' on.
-        outputPath = Path.Combine(directory, filenameWithExt + extension)
+        outputPath = Path.Combine(directory, fileNameWithoutExtension + extension)
         While IO.File.Exists(outputPath)
             outputPath = Path.Combine(directory, filename & "_" & i.ToString() + extension)
             i = i + 1
@@ -236,8 +236,8 @@ Public Class File
                     ' Checked once per block. Cancelling leaves a partly written target file.
                     cancellationToken.ThrowIfCancellationRequested()
 
-                    totalBytes += CInt(currentBlockSize)
-                    dest.Write(buffer, 0, CInt(currentBlockSize))
+                    totalBytes += currentBlockSize
+                    dest.Write(buffer, 0, currentBlockSize)
                     ' For a 3 MiB file, the first block gives 1/3*100 = 33.3, which rounds to 33.
                     ' An empty file never enters the loop, so no progress is reported.
                     Dim percentageComplete As Integer = CInt(CDbl(totalBytes) / CDbl(fileSize) * 100)

@@ -204,7 +204,7 @@ Public Class PortailVALVOBEXManager
         Try
             response = Await _httpClient.PostAsync(url, content)
         Catch ex As HttpRequestException
-            Throw New ApplicationException(ex.InnerException.Message)
+            Throw New ApplicationException(ex.InnerException.Message, ex)
         End Try
 
         Dim responseContent As String
@@ -277,9 +277,9 @@ Public Class PortailVALVOBEXManager
         If _httpClient.DefaultRequestHeaders.Authorization Is Nothing OrElse refreshToken Then
             Try
                 Await SetupToken()
-            Catch ex As Net.Http.HttpRequestException
-                ' The cached password is returned only when token setup throws an
-                ' HttpRequestException and a cached value exists.
+            Catch ex As Exception When TypeOf ex Is Net.Http.HttpRequestException OrElse TypeOf ex.InnerException Is Net.Http.HttpRequestException
+                ' The cached password is returned only when token setup fails with a
+                ' transport error and a cached value exists.
                 If Not String.IsNullOrEmpty(My.Settings.PortailVALVOBEXLastPWD) Then
                     ' Use Cached Password
                     Return My.Settings.PortailVALVOBEXLastPWD
@@ -291,7 +291,6 @@ Public Class PortailVALVOBEXManager
 
         url = New Uri($"https://{Host}/api/Auth/getPWD")
         Using request As New HttpRequestMessage(HttpMethod.Get, url)
-get_request:
             ' There is no per-request header here, so this call depends on the shared default
             ' header that SetupToken sets.
             response = Await _httpClient.SendAsync(request)
@@ -353,7 +352,6 @@ get_request:
             ' The token is set on this request only, so the shared default header stays unchanged.
             request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-get_request:
             Dim response As HttpResponseMessage = Await _httpClient.SendAsync(request)
 
             Select Case response.StatusCode
@@ -366,8 +364,7 @@ get_request:
                     End If
 
                 Case System.Net.HttpStatusCode.OK
-                    Dim responseContent = Await response.Content.ReadAsStringAsync()
-                    Return responseContent
+                    Return Await response.Content.ReadAsStringAsync()
 
                 Case System.Net.HttpStatusCode.Unauthorized
                     Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
@@ -401,7 +398,6 @@ get_request:
     Public Shared Async Function ValidateLogin(username As String, password As String, environment As Environment) As Task
         Dim url As Uri, response As HttpResponseMessage, token As String
 
-loginPassword:
         url = New Uri($"https://{PortailVALVOBEXManager.Host(environment)}/api/Auth/login")
 
         Dim values = New Dictionary(Of String, String) From {
@@ -410,7 +406,6 @@ loginPassword:
         }
         Dim content = New FormUrlEncodedContent(values)
 
-login_post:
         ' An ApplicationException propagates unchanged. Every other failure, including network
         ' errors, becomes the generic message.
         Try
@@ -436,11 +431,9 @@ login_post:
         ' The admin account is validated by login only and skips the getPWD check.
         If username.ToLower <> "admin@portal.example" Then
 
-getPWD:
             url = New Uri($"https://{Host(environment)}/api/Auth/getPWD")
             Using request As New HttpRequestMessage(HttpMethod.Get, url)
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
-getPWD_request:
                 response = Await _httpClient.SendAsync(request)
 
                 Select Case response.StatusCode
@@ -477,7 +470,6 @@ getPWD_request:
         Dim url As Uri, response As HttpResponseMessage, token As String
 
         Try
-punt_loginPassword:
             url = New Uri($"https://{host}/api/Auth/login")
 
             Dim values = New Dictionary(Of String, String) From {
@@ -486,7 +478,6 @@ punt_loginPassword:
             }
             Dim content = New FormUrlEncodedContent(values)
 
-punt_login_post:
             response = Await _httpClient.PostAsync(url, content)
 
             Dim responseContent As String
@@ -501,13 +492,11 @@ punt_login_post:
 
             token = JsonConvert.DeserializeObject(Of AuthResponse)(responseContent).accessToken
 
-punt_getClients:
             url = New Uri($"https://{host}/api/Clients/getClients")
             Using request As New HttpRequestMessage(HttpMethod.Get, url)
 
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-punt_getClients_request:
                 response = Await _httpClient.SendAsync(request)
 
                 Select Case response.StatusCode
@@ -544,13 +533,12 @@ punt_getClients_request:
         If _httpClient.DefaultRequestHeaders.Authorization Is Nothing OrElse refreshToken Then
             Try
                 Await SetupToken()
-            Catch ex As Net.Http.HttpRequestException
-                ' Falls back to the cached IDs only when token setup throws an
-                ' HttpRequestException and the cache holds at least one string.
+            Catch ex As Exception When TypeOf ex Is Net.Http.HttpRequestException OrElse TypeOf ex.InnerException Is Net.Http.HttpRequestException
+                ' Falls back to the cached IDs only when token setup fails with a
+                ' transport error and the cache holds at least one string.
                 If My.Settings.PortailVALVOBEXLastMachineIDs IsNot Nothing AndAlso My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).Any Then
                     ' Use Cached Data
-                    Dim list As List(Of String) = My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).ToList()
-                    Return list
+                    Return My.Settings.PortailVALVOBEXLastMachineIDs.OfType(Of String).ToList()
                 Else
                     Throw
                 End If
@@ -559,7 +547,6 @@ punt_getClients_request:
 
         url = New Uri($"https://{Host}/api/Machines/getActiveMachines")
         Using request As New HttpRequestMessage(HttpMethod.Get, url)
-get_request:
             response = Await _httpClient.SendAsync(request)
 
             Select Case response.StatusCode
@@ -714,13 +701,15 @@ get_request:
                         End If
 
                     Case System.Net.HttpStatusCode.OK
-                        Dim reponse = My.Resources.Resources.EventHasBeenInsertedIntoCloud
+
                     Case System.Net.HttpStatusCode.Unauthorized
                         If Not refreshToken Then
                             Await SetupToken()
-                            ' The retry passes True, so a second 401 returns without an error. Any
-                            ' status not listed here also completes without an error.
+                            ' The retry passes True, so a second 401 throws. Any
+                            ' status not listed here also throws.
                             Await ExportValvobexLogEvents(gsflogEvents, gsflogEventAdjustments, dbWeek, dbMachine, startTimeStamp, endTimeStamp, timeZone, True)
+                        Else
+                            Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
                         End If
 
                     Case System.Net.HttpStatusCode.InternalServerError
@@ -728,7 +717,7 @@ get_request:
                         Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
 
                     Case Else
-
+                        Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
                 End Select
             Catch ex As Net.Http.HttpRequestException
                 Throw New ApplicationException(ex.InnerException.Message)
@@ -773,11 +762,13 @@ get_request:
                     Case System.Net.HttpStatusCode.OK
 
                     Case System.Net.HttpStatusCode.Unauthorized
-                        ' The retry passes True, so a second 401 returns without an error. Other
-                        ' unlisted statuses also complete silently.
+                        ' The retry passes True, so a second 401 throws. Other
+                        ' unlisted statuses also throw.
                         If Not refreshToken Then
                             Await SetupToken()
                             Await SetWorkEventSettings(True)
+                        Else
+                            Throw New ApplicationException(My.Resources.Resources.ImpossibleDeSeConnecterAuPortailVALVOBEX)
                         End If
 
                     Case System.Net.HttpStatusCode.InternalServerError
@@ -785,7 +776,7 @@ get_request:
                         Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
 
                     Case Else
-
+                        Throw New ApplicationException(My.Resources.Resources.ErrorDuringOperation)
                 End Select
             Catch ex As Net.Http.HttpRequestException
                 Throw New ApplicationException(ex.InnerException.Message)

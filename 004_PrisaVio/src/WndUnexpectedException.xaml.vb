@@ -17,10 +17,7 @@ Public Class WndUnexpectedException
     End Sub
 
     Private Sub btnSendErrorReport_Click(sender As Object, e As RoutedEventArgs) Handles btnSendErrorReport.Click
-        Dim mailtoUri = String.Format("mailto:support@vendor.example?subject=DALNOREL Windows : Rapport d'erreur&body={0}", GetExceptionDisplayString(_exception))
-        ' Line breaks become %0D%0A, the encoded new line a mailto body needs, so the report keeps
-        ' its layout in the mail client.
-        mailtoUri = mailtoUri.Replace(vbCrLf, "%0D%0A")
+        Dim mailtoUri = String.Format("mailto:support@vendor.example?subject=DALNOREL Windows : Rapport d'erreur&body={0}", Uri.EscapeDataString(GetExceptionDisplayString(_exception)))
         Process.Start(mailtoUri)
     End Sub
 
@@ -35,10 +32,10 @@ Public Class WndUnexpectedException
     End Sub
 
     Shared Function GetExceptionDisplayString(ex As Exception) As String
-        Dim strBuilder = ""
+        Dim report = ""
         Dim appVersion = FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).FileVersion
         appVersion = appVersion.Substring(0, appVersion.LastIndexOf("."))
-        strBuilder &= appVersion & vbCrLf & vbCrLf
-        Return strBuilder & ex.ToAsyncString().Replace("(?)", ".MoveNext()")
+        report &= appVersion & vbCrLf & vbCrLf
+        Return report & ex.ToAsyncString().Replace("(?)", ".MoveNext()")
     End Function
 End Class

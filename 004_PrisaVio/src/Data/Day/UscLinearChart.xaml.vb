@@ -9,7 +9,6 @@ Imports System.Windows.Media.Imaging
 Imports C1.WPF.Chart
 Imports C1.WPF.Chart.Interaction
 Imports EvneTia
-Imports EvneTia.Events
 Imports PrisaVio.Converters
 Imports PrisaVio.Data.Day.Map
 
@@ -199,6 +198,7 @@ Public Class UscLinearChart
                 _toolTip.lblComment.Content = valvobexLogEvent.Comment
             Else
                 _toolTip.lblEvent.Content = ""
+                _toolTip.lblComment.Content = ""
             End If
         End If
 

@@ -1,13 +1,8 @@
-Imports GeoAPI.Geometries
 Imports Ookii.Dialogs.Wpf
-Imports EvneTia.ImportExport
-Imports EvneTia.ImportExport.GpsGate
-Imports EvneTia.ImportExport.VPCX
 Imports EvneTia.SQLite
 Imports System.ComponentModel
 Imports System.Security
 Imports EvneTia
-Imports EvneTia.TopologyFeatures
 Imports System.Web
 
 Namespace Data
@@ -30,8 +25,8 @@ Partial Public Class DataViewModel
 
         ' Each day is queried once, however many selected events fall on it. Days without
         ' statistics are skipped.
-        For Each newestDate In eventViewModels.Select(Function(e) e.Date).Distinct()
-            Dim stats = Await Database.QueryStatistics(Machine, newestDate)
+        For Each eventDate In eventViewModels.Select(Function(e) e.Date).Distinct()
+            Dim stats = Await Database.QueryStatistics(Machine, eventDate)
             If stats Is Nothing Then Continue For
             stats.KeepEvents = True
             Await Database.UpdateStatistics({stats}.ToList)
