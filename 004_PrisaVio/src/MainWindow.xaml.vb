@@ -370,16 +370,17 @@ Public Class MainWindow
 
             Dim configDatabasePath = IO.Path.Combine(My.Settings.DataLocation, "config.smfdata")
 
+            ' Released before ValidateDatabase is awaited below, because ValidateDatabase itself
+            ' awaits this task; setting it afterwards would leave startup waiting on itself
+            ' forever. It is released even when the location is unchanged, as for the window
+            ' opened by a restart. TrySetResult lets later calls from Refresh pass without throwing.
+            _initializationCompletion.TrySetResult(Nothing)
+
             ' Validation and loading settings from the database run only when the data location
             ' has changed. A Refresh with the same location skips them but still sets the machine
             ' folder and checks for migration.
             If Database.DatabasePath <> configDatabasePath Then
                 Database.DatabasePath = configDatabasePath
-                ' Released before ValidateDatabase is awaited below, because ValidateDatabase
-                ' itself awaits this task; setting it afterwards would leave startup waiting on
-                ' itself forever. TrySetResult lets later calls from Refresh pass without
-                ' throwing.
-                _initializationCompletion.TrySetResult(Nothing)
 
                 Await ValidateDatabase()
                 Await RefreshSettingsFromDatabase()
@@ -472,10 +473,9 @@ Public Class MainWindow
                 Dim startDateWindow As New WndProjectStartDate With {
                     .Owner = Me
                 }
-                startDateWindow.ShowDialog()
-
-                ' Without a date nothing is stored, so the window asks again on the next check.
-                If startDateWindow.SelectedDate.HasValue Then Await Database.ProjectStartDate.Add(startDateWindow.SelectedDate.Value)
+                ' Closing the window, or confirming without a date, stores nothing, so the window
+                ' asks again on the next check.
+                If startDateWindow.ShowDialog() AndAlso startDateWindow.SelectedDate.HasValue Then Await Database.ProjectStartDate.Add(startDateWindow.SelectedDate.Value)
             End If
         Catch ex As Database.DatabaseMissingException
             Throw New ApplicationException(My.Resources.UnableToFindDatabaseInDataLocation)

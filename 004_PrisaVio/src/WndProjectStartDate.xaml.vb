@@ -27,7 +27,7 @@ Public Class WndProjectStartDate
 
     Private Sub BtnConfirmer_OnClick(sender As Object, e As RoutedEventArgs)
 
-        Me.Close()
+        Me.DialogResult = True
     End Sub
 
 End Class

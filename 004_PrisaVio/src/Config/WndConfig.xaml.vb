@@ -17,6 +17,10 @@ Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyC
         End Get
     End Property
 
+    ' SHA-256 of the final approval password, in hexadecimal: the password itself is not kept in
+    ' the program.
+    Private Const FINAL_APPROVAL_PASSWORD_SHA256 As String = "2D1EE11E3A48B4A61BA3BD0A98305349E5158EE54C54A599AC7DDF3C26649E7F"
+
     Private _resetLayout As Boolean = False
     Private _triggerRestart As Boolean = False
 
@@ -461,7 +465,7 @@ Public Class WndConfig : Inherits WPF.DialogWindow : Implements INotifyPropertyC
             Return
         End If
 
-        If inputBox.Value <> "<final-approval-password>" Then
+        If BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(inputBox.Value))).Replace("-", "") <> FINAL_APPROVAL_PASSWORD_SHA256 Then
             MessageBox.Show(Me, My.Resources.Resources.ThePasswordIsInvalid, Title, MessageBoxButton.OK, MessageBoxImage.Information)
             chkUseFinalApprobation.IsChecked = False
         End If

@@ -60,7 +60,7 @@ Namespace Data
                 Debug.Print("RefreshCustomColumns")
                 ' Both offsets are read before the column set is rebuilt and are reapplied at the
                 ' end, so adding or removing columns keeps the scroll position. Without a viewport
-                ' they fall back to 0.
+                ' they fall back to 0 and nothing is scrolled.
                 Dim scrollOffsetHorizontal As Double = If(dataGrid.Viewport?.HorizontalOffset, 0)
                 Dim scrollOffsetVertical As Double = If(dataGrid.Viewport?.VerticalOffset, 0)
 
@@ -124,8 +124,8 @@ Namespace Data
                     Next
                 End If
 
-                dataGrid.Viewport.ScrollToHorizontalOffset(scrollOffsetHorizontal)
-                dataGrid.Viewport.ScrollToVerticalOffset(scrollOffsetVertical)
+                dataGrid.Viewport?.ScrollToHorizontalOffset(scrollOffsetHorizontal)
+                dataGrid.Viewport?.ScrollToVerticalOffset(scrollOffsetVertical)
 
             Catch ex As Database.DatabaseNotSetException
                 ' ignore, creating a new database

@@ -39,6 +39,10 @@ Namespace Data
         ''' </summary>
         Private Async Sub WndValvobexLogEventStatistics_OnLoaded(sender As Object, e As RoutedEventArgs)
 
+            ' Shared by the scrollbars' handlers: while one sets the other scrollbars, which raise
+            ' their own ValueChanged, their handlers do not write their values back.
+            Dim isSynchronizing As Boolean
+
             For Each sequenceLines In _lines
 
 
@@ -85,10 +89,6 @@ Namespace Data
                 ' Conflit sur variable _AxisTimeMin/Max et _suspendAxisScalesChanged du chart AXE.
                 ' Pour que l'axe change après avoir paramètré lowerValue et UpperValue il faut await
                 Await Task.Delay(100)
-
-                ' Stops this handler from re-entering itself while it sets the other scrollbars,
-                ' which raise their own ValueChanged.
-                Dim isSynchronizing As Boolean
 
                 AddHandler splitDebugControl.AxisScrollbar.ValueChanged, Sub(o, args)
 
